@@ -13,8 +13,6 @@ Partial Public Class clsSchedule
 
     'Class for Schedule
 
-    Public Property ReportDestName As String
-    Public Property ReportScheduleName As String
 
     Public Sub ParseRptNode(ByVal sKey As String, ByVal sText As String)
         'Place XML file items with key=sText to RptSched key or internal variables

@@ -170,7 +170,7 @@ Public Class clsCViewDoc
     ''' element with no content.
     ''' </summary>
     Public Function AddXMLElement(ByRef xDoc As XmlDocument, ByRef ParentNode As XmlNode, _
-            ByVal ElementName As String, ByVal ElementText As String) As XmlElement
+            ByVal ElementName As String, Optional ByVal ElementText As String = "") As XmlElement
         Dim xmlHost As XmlElement
 
         xmlHost = xDoc.CreateElement(ElementName)
@@ -226,7 +226,7 @@ Public Class clsCViewDoc
 
     End Function
 
-    Friend Function WhiteCell(ByVal sText As String, ByVal sWidth As String, ByVal hRef As String) As String
+    Friend Function WhiteCell(ByVal sText As String, ByVal sWidth As String, Optional ByVal hRef As String = "") As String
         ' An empty hRef gives a plain, left-aligned cell with no link, used here as a spacer.
         If hRef = "" Then
             WhiteCell = "<td width=""" & sWidth & """> <p align=""left""><b><font face=""Arial"" size=""2"" color=""#FFFFFF"">" & _

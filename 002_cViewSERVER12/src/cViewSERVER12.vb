@@ -479,7 +479,7 @@ Public Class cViewServer12
 
         'REVIEW LOG FILE AND PURGE IF NECESSARY
         If xmlServer.LogReviewDate <= Now() Then
-            TimerLog = StaticElletra.WriteLogMessage(TimerFile, TimerLog, "Log Review Date was " & FormatDateTime(xmlServer.LogReviewDate, DateFormat.GeneralDate), xmlServer.WriteEventFiles)
+            TimerLog = StaticElletra.WriteLogMessage(TimerFile, TimerLog, "Log Review Date was " & FormatDateTime(xmlServer.LogReviewDate, Microsoft.VisualBasic.DateFormat.GeneralDate), xmlServer.WriteEventFiles)
             TimerLog = StaticElletra.WriteLogMessage(TimerFile, TimerLog, "Start: Deleting Old Log File Entries", xmlServer.WriteEventFiles)
             ' The date passed is exactly one day before now. A review at 10:00 passes 10:00 of the
             ' previous day.
@@ -490,7 +490,7 @@ Public Class cViewServer12
 
         If xmlServer.StatRefreshNext <= Now() Then
             'Send Statistics by email
-            TimerLog = StaticElletra.WriteLogMessage(TimerFile, TimerLog, "Stats Refresh Date was " & FormatDateTime(xmlServer.StatRefreshNext, DateFormat.GeneralDate), xmlServer.WriteEventFiles)
+            TimerLog = StaticElletra.WriteLogMessage(TimerFile, TimerLog, "Stats Refresh Date was " & FormatDateTime(xmlServer.StatRefreshNext, Microsoft.VisualBasic.DateFormat.GeneralDate), xmlServer.WriteEventFiles)
 
             TimerLog = StaticElletra.WriteLogMessage(TimerFile, TimerLog, "Start: Sending Statistics", xmlServer.WriteEventFiles)
             xmlServer.SendStats()

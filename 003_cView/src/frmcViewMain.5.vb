@@ -514,7 +514,7 @@ Partial Public Class frmcViewMain
 
                 ' sList must hold at least ReportCount entries. The properties read below describe
                 ' the report selected by this call.
-                rTreePos = xmlServer.GetReportID(sList(iTreePos))
+                xmlServer.GetReportID(sList(iTreePos))
 
                 If mnuHideMembers.Checked = True And xmlServer.BelongsToCollection(xmlServer.ReportID) Then
                     ' don't show collection members in the tree

@@ -138,7 +138,7 @@ Partial Public Class frmcViewMain
     Private Sub DisplayMembers(ByVal sRptID As String)
         Dim n As Integer, sID As String
 
-        sID = RMain.xmlServer.GetReportID(sRptID)
+        RMain.xmlServer.GetReportID(sRptID)
         CurrentReportID = sRptID
         ClearGridTable()
 
@@ -155,7 +155,7 @@ Partial Public Class frmcViewMain
     Private Sub DisplayCollectionFields(ByVal sRptID As String)
         Dim n As Integer, sID As String
 
-        sID = RMain.xmlServer.GetReportID(sRptID)
+        RMain.xmlServer.GetReportID(sRptID)
         CurrentReportID = sRptID
         ClearGridTable()
 

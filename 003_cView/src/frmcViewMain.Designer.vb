@@ -113,7 +113,7 @@ Partial Class frmcViewMain
         Me.mnuKnowledgebase = New System.Windows.Forms.MenuItem()
         Me.mnuTrouble = New System.Windows.Forms.MenuItem()
         Me.mnuSendTestMessage = New System.Windows.Forms.MenuItem()
-        Me.mnuSendElletra = New System.Windows.Forms.MenuItem()
+        Me.mnuSendChelsea = New System.Windows.Forms.MenuItem()
         Me.mnuTestConnection = New System.Windows.Forms.MenuItem()
         Me.mnuSetDebug = New System.Windows.Forms.MenuItem()
         Me.mnuDebugOff = New System.Windows.Forms.MenuItem()
@@ -717,7 +717,7 @@ Partial Class frmcViewMain
         'mnuTrouble
         '
         Me.mnuTrouble.Index = 5
-        Me.mnuTrouble.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.mnuSendTestMessage, Me.mnuSendElletra, Me.mnuTestConnection, Me.mnuSetDebug, Me.mnuTroubleBar, Me.mnuRefreshPrinter, Me.mnuPreLaunch, Me.mnuTroubleBar2, Me.mnuWriteEventLogs, Me.mnuDeleteLog})
+        Me.mnuTrouble.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.mnuSendTestMessage, Me.mnuSendChelsea, Me.mnuTestConnection, Me.mnuSetDebug, Me.mnuTroubleBar, Me.mnuRefreshPrinter, Me.mnuPreLaunch, Me.mnuTroubleBar2, Me.mnuWriteEventLogs, Me.mnuDeleteLog})
         Me.mnuTrouble.Text = "Troubleshooting"
         '
         'mnuSendTestMessage
@@ -725,10 +725,10 @@ Partial Class frmcViewMain
         Me.mnuSendTestMessage.Index = 0
         Me.mnuSendTestMessage.Text = "Send Test Message"
         '
-        'mnuSendElletra
+        'mnuSendChelsea
         '
-        Me.mnuSendElletra.Index = 1
-        Me.mnuSendElletra.Text = "Send XML files to Elletra"
+        Me.mnuSendChelsea.Index = 1
+        Me.mnuSendChelsea.Text = "Send XML files to Elletra"
         '
         'mnuTestConnection
         '
