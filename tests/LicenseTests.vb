@@ -1,6 +1,8 @@
-Imports System.IO
 Imports Xunit
+Imports System.IO
 Imports cViewCLASS
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class LicenseTests
 

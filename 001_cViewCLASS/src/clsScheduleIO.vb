@@ -180,7 +180,7 @@ Partial Public Class clsSchedule
             Case "SaveMap"
                 xmlMap.SaveMapNode(xmlMap.CurrentID)
             Case "NewMap"
-                xmlMap.xmlFile = ServerDir & "\Tablemap.xml"
+                xmlMap.xmlFile = ServerDir & "\TableMap.xml"
                 xmlMap.Add("", "New", "Replacement")
             Case "ReportMapID"
                 xmlMap.ReportMapID = sText

@@ -563,17 +563,17 @@ Public Class cViewServer12
         StaticElletra.WriteEventLog("cViewSERVER12", "Creating any missing subfolders in " & DataDir)
 
         'SUBFOLDER OUTPUT AND LOCATION (Admin User always controls)
-        If Directory.Exists(DataDir & "\Web") = False Then Directory.CreateDirectory(DataDir & "\web")
-        If Directory.Exists(DataDir & "\Output") = False Then Directory.CreateDirectory(DataDir & "\output")
+        If Directory.Exists(DataDir & "\Web") = False Then Directory.CreateDirectory(DataDir & "\Web")
+        If Directory.Exists(DataDir & "\Output") = False Then Directory.CreateDirectory(DataDir & "\Output")
         If Directory.Exists(DataDir & "\html") = False Then Directory.CreateDirectory(DataDir & "\html")
-        If Directory.Exists(DataDir & "\Remote") = False Then Directory.CreateDirectory(DataDir & "\remote")
-        If Directory.Exists(DataDir & "\Mail") = False Then Directory.CreateDirectory(DataDir & "\mail")
-        If Directory.Exists(DataDir & "\List") = False Then Directory.CreateDirectory(DataDir & "\list")
-        If Directory.Exists(DataDir & "\Backup") = False Then Directory.CreateDirectory(DataDir & "\backup")
+        If Directory.Exists(DataDir & "\Remote") = False Then Directory.CreateDirectory(DataDir & "\Remote")
+        If Directory.Exists(DataDir & "\Mail") = False Then Directory.CreateDirectory(DataDir & "\Mail")
+        If Directory.Exists(DataDir & "\List") = False Then Directory.CreateDirectory(DataDir & "\List")
+        If Directory.Exists(DataDir & "\Backup") = False Then Directory.CreateDirectory(DataDir & "\Backup")
         If Directory.Exists(DataDir & "\Batch") = False Then Directory.CreateDirectory(DataDir & "\batch")
-        If Directory.Exists(DataDir & "\Log") = False Then Directory.CreateDirectory(DataDir & "\log")
+        If Directory.Exists(DataDir & "\Log") = False Then Directory.CreateDirectory(DataDir & "\Log")
 
-        sFile = DataDir & "\cView.XML"
+        sFile = DataDir & "\cView.xml"
         If File.Exists(sFile) = True Then
             xmlServer.LoadFile(sFile, "Schedule")
             StaticElletra.WriteEventLog("cViewSERVER12", "Using schedule file=" & sFile)
@@ -588,7 +588,7 @@ Public Class cViewServer12
             StaticElletra.WriteEventLog("cViewSERVER12", "Creating new schedule file=" & sFile)
         End If
 
-        sFile = DataDir & "\cViewLOG.XML"
+        sFile = DataDir & "\cViewLOG.xml"
         If File.Exists(sFile) = True Then
             oLog.LoadFile(sFile, "cViewLogDoc")
         Else
