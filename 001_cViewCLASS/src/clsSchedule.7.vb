@@ -183,10 +183,10 @@ Partial Public Class clsSchedule
             End If
             msgMail.MsgBody = CheckText(EmailReportMessage)
 
-            ' HTML exports write a .htm file plus supporting files, so the whole folder is
+            ' HTML exports write a .html file plus supporting files, so the whole folder is
             ' attached rather than a single file.
             If sFmt = "HTML Document" Or sFmt = "DHTML Document" Then
-                sFileLocation = Path.ChangeExtension(sFileLocation, "htm")
+                sFileLocation = Path.ChangeExtension(sFileLocation, "html")
                 msgMail.FolderAttach = Path.GetDirectoryName(sFileLocation)
                 If EMailAttach = "In Body" Then
                     msgMail.HTMLBodyFile = sFileLocation

@@ -97,11 +97,11 @@ Partial Public Class frmcViewMain
             Exit Sub
         End If
 
-        If Not File.Exists(AppDir & "\cViewSERVER12.EXE") Then
+        If Not File.Exists(AppDir & "\cViewSERVER12.exe") Then
             MsgBox("Cannot find cViewSERVER12", MsgBoxStyle.Exclamation, params)
             Exit Sub
         End If
-        If Not File.Exists(AppDir & "\InstallUtil.EXE") Then
+        If Not File.Exists(AppDir & "\InstallUtil.exe") Then
             MsgBox("Cannot find service installer", MsgBoxStyle.Exclamation, params)
             Exit Sub
         End If

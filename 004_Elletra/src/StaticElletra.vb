@@ -62,9 +62,11 @@ Namespace Elletra
 
         ' ---- Parameter text: "{?Name} From" / "{?Name} To" grid names and "start~end" ranges ----
 
+        ' The bare name, as the schedule stores it: "{?Period} From" gives "Period".
         Public Function GetParmName(ByVal sParm As String) As String
-            If sParm.EndsWith(" From") Then Return sParm.Substring(0, sParm.Length - 5)
-            If sParm.EndsWith(" To") Then Return sParm.Substring(0, sParm.Length - 3)
+            If sParm.EndsWith(" From") Then sParm = sParm.Substring(0, sParm.Length - 5)
+            If sParm.EndsWith(" To") Then sParm = sParm.Substring(0, sParm.Length - 3)
+            If sParm.StartsWith("{?") And sParm.EndsWith("}") Then sParm = sParm.Substring(2, sParm.Length - 3)
             Return sParm
         End Function
 

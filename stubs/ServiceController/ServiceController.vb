@@ -73,21 +73,6 @@ Namespace System.ServiceProcess
             End Set
         End Property
 
-        Public ReadOnly Property DisplayName() As String
-            Get
-                Return mName
-            End Get
-        End Property
-
-        Public Property MachineName() As String
-            Get
-                Return mMachine
-            End Get
-            Set(ByVal value As String)
-                mMachine = value
-            End Set
-        End Property
-
         ' Read live on every call, so Refresh has nothing to reload.
         Public ReadOnly Property Status() As ServiceControllerStatus
             Get
