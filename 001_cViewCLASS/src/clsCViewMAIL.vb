@@ -281,6 +281,8 @@ Public Class clsCViewMAIL
                 ' Set Server and send the message.
                 mailClient = New System.Net.Mail.SmtpClient
                 mailClient.Host = Server
+                mailClient.Port = iPort
+                If User <> "" Then mailClient.Credentials = New System.Net.NetworkCredential(User, Password)
                 mailClient.Send(objMessage)
                 If LogShowMail = "Yes" Then AddLog(ReportID, Now, Now, "[" & MsgSubject & "] sent to " & MsgTo, 0)
 
@@ -351,6 +353,8 @@ Public Class clsCViewMAIL
                     ' Set Server and send the message.
                     mailClient = New System.Net.Mail.SmtpClient
                     mailClient.Host = Server
+                    mailClient.Port = iPort
+                    If User <> "" Then mailClient.Credentials = New System.Net.NetworkCredential(User, Password)
                     mailClient.Send(objMessage)
                     'controll the message that comes up
                     If LogShowMail = "Yes" Then

@@ -18,6 +18,7 @@ Partial Public Class clsSchedule
         Msg = New clsCViewMAIL
         Msg.ClearMsg()
         Msg.Server = SMTPServer
+        Msg.iPort = SMTPPort
         ' A password is passed only together with a user name.
         If SMTPUser <> "" Then
             Msg.User = SMTPUser

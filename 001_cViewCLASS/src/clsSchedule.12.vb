@@ -355,6 +355,7 @@ Partial Public Class clsSchedule
         er = New clsCViewMAIL
         er.ClearMsg()
         er.Server = SMTPServer
+        er.iPort = SMTPPort
         ' SMTP credentials are set only when a user is configured.
         If SMTPUser <> "" Then
             er.User = SMTPUser

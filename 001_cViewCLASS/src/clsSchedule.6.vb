@@ -296,6 +296,7 @@ Partial Public Class clsSchedule
                         Try
                             MailObject.ClearMsg()
                             MailObject.Server = SMTPServer
+                            MailObject.iPort = SMTPPort
                             If SMTPUser <> "" Then
                                 MailObject.User = SMTPUser
                                 MailObject.Password = SMTPPassword
@@ -331,6 +332,7 @@ Partial Public Class clsSchedule
                         Try
                             MailObject.ClearMsg()
                             MailObject.Server = SMTPServer
+                            MailObject.iPort = SMTPPort
                             If SMTPUser <> "" Then
                                 MailObject.User = SMTPUser
                                 MailObject.Password = SMTPPassword

@@ -167,6 +167,7 @@ Partial Public Class clsSchedule
         Try
             msgMail.ClearMsg()
             msgMail.Server = SMTPServer
+            msgMail.iPort = SMTPPort
             msgMail.MsgFrom = sFrom
             ' *** check for SMTP user and password
             If SMTPUser <> "" Then
@@ -506,7 +507,7 @@ Partial Public Class clsSchedule
                 '     Exporting Direct to Printer
                 ' *******************************************************************************************
                 DoPrinter(ReportPrinter)
-                ServerProcess = "Successful print to: " & ReportPrinter
+                If ServerProcess = "" Then ServerProcess = "Successful print to: " & ReportPrinter
                 sDest = ReportPrinter
             Case "M"
                 ' *******************************************************************************************

@@ -105,7 +105,7 @@ Partial Public Class clsSchedule
 
         Try
             ' WaitForExit blocks this schedule until the application exits.
-            hProcess = Process.Start(ExeFile, "@" & sBatchFile)
+            hProcess = Process.Start(ExeFile, """@" & sBatchFile & """")
             ServerProcess = ItemApplication & " processing started for schedule id " & CurrentlyProcessingID & ": " & CurrentlyProcessing
             hProcess.WaitForExit()
             Threading.Thread.Sleep(100)
@@ -353,6 +353,7 @@ Partial Public Class clsSchedule
 
             hMAIL.ClearMsg()
             hMAIL.Server = SMTPServer
+            hMAIL.iPort = SMTPPort
             If SMTPUser <> "" Then
                 hMAIL.User = SMTPUser
                 hMAIL.Password = SMTPPassword
@@ -400,6 +401,7 @@ Partial Public Class clsSchedule
         Try
             hMAIL.ClearMsg()
             hMAIL.Server = SMTPServer
+            hMAIL.iPort = SMTPPort
             If SMTPUser <> "" Then
                 hMAIL.User = SMTPUser
                 hMAIL.Password = SMTPPassword
@@ -460,7 +462,7 @@ Partial Public Class clsSchedule
         Try
             ' ReportFile is passed as the only argument to the application found for
             ' ItemApplication.
-            hProcess = Process.Start(ExeFile, ReportFile)
+            hProcess = Process.Start(ExeFile, """" & ReportFile & """")
             hProcess.WaitForExit()
             ServerProcess = "Success with " & ItemApplication & ": " & ReportFile
         Catch ex

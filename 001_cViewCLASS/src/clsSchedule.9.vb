@@ -333,6 +333,7 @@ Partial Public Class clsSchedule
                         oMail.LogFile = xmlDir & "\cViewLOG.xml"
                         oMail.xmlServer = xmlDir
                         oMail.LoadMsg(sFile)
+                        oMail.iPort = SMTPPort
                         oMail.LogShowMail = LogShowMail
                         oMail.SendMsg()
                         oMail = Nothing

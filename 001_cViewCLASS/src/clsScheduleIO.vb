@@ -231,6 +231,7 @@ Partial Public Class clsSchedule
         xMail = New clsCViewMAIL
         xMail.ClearMsg()
         xMail.Server = Me.SMTPServer
+        xMail.iPort = SMTPPort
         xMail.MsgFrom = SMTPFrom
         sCurrentLists = ""
         xMail.MsgTo = CheckListString(Me.TestMessageTo, ";")
@@ -266,7 +267,7 @@ Partial Public Class clsSchedule
                 AddLog("cViewMAIL", Now, Now, "Error: Not configured as a cViewSERVER application")
                 Exit Sub
             End If
-            p = System.Diagnostics.Process.Start(xProgram, sFolder)
+            p = System.Diagnostics.Process.Start(xProgram, """" & sFolder & """")
             p.WaitForExit()
             AddLog("cViewMAIL", Now, Now, "Success mail folder processing: " & sFolder)
         Catch ex As Exception
@@ -482,6 +483,7 @@ Partial Public Class clsSchedule
 
         xMail.ClearMsg()
         xMail.Server = Me.SMTPServer
+        xMail.iPort = SMTPPort
         If SMTPUser <> "" Then
             xMail.User = SMTPUser
             xMail.Password = SMTPPassword

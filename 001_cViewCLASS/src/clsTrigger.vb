@@ -10,8 +10,9 @@ Public Class clsTrigger
     Public TriggerActionCount As Integer
     Public TriggerActionName() As String
     Public TriggerActionType() As String
-    Public TriggerActionVal() As String
+    Public TriggerActionValue() As String
     Public TriggerActionMessage() As String
+    Public Schedule As clsSchedule
 
     Private WithEvents TriggerWatch As FileSystemWatcher
 
@@ -27,7 +28,7 @@ Public Class clsTrigger
         ' TriggerFilepath needs a directory part, because setting an empty or missing Path throws.
         TriggerWatch.Path = Path.GetDirectoryName(TriggerFilepath)
 
-        TriggerWatch.NotifyFilter = IO.NotifyFilters.CreationTime
+        TriggerWatch.NotifyFilter = IO.NotifyFilters.CreationTime Or IO.NotifyFilters.FileName
 
 
         TriggerWatch.EnableRaisingEvents = True
@@ -53,9 +54,31 @@ Public Class clsTrigger
             ' Each action array needs at least TriggerActionCount entries.
             For ActionNumber As Integer = 0 To TriggerActionCount - 1
                 Select Case TriggerActionType(ActionNumber)
-                    Case "Write Event"
+                    Case "WindowsLog"
+                        Chelsea.StaticChelsea.WriteEventLog("cViewSERVER", TriggerActionMessage(ActionNumber))
+                    Case "ServerLog"
+                        Schedule.AddLog("SERVER", Now, Now, TriggerActionMessage(ActionNumber))
                     Case "Send Email"
-                    Case "Run a schedule item"
+                        ' A suspended mail method sends nothing, as for the schedule's own mail.
+                        If Schedule.SMTPMethod <> "Suspended" Then
+                            Dim hMAIL As New clsCViewMAIL
+                            hMAIL.ClearMsg()
+                            hMAIL.Server = Schedule.SMTPServer
+                            hMAIL.iPort = Schedule.SMTPPort
+                            hMAIL.User = Schedule.SMTPUser
+                            hMAIL.Password = Schedule.SMTPPassword
+                            hMAIL.LogFile = Schedule.xmlDir & "\cViewLOG.xml"
+                            hMAIL.MsgFrom = Schedule.SMTPFrom
+                            hMAIL.MsgTo = TriggerActionValue(ActionNumber)
+                            hMAIL.MsgSubject = "cViewSERVER trigger: " & e.FullPath
+                            hMAIL.MsgBody = TriggerActionMessage(ActionNumber)
+                            hMAIL.SendMsg()
+                        End If
+                    Case "Run Schedule Item"
+                        ' Queued as a remote RunNowID request, so the item runs on the server's next tick.
+                        Schedule.ServerMsgNew()
+                        Schedule.ServerMsgBuild("RunNowID", TriggerActionValue(ActionNumber))
+                        Schedule.ServerMsgSave()
                     Case "Move File"
                     Case "Delete File"
                 End Select

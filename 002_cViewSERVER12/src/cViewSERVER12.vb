@@ -42,6 +42,7 @@ Public Class cViewServer12
 
     Dim Trigger As System.Timers.Timer
     Dim ResetTrigger As System.Timers.Timer
+    Dim FileTriggers As New List(Of cViewCLASS.clsTrigger)
 
     'Service Initializer 
     Public Sub New()
@@ -305,6 +306,29 @@ Public Class cViewServer12
         ResetTrigger.Start()
         TempLog = StaticElletra.WriteLogMessage(StartFile, TempLog, "Reset Timer started", xmlServer.WriteEventFiles)
         TempLog = StaticElletra.WriteLogMessage(StartFile, TempLog, "Reset Timer set to " & ResetTrigger.Interval.ToString, xmlServer.WriteEventFiles)
+
+        ' START ONE FILE WATCHER PER ENABLED "Create File" TRIGGER
+        For i As Integer = 0 To xmlServer.TriggerCount("") - 1
+            xmlServer.GetTrigger(i)
+            If xmlServer.TriggerType = "Create File" And xmlServer.TriggerEnabled = "Enabled" Then
+                Dim oTrigger As New cViewCLASS.clsTrigger
+                oTrigger.Schedule = xmlServer
+                oTrigger.TriggerType = xmlServer.TriggerType
+                oTrigger.TriggerFilepath = xmlServer.TriggerFilePath
+                ' The schedule holds the delay in seconds; the trigger sleeps in milliseconds.
+                oTrigger.TriggerDelay = xmlServer.TriggerDelay * 1000
+                oTrigger.TriggerActionCount = xmlServer.TriggerActionCount
+                oTrigger.TriggerActionType = xmlServer.TriggerActionType
+                oTrigger.TriggerActionValue = xmlServer.TriggerActionValue
+                oTrigger.TriggerActionMessage = xmlServer.TriggerActionMessage
+                Try
+                    oTrigger.SetTrigger()
+                    FileTriggers.Add(oTrigger)
+                Catch ex As Exception
+                    xmlServer.AddLog("SERVER", Now(), Now(), "ERROR - Trigger " & xmlServer.TriggerName & " not started: " & ex.Message, 0)
+                End Try
+            End If
+        Next
 
         TempLog = StaticElletra.WriteLogMessage(StartFile, TempLog, "Windows Service started", xmlServer.WriteEventFiles)
 
