@@ -215,7 +215,7 @@ Public Class clsCViewMAIL
             For Each sThis In aLetters
                 'now without Add - "objMessage.To =" overwrites all earlier users
                 'can also use multilple assignment statements
-                objMessage.To.Add(sThis)
+                If sThis <> "" Then objMessage.To.Add(sThis)
             Next sThis
             If MsgCC <> "" Then
                 aLetters = Split(MsgCC, " ")

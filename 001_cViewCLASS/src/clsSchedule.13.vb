@@ -544,6 +544,8 @@ Partial Public Class clsSchedule
                 CurrentTriggerID = sItemValue
             Case "TriggerType"
                 TriggerType = sItemValue
+            Case "TriggerDesc"
+                TriggerDesc = sItemValue
             Case "TriggerFilePath"
                 TriggerFilePath = sItemValue
             Case "TriggerDelay"

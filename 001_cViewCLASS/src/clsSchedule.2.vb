@@ -156,7 +156,7 @@ Partial Public Class clsSchedule
                 ExcelFormat = sText
 
             Case "Crystal-Format"
-                ExcelFormat = sText
+                CrystalFormat = sText
 
             Case "Text-FormatCPI"
                 ' Empty text clears the setting. Non-numeric text is logged and the previous
@@ -326,6 +326,7 @@ Partial Public Class clsSchedule
         Select Case sType
             Case "Timezone"
                 sIndex = sCode.Substring(intPos + 1)
+                GetTimeZones()
                 ' An index that is not numeric is ignored. IsNumeric also accepts decimals,
                 ' and CInt rounds them, so Timezone_2.5 passes index 2.
                 If IsNumeric(sIndex) Then SetTimeZoneValue(CInt(sIndex), sText)

@@ -192,9 +192,9 @@ Partial Public Class clsSchedule
         If ReportDestName = "Printer" Then Exit Sub
         sOutput = ReportLocation
         If sOutput = "" Then
-            ' ReportID "12" and ReportFile "Sales.rpt" give xmlFile & "\Output\SCH12\Sales.rpt",
+            ' ReportID "12" and ReportFile "Sales.rpt" give xmlDir & "\Output\SCH12\Sales.rpt",
             ' and CheckExt then applies ReportFormat.
-            sOutput = xmlFile & "\Output\SCH" & ReportID & "\" & ReportFile
+            sOutput = xmlDir & "\Output\SCH" & ReportID & "\" & ReportFile
         End If
         ReportLocation = CheckExt(sOutput, ReportFormat)
     End Sub

@@ -421,6 +421,7 @@ Partial Public Class clsSchedule
         ReportFile = "MailMessage"
         ItemApplication = "MailMessage"
         EmailReportTo = sTo
+        ReportFormat = "Text"
         ReportSchedule = "N"
         ReportFrequency = "Week(s)"
         FreqTimes = 1

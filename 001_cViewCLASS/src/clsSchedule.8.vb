@@ -412,6 +412,7 @@ Partial Public Class clsSchedule
                 hMAIL.MsgFrom = SMTPFrom
             End If
             hMAIL.MsgTo = CheckListString(EmailReportTo, ";")
+            If EmailAddressType = "Address File" Then hMAIL.MsgTo = CheckListString(Join(GetFileArray(EmailAddressFile), ";"), ";")
             hMAIL.MsgCC = CheckListString(EmailReportToCC, ";")
             hMAIL.MsgBCC = CheckListString(EmailReportToBCC, ";")
             hMAIL.MsgSubject = EmailReportSubject

@@ -268,14 +268,16 @@ Partial Public Class clsSchedule
         ServerMsgProcess = False
         If Directory.Exists(sRemoteFolder) = False Then Exit Function
 
-        CurrentlyProcessingID = "REMOTE"
-        CurrentlyProcessing = "Processing Remote Folder=" & sRemoteFolder
-
         'If we have any lck files then exit
         laFiles = Directory.GetFiles(sRemoteFolder, "*.lck")
         If laFiles.Length <> 0 Then Exit Function
 
+        CurrentlyProcessingID = "REMOTE"
+        CurrentlyProcessing = "Processing Remote Folder=" & sRemoteFolder
+
         laFiles = Directory.GetFiles(sRemoteFolder, "*.xml")
+        ' In the order the requests were queued (UpdateNNNNN.xml); the file system does not sort them.
+        Array.Sort(laFiles)
         If laFiles.Length = 0 Then
             CurrentlyProcessingID = ""
             CurrentlyProcessing = ""

@@ -80,6 +80,7 @@ Partial Public Class clsSchedule
                 End If
             Case "RenameTrigger"
                 SaveTrigger(TriggerName, "TriggerName", sText)
+                TriggerName = sText
             Case "TriggerType"
                 SaveTrigger(TriggerName, "TriggerType", sText)
             Case "TriggerDesc"
@@ -92,9 +93,15 @@ Partial Public Class clsSchedule
                 SaveTrigger(TriggerName, "TriggerEnabled", sText)
             Case "TriggerFilePath"
                 SaveTrigger(TriggerName, "TriggerFilePath", sText)
-            Case "TriggerActionName", "TriggerActionType", "TriggerActionValue", "TriggerActionMessage"
+            Case "TriggerActionName", "TriggerActionType", "TriggerActionValue", "TriggerActionMessage", "NewTriggerAction"
                 If IsNumeric(sServiceKey) Then
                     i = CType(sServiceKey, Integer)
+                    ' A new step (the console's "New Action Step" row) is added with its type.
+                    If sKey = "NewTriggerAction" Then
+                        ResetActionValues(i)
+                        TriggerActionCount = i + 1
+                        sKey = "TriggerActionType"
+                    End If
                     SaveTriggerAction(i, sKey, sText)
                     SaveTrigger(TriggerName, sKey & "." & sServiceKey, sText)
                 End If

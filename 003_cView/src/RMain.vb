@@ -60,7 +60,7 @@ Module RMain
         End If
         sStatus = xRemoteLicense.GetStatus("cViewSERVER12", "S1;R1")
         fRForm.Show()
-        fRForm.CheckExpired(sStatus, xRemoteLicense.LicenseName, True)
+        fRForm.CheckExpired(sStatus, DateFormat(xRemoteLicense.ExpiredDate), True)
         ' Run without a form keeps the message loop alive after the main form closes, until
         ' Application.Exit or ExitThread is called.
         System.Windows.Forms.Application.Run()

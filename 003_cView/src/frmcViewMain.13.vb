@@ -122,7 +122,7 @@ Partial Public Class frmcViewMain
                         xmlServer.EditParmValue(CurrentReportID, FieldName, GetParmList(FieldName))
                     Else
                         PrefX = myRow("Value").ToString
-                        If FieldName.StartsWith("TriggerAction") Then
+                        If FieldName.Contains("TriggerAction") Then
                             FieldName = FieldName.Replace(":", ".")
                         End If
                         If BuildServer Then
@@ -137,6 +137,7 @@ Partial Public Class frmcViewMain
                         Else
                             Select Case PrefT
                                 Case "Config"
+                                    PutFileString(AppDir & "\cViewSERVER12.cfg", FieldName & "=" & PrefX)
                             End Select
                         End If
 

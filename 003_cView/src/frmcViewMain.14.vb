@@ -39,6 +39,7 @@ Partial Public Class frmcViewMain
             End If
             sStatus = xRemoteLicense.GetStatus("cViewSERVER12", "S1;R1")
             CheckExpired(sStatus, xRemoteLicense.LicenseName, False)
+            If mnuExpired.Visible Then Return
         End If
         If File.Exists(xmlServer.ServerDir & "\Users.xml") Then
             xRemoteUsers = New clsUsers

@@ -142,7 +142,7 @@ Partial Public Class frmcViewMain
 
             sCurrentNode = GetUserReg("Software\Elletra Technologies\cViewREMOTE12\System", "CurrentNode")
 
-            sHide = GetUserReg("Software\Elletra Technologies\cViewREMOTE12\MainForm", "HideMembers")
+            sHide = GetUserReg("Software\Chelsea Technologies\cViewREMOTE12\MainForm", "HideMembers")
 
         Catch ex As Exception
 
@@ -237,6 +237,8 @@ Partial Public Class frmcViewMain
             nMap = AddNodeToTree(nServer, "Table Mapping", "Table Mapping", 15, 15)
             LoadTableMap()
         End If
+        nTrigger = AddNodeToTree(nServer, "Triggers", "Triggers", 5, 5)
+        LoadTriggerTree()
 
         nSystem = AddNodeToTree(nServer, "System", "System", 7, 7)
 
@@ -468,7 +470,7 @@ Partial Public Class frmcViewMain
         ' This local hides the field and is found again by its text.
         Dim nSchedule As TreeNode
 
-        sSort = GetUserReg("Software\Elletra Technologies\cViewREMOTE12\MainForm", "ScheduleSort")
+        sSort = GetUserReg("Software\Chelsea Technologies\cViewREMOTE12\MainForm", "ScheduleSort")
         TickSortKey(sSort)
 
         'moves collections to top

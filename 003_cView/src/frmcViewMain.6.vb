@@ -364,7 +364,7 @@ DisplayIt:
         Dim sValue As String = ""
         ' The sort key comes from the current user's registry, so each workstation user keeps
         ' their own order.
-        sScheduleSort = StaticElletra.GetUserReg("Software\Elletra Technologies\cViewREMOTE12\MainForm", "ScheduleSort")
+        sScheduleSort = StaticElletra.GetUserReg("Software\Chelsea Technologies\cViewREMOTE12\MainForm", "ScheduleSort")
         sSchedule = xmlServer.GetSortedList(sScheduleSort)
 
         ClearGridTable()

@@ -376,7 +376,7 @@ Partial Public Class frmcViewMain
         Call ClearGridTable()
         Call LoadGridRow("Trigger", RMain.xmlServer.TriggerName, "Trigger\RenameTrigger", "")
         Call LoadGridRow("Trigger Type", RMain.xmlServer.TriggerType, "Trigger\TriggerType", "List:,Create File")
-        Call LoadGridRow("Trigger Description", RMain.xmlServer.TriggerType, "Trigger\TriggerDesc", "Text")
+        Call LoadGridRow("Trigger Description", RMain.xmlServer.TriggerDesc, "Trigger\TriggerDesc", "Text")
         ' A file path row is shown only for "Create File" triggers. The blank type gets no extra
         ' row.
         Select Case RMain.xmlServer.TriggerType
@@ -393,7 +393,7 @@ Partial Public Class frmcViewMain
             ' The step label is 1-based, but the path suffix is the 0-based index. The first
             ' action shows as "Action Step 1" and edits ":0".
             Call LoadGridRow("Action Step " & (iAction + 1).ToString, RMain.xmlServer.TriggerActionName(iAction), "Trigger\TriggerActionName:" & iAction.ToString, "")
-            Call LoadGridRow("Action Type", RMain.xmlServer.TriggerActionType(iAction), "Trigger\TriggerActionType", "List:Run Schedule Item,Send Email,ServerLog,WindowsLog")
+            Call LoadGridRow("Action Type", RMain.xmlServer.TriggerActionType(iAction), "Trigger\TriggerActionType:" & iAction.ToString, "List:Run Schedule Item,Send Email,ServerLog,WindowsLog")
 
             Select Case RMain.xmlServer.TriggerActionType(iAction)
                 Case "Run Schedule Item"

@@ -1,0 +1,276 @@
+Imports Xunit
+Imports System.IO
+Imports System.Data
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports cViewCLASS
+Imports Elletra.StaticElletra
+
+' Console jobs R1, R2, R3, R4, R5 and R9 through the handlers of frmcViewMain (reached by reflection,
+' as the window reaches them) and the clsSchedule calls behind them, against a server schedule on a
+' temporary data folder: requests go to its Remote folder and the server applies them as its tick
+' does. Needs a display (build.sh runs the tests under xvfb-run). No path here opens a message box.
+Public Class ConsoleTests
+    Implements IDisposable
+
+    Private Const SysKey As String = "Software\Elletra Technologies\cViewREMOTE12\System"
+    Private Const SortKey As String = "Software\Chelsea Technologies\cViewREMOTE12\MainForm"
+    Private ReadOnly D As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Private ReadOnly Srv As New clsSchedule
+    Private ReadOnly F As New cView.frmcViewMain
+    Private ReadOnly RMain As Type = GetType(cView.frmcViewMain).Assembly.GetType("cView.RMain")
+    Private ReadOnly sServer As String = GetUserReg(SysKey, "Server")
+    Private ReadOnly sSort As String = GetUserReg(SortKey, "ScheduleSort")
+
+    Public Sub New()
+        For Each sSub As String In {"Remote", "List", "Output", "Web", "Backup", "Log", "Mail", "rpt"}
+            Directory.CreateDirectory(Path.Combine(D, sSub))
+        Next
+        Srv.AppName = "cViewSERVER12.exe" : Srv.AppVersion = "12.0.0.0"
+        Srv.xmlFile = D & "\cView.xml"
+        Srv.Initialise()
+        Srv.GetVersionSettings()
+        Srv.xmlDir = D : Srv.ServerDir = D : Srv.ServerName = "srv1"
+        Srv.SaveVersionSettings(True)
+        Srv.InitialiseLog()
+        Srv.LoadConnect() : Srv.LoadMap(D)
+        RMain.GetField("AppDir").SetValue(Nothing, D)
+        RMain.GetField("AppVersion").SetValue(Nothing, "12.0.0.0")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        F.Dispose()
+        RMain.GetField("xmlServer").SetValue(Nothing, Nothing)
+        SetUserReg(SysKey, "Server", sServer)
+        SetUserReg(SortKey, "ScheduleSort", sSort)
+        Directory.Delete(D, True)
+    End Sub
+
+    Private Function Run(ByVal sName As String, ByVal ParamArray args() As Object) As Object
+        Return GetType(cView.frmcViewMain).GetMethod(sName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(F, args)
+    End Function
+
+    Private Function Ctl(ByVal sName As String) As Object
+        Return GetType(cView.frmcViewMain).GetProperty(sName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F)
+    End Function
+
+    Private Function Grid() As DataTable
+        Return CType(GetType(cView.frmcViewMain).GetField("dtGrid", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F), DataTable)
+    End Function
+
+    ' The grid row named sProp, as the user edits its Value cell.
+    Private Function GridRow(ByVal sProp As String) As DataRow
+        Return Grid.Select("Property = '" & sProp & "'")(0)
+    End Function
+
+    ' File > Open on the server's cView.xml; the console's schedule.
+    Private Function Open() As clsSchedule
+        Run("ClearGridTable")
+        Run("LoadServer", D & "\cView.xml")
+        Return CType(RMain.GetField("xmlServer").GetValue(Nothing), clsSchedule)
+    End Function
+
+    Private Function Node(ByVal sTag As String) As TreeNode
+        Dim stack As New Stack(Of TreeNode)(CType(Ctl("tvSchedule"), TreeView).Nodes.Cast(Of TreeNode))
+        While stack.Count > 0
+            Dim n As TreeNode = stack.Pop()
+            If n.Tag IsNot Nothing AndAlso n.Tag.ToString = sTag Then Return n
+            For Each c As TreeNode In n.Nodes : stack.Push(c) : Next
+        End While
+        Return Nothing
+    End Function
+
+    ' The server's tick: the queued requests applied, then cView.xml read back as a new reader would.
+    Private Function Tick() As clsSchedule
+        Srv.ServerMsgProcess(D & "\Remote")
+        Dim C As New clsSchedule
+        C.LoadFile(D & "\cView.xml", "Schedule")
+        C.GetVersionSettings()
+        Return C
+    End Function
+
+    Private Function Report(ByVal sName As String) As String
+        Dim sFile As String = D & "/rpt/" & sName & ".rpt"
+        File.WriteAllText(sFile, "<Report Name=""" & sName & """><Table Name=""Orders"" Server=""SQL1"" Database=""Sales"" User=""rpt"" Type=""SQL Server""/>" &
+            "<Parameter Name=""Region"" Type=""StringParameter""/><Body>{?Region}</Body></Report>")
+        Return sFile
+    End Function
+
+    <Fact>
+    Public Sub OpenFillsTheTreeAndEveryNodeShowsItsGrid()
+        Srv.ParseRemoteNode("LoadNewFile", Report("sales"))
+        Srv.ParseRemoteNode("NewCollection", "Month End")
+        Srv.ParseRemoteNode("NewFileCommand", "")
+        Srv.ParseRemoteNode("NewMailMessage", "ops@client.test")
+        Srv.ParseRemoteNode("NewTimeZone", "EST")
+        Srv.ParseRemoteNode("NewTrigger", "Inbox")
+        Srv.SaveTrigger("Inbox", "TriggerDesc", "Watch the inbox")
+        Srv.SaveFile(Srv.xmlFile)
+
+        Open()
+
+        Dim tv As TreeView = CType(Ctl("tvSchedule"), TreeView)
+        Assert.Equal("srv1", tv.Nodes(0).Text)
+        Assert.Equal(D & "\cView.xml", GetUserReg(SysKey, "Server"))
+        Dim sCaptions As New List(Of String)
+        Dim stack As New Stack(Of TreeNode)(tv.Nodes.Cast(Of TreeNode))
+        While stack.Count > 0
+            Dim n As TreeNode = stack.Pop()
+            Run("CheckNode", n)
+            sCaptions.Add(CType(Ctl("dgSchedule"), DataGrid).CaptionText)
+            For Each c As TreeNode In n.Nodes : stack.Push(c) : Next
+        End While
+        For Each sGrid As String In {"sales (Schedule ID=1) Parm", "Members of Collection: Month End", "Database Connection: SQL1 (Sales)",
+                "Triggers", "Time Zones", "Schedule Backup", "Business Calendar", "Dynamic Date Adjustments", "SMTP Settings", "Domain Shortcuts",
+                "Log Settings", "Printers", "List Files", "Encryption", "cViewSERVER12 License", "cViewREMOTE License", "Local Process Information "}
+            Assert.Contains(sGrid, sCaptions)
+        Next
+        Run("CheckNode", Node("Trigger:Inbox"))
+        Assert.Equal("Watch the inbox", GridRow("Trigger Description")("Value"))
+    End Sub
+
+    <Fact>
+    Public Sub SaveQueuesGridEditsThatTheServerAppliesToCviewXml()
+        Srv.ParseRemoteNode("LoadNewFile", Report("sales"))
+        Srv.ParseRemoteNode("NewTrigger", "Inbox")
+        Srv.SaveFile(Srv.xmlFile)
+        Open()
+
+        Run("CheckNode", Node("Backup"))
+        GridRow("Backup Frequency")("Value") = "Weekly"
+        Run("SaveDatatoServer")
+        Run("CheckNode", Node("Report:1"))
+        GridRow("Description")("Value") = "Monthly sales"
+        Run("SaveDatatoServer")
+        Run("CheckNode", Node("Parm:1"))
+        GridRow("{?Region}")("Value") = "North"
+        Run("SaveDatatoServer")
+        Run("CheckNode", Node("Trigger:Inbox"))
+        GridRow("Trigger Description")("Value") = "Watch the inbox"
+        GridRow("New Action Step 1")("Value") = "ServerLog"
+        Run("SaveDatatoServer")
+        Run("SaveDatatoServer")
+        Assert.Equal(4, Directory.GetFiles(D & "\Remote", "*.xml").Length)
+
+        Dim C As clsSchedule = Tick()
+        Assert.Equal("Weekly", C.BackupFrequency)
+        C.GetReportID("1")
+        Assert.Equal("Monthly sales", C.ReportDesc)
+        C.FindParm("1", 0)
+        Assert.Equal("North", C.ParameterValue)
+        C.GetTriggerbyName("Inbox")
+        Assert.Equal("Watch the inbox", C.TriggerDesc)
+        Assert.Equal(New Object() {1, "ServerLog"}, New Object() {C.TriggerActionCount, C.TriggerActionType(0)})
+        Assert.Empty(Directory.GetFiles(D & "\Remote"))
+    End Sub
+
+    ' Each kind of item Insert sends, spelled as its handler spells it, reaches the schedule.
+    <Fact>
+    Public Sub InsertRequestsAddEachKindOnTheServersTick()
+        Report("second")
+        Dim X As clsSchedule = Open()
+        For Each kv As String() In {({"LoadNewFile", Report("sales")}), ({"LoadNewFolder", D & "/rpt/second.rpt"}), ({"NewCollection", "Month End"}),
+                ({"NewTrigger", "Inbox"}), ({"NewTimeZone", "EST"}), ({"NewMailMessage", "ops@client.test"})}
+            X.ServerMsgNew() : X.ServerMsgBuild(kv(0), kv(1)) : X.ServerMsgSave()
+        Next
+        X.ServerMsgNew() : X.ServerMsgBuild("NewGroupParent", "") : X.ServerMsgBuild("NewGroup", "Finance") : X.ServerMsgSave()
+        Run("mnuNewFileCommand_Click", Nothing, EventArgs.Empty)
+        Run("mnuInsertTableMap_Click", Nothing, EventArgs.Empty)
+        X.InsertServerApplication("export", D & "/export.exe")
+
+        Dim C As clsSchedule = Tick()
+        Dim sNames As New List(Of String)
+        For i As Integer = 1 To C.ReportCount
+            C.GetReportID(i.ToString) : sNames.Add(C.ReportName)
+        Next
+        sNames.Sort()
+        Assert.Equal({"Message to ops@client.test", "Month End", "New Disk File Command", "sales", "sales", "second"}, sNames)
+        C.LoadMap(D)
+        Assert.Equal(New Object() {"Finance", 1, True, 1}, New Object() {C.FindGroupName("1"), C.TriggerCount(""), C.TimeZoneExists("EST"), C.xmlMap.Count})
+        Assert.Contains("export=" & D & "/export.exe", X.LoadServerFeatures)
+
+        Open()
+        Run("CheckNode", Node("Report:1"))
+        Run("mnuInsertMappedDrive_Click", Nothing, EventArgs.Empty)
+        GridRow("Mapped Drive")("Value") = "X:"
+        GridRow("Mapped Path")("Value") = "\\files\reports"
+        Run("SaveDatatoServer")
+        C = Tick()
+        C.GetReportID("1")
+        Assert.Equal("X: \\files\reports", C.MappedDrive)
+    End Sub
+
+    <Fact>
+    Public Sub ImportBackupAndRestoreMoveWholeSchedules()
+        Dim I As New clsSchedule
+        I.AppName = Srv.AppName : I.xmlFile = D & "/rpt/cView.xml" : I.Initialise()
+        I.xmlDir = D & "/rpt" : I.ServerDir = I.xmlDir : I.SaveVersionSettings(True) : I.LoadConnect()
+        I.ParseRemoteNode("LoadNewFile", Report("sales"))
+        I.ParseRemoteNode("LoadNewFile", Report("stock"))
+        I.SaveFile(I.xmlFile)
+        Dim X As clsSchedule = Open()
+        For n As Integer = 1 To 2
+            X.ServerMsgNew() : X.ServerMsgBuild("ImportSchedule", I.xmlFile) : X.ServerMsgSave()
+            Tick()
+        Next
+        Assert.Equal(2, Srv.ReportCount)
+
+        X = Open()
+        X.SaveBackup(D & "/Backup/manual.xml")
+        Srv.RemoveReport("2") : Srv.SaveFile(Srv.xmlFile)
+        File.WriteAllText(D & "/Backup/other.xml", "<Other/>")
+        For Each sFile As String In {D & "/Backup/other.xml", D & "/Backup/manual.xml"}
+            X.LoadFile(sFile, "Schedule")
+            If X.GetApplicationTag <> "cviewserver12" Then X.LoadFile(D & "\cView.xml", "Schedule") Else X.SaveFile(D & "\cView.xml")
+        Next
+        Assert.Equal(2, Tick().ReportCount)
+    End Sub
+
+    <Fact>
+    Public Sub EditConfigWithNoScheduleOpenWritesTheDataFolderToTheConfigFile()
+        Run("ClearGridTable")
+        Run("mnuEditConfig_Click", Nothing, EventArgs.Empty)
+        GridRow("Home Folder")("Value") = D & "/data"
+        Run("SaveDatatoServer")
+        Assert.Equal(D & "/data", GetConfigFile(D & "\cViewSERVER12.cfg", "DataFolder"))
+    End Sub
+
+    <Fact>
+    Public Sub LogEntriesAddedAndPurgedShowInTheLogWindowNewestFirst()
+        Dim X As clsSchedule = Open()
+        X.AddLog("TEST", Now.AddDays(-40), Now.AddDays(-40), "old entry")
+        X.AddLog("TEST", Now.AddMinutes(1), Now.AddMinutes(1), "checked month end")
+        X.SetLogDeleteDate(Now.AddDays(-1))
+        X.PurgeLog()
+
+        Using L As New cView.frmViewLog
+            L.LoadLogTable()
+            Dim dv As DataView = CType(CType(GetType(cView.frmViewLog).GetProperty("dgLog", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(L), DataGridView).DataSource, DataView)
+            Assert.Equal("checked month end", dv(0)("Message"))
+            Assert.DoesNotContain("old entry", dv.Cast(Of DataRowView).Select(Function(r) r("Message").ToString))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SortChoiceIsReadBackWhereItIsStored()
+        Open()
+        Run("mnuSortGroup_Click", Nothing, EventArgs.Empty)
+        Assert.True(CType(Ctl("mnuSortGroup"), MenuItem).Checked)
+    End Sub
+
+    ' The trial date the code keeps in the registry expires it; a date pushed beyond the trial
+    ' is brought back to three days.
+    <Theory>
+    <InlineData(-1, "Expired", 0)>
+    <InlineData(60, "Trial", 3)>
+    Public Sub TrialExpiresByItsRegistryDate(ByVal iDays As Integer, ByVal sStatus As String, ByVal iLeft As Integer)
+        Const sApp As String = "cViewConsoleTest"
+        SetUserReg("SOFTWARE\Elletra Technologies\" & sApp, "RegDate", DateFormat(Today.AddDays(iDays)))
+        Dim lic As New clsLicense
+        lic.LoadFile(D & "\license.xml", "LicenseDoc")
+        Assert.Equal(sStatus, lic.GetStatus(sApp, "S1;R1"))
+        If iLeft > 0 Then Assert.Equal(Today.AddDays(iLeft), lic.ExpiredDate)
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("SOFTWARE\Elletra Technologies\" & sApp)
+    End Sub
+
+End Class
