@@ -170,7 +170,7 @@ Public Class ServerReportTests
             S.SaveVersionSettings(True)
             S.SetNextBackup()
 
-            Assert.Equal({"cViewSERVER log report", "cViewSERVER Statistics report"}, smtp.Messages.Select(Function(m) m.Split({vbCrLf}, StringSplitOptions.None).First(Function(l) l.StartsWith("Subject: ")).Substring(9)))
+            Assert.Equal({"cViewSERVER log report", "cViewSERVER Statistics report"}, smtp.Subjects)
             Assert.True(S.LogNextEmailDate > Now And S.LogReviewDate > Now And S.BackupDate > Now)
             Assert.Equal(0, S.StatReportCount)
             Assert.Equal(DateSerial(Today.Year, Today.Month, 1).AddMonths(1), S.StatRefreshNext)
@@ -248,57 +248,5 @@ Public Class ServerReportTests
         S.WeekStart = 2
         Assert.Equal(sDate, S.GetDynParameter(#3/14/2040 10:00:00 AM#, sParm, #3/1/2040#).ToString("yyyy-MM-dd"))
     End Sub
-
-    ' A loopback SMTP server: it accepts every command and keeps the text of each message.
-    Private Class LoopbackSmtp
-        Implements IDisposable
-        Public ReadOnly Messages As New List(Of String)
-        Private ReadOnly mListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-
-        Public Sub New()
-            mListener.Start()
-            Dim t As New Threading.Thread(AddressOf Serve)
-            t.IsBackground = True
-            t.Start()
-        End Sub
-
-        Public ReadOnly Property Port As Integer
-            Get
-                Return CType(mListener.LocalEndpoint, Net.IPEndPoint).Port
-            End Get
-        End Property
-
-        Private Sub Serve()
-            Try
-                Do
-                    Using c As Net.Sockets.TcpClient = mListener.AcceptTcpClient(), r As New StreamReader(c.GetStream()), w As New StreamWriter(c.GetStream())
-                        w.NewLine = vbCrLf : w.AutoFlush = True
-                        w.WriteLine("220 loopback")
-                        Dim sLine As String = r.ReadLine()
-                        Do Until sLine Is Nothing OrElse sLine.ToUpper = "QUIT"
-                            If sLine.ToUpper = "DATA" Then
-                                w.WriteLine("354 go on")
-                                Dim sb As New Text.StringBuilder
-                                sLine = r.ReadLine()
-                                Do Until sLine Is Nothing OrElse sLine = "."
-                                    sb.Append(sLine & vbCrLf)
-                                    sLine = r.ReadLine()
-                                Loop
-                                Messages.Add(sb.ToString)
-                            End If
-                            w.WriteLine("250 ok")
-                            sLine = r.ReadLine()
-                        Loop
-                        w.WriteLine("221 bye")
-                    End Using
-                Loop
-            Catch ex As Exception
-            End Try
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            mListener.Stop()
-        End Sub
-    End Class
 
 End Class
