@@ -519,7 +519,7 @@ Partial Public Class clsSchedule
         ' is always Nothing, so callers have to skip Nothing entries.
         ReDim sReport(xNode.Count)
         For i = 0 To xNode.Count - 1
-            sName = SearchForTag(xNode(i).ParentNode, "Application")
+            sName = SearchForTag(xNode(i).ParentNode, "ItemApplication")
             If sName <> "Collection" And sThisRpt <> xNode(i).InnerText Then
                 sName = SearchForTag(xNode(i).ParentNode, "ReportName")
                 If iCollection > 0 Then

@@ -334,7 +334,7 @@ Partial Public Class clsSchedule
         sFile = GetFileArray(MultiRunFile)
 
         iCount = 0
-        For iLine = 0 To UBound(sFile)
+        For iLine = iStartItem To UBound(sFile)
             sDnow = Now
             ' iPos is the 1-based line number used in log messages and folder names.
             iPos = iLine + 1
@@ -513,7 +513,7 @@ Partial Public Class clsSchedule
                 ' *******************************************************************************************
                 '     MultiRun to Printer/Disk/Email
                 ' *******************************************************************************************
-                ProcessMultiRun(0)
+                ProcessMultiRun(MultiRunStart)
                 sDest = "(Multiple destinations)"
             Case Else
                 ServerProcess = "Invalid Report Destination Selected (" & ReportDest & ")"

@@ -99,6 +99,7 @@ Partial Public Class clsSchedule
     Public EnableBlankParamVal As Boolean
 
     'Multirun controls
+    Public MultiRunStart As Integer
     Public MappedDrive As String = ""
 
     Public ScheduleState As String = ""

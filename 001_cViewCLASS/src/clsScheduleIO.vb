@@ -52,6 +52,14 @@ Partial Public Class clsSchedule
                 Me.CurrentlyProcessing = ""
                 ServerProcess = ""
                 SaveWebStatus(False, True)
+            Case "MultiRunFromReportID"
+                CurrentRemoteID = sText
+            Case "MultiRunFromLine"
+                ' Runs the item as RunNowID does, its multirun file read from this line on.
+                MultiRunStart = CInt(sText)
+                ParseRemoteNode("RunNowID", CurrentRemoteID)
+                MultiRunStart = 0
+                CurrentRemoteID = ""
             Case "RefreshXMLHeader"
                 RefreshXMLHeader()
                 AddLog("REMOTE", Now, Now, "Schedule XML header refreshed")

@@ -61,6 +61,9 @@ Module RMain
         sStatus = xRemoteLicense.GetStatus("cViewSERVER12", "S1;R1")
         fRForm.Show()
         fRForm.CheckExpired(sStatus, DateFormat(xRemoteLicense.ExpiredDate), True)
+        ' An error a menu handler leaves unhandled is shown in the runtime's error dialog, as .NET
+        ' does by default; Mono would otherwise end the program.
+        AddHandler System.Windows.Forms.Application.ThreadException, Sub(s, e) Call New ThreadExceptionDialog(e.Exception).ShowDialog()
         ' Run without a form keeps the message loop alive after the main form closes, until
         ' Application.Exit or ExitThread is called.
         System.Windows.Forms.Application.Run()

@@ -46,14 +46,14 @@ Partial Public Class frmcViewMain
         ' Comment lines are added only from within a multi-run list. The walk goes forward through
         ' the siblings to the "NewMultiLine" placeholder and stops when there are no more
         ' siblings.
-        If sTag.StartsWith("MultiLine") Or sTag = "NewMultiLine" Then
+        If sTag.StartsWith("MultiLine") Or sTag.StartsWith("NewMultiLine") Then
             'Loop through until reach the New line
-            Do While sTag <> "NewMultiLine"
+            Do While sTag.StartsWith("NewMultiLine") = False
                 noNode = noNode.NextNode
                 If noNode Is Nothing Then Exit Sub
 
                 sTag = noNode.Tag.ToString
-                If sTag = "NewMultiLine" Then
+                If sTag.StartsWith("NewMultiLine") Then
                     tvSchedule.SelectedNode = noNode
 
                     iNewLine = NewMultiLineComment(noNode)
@@ -334,6 +334,7 @@ Partial Public Class frmcViewMain
         Try
             clsMail.ClearMsg()
             clsMail.Server = xmlServer.SMTPServer
+            clsMail.iPort = xmlServer.SMTPPort
             clsMail.MsgFrom = xmlServer.SMTPFrom
             clsMail.MsgTo = "cViewSUPPORT@contoso.example"
             clsMail.MsgSubject = "Support Files from " & xmlServer.ServerName

@@ -318,6 +318,10 @@ Partial Public Class frmcViewMain
                 End If
             Else
                 Select Case sField
+                    Case "Comment"
+                        sCurrentMultiArray(iCurrentMultiLine) = "//" & sFieldVal
+                        SaveMultiRunFile()
+                        Exit Sub
                     Case "Output to"
                         sArray(2) = sFieldVal
                     Case "Format"

@@ -234,12 +234,14 @@ DisplayIt:
     End Function
 
     ''' <summary>
-    ''' Same as NewMultiLine, except the new node is shown as "Comment" with a different image.
+    ''' Same as NewMultiLine, except the new node is shown as "Comment" with a different image and
+    ''' its line starts as a "//" comment.
     ''' </summary>
     Private Function NewMultiLineComment(ByVal sNode As TreeNode) As Integer
 
         'Get a new reference for the report's multiline report
         Dim iLineID As Integer = NewMultiLineIndex()
+        sCurrentMultiArray(iLineID) = "//Comment"
         sNode.Tag = "MultiLine:" & xmlServer.ReportID & "." & iLineID.ToString
         sNode.ImageIndex = 7
         sNode.SelectedImageIndex = 7

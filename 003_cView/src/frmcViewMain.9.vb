@@ -26,6 +26,8 @@ Partial Public Class frmcViewMain
         End If
         If sLineType = "//" Then
             LoadGridRow("Comment", sCurrentMultiArray(LineID).Substring(2), sKey, "")
+            DisplayGrid("MultiRun (Row=" & LineID.ToString & ")")
+            iCurrentMultiLine = LineID
             Exit Sub
         End If
 
