@@ -289,6 +289,8 @@ Public Class clsCViewMAIL
             Catch ex As Exception
                 AddLog(ReportID, Now, Now, "cViewMAIL Cannot send message to " & MsgTo & "  Subject: " & MsgSubject & ex.Message, 0)
             End Try
+            ' Releases the attached files, which stay open for reading until then.
+            objMessage.Attachments.Dispose()
         End If
 
     End Sub

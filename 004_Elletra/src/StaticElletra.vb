@@ -15,13 +15,14 @@ Namespace Elletra
 
         ' ---- Dates and text ----
 
-        ' The date text of every XML file and log; CDate and IsDate read it under any culture.
+        ' The date text of every XML file and log. Years follow the current culture's calendar,
+        ' as CDate and IsDate read them (a Thai machine counts Buddhist years).
         Public Function DateFormat(ByVal dDate As Date) As String
-            Return dDate.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+            Return dDate.ToString("yyyy-MM-dd", CultureInfo.CurrentCulture)
         End Function
 
         Public Function DateTimeFormat(ByVal dDate As Date) As String
-            Return dDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+            Return dDate.ToString("yyyy-MM-dd HH':'mm':'ss", CultureInfo.CurrentCulture)
         End Function
 
         ' A number of seconds as hours:minutes:seconds.
