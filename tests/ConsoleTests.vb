@@ -6,88 +6,10 @@ Imports System.Windows.Forms
 Imports cViewCLASS
 Imports Elletra.StaticElletra
 
-' Console jobs R1, R2, R3, R4, R5 and R9 through the handlers of frmcViewMain (reached by reflection,
-' as the window reaches them) and the clsSchedule calls behind them, against a server schedule on a
-' temporary data folder: requests go to its Remote folder and the server applies them as its tick
-' does. Needs a display (build.sh runs the tests under xvfb-run). No path here opens a message box.
+' Console jobs R1, R2, R3, R4, R5 and R9 through the handlers of frmcViewMain and the clsSchedule
+' calls behind them. No path here opens a message box.
 Public Class ConsoleTests
-    Implements IDisposable
-
-    Private Const SysKey As String = "Software\Elletra Technologies\cViewREMOTE12\System"
-    Private Const SortKey As String = "Software\Chelsea Technologies\cViewREMOTE12\MainForm"
-    Private ReadOnly D As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly Srv As New clsSchedule
-    Private ReadOnly F As New cView.frmcViewMain
-    Private ReadOnly RMain As Type = GetType(cView.frmcViewMain).Assembly.GetType("cView.RMain")
-    Private ReadOnly sServer As String = GetUserReg(SysKey, "Server")
-    Private ReadOnly sSort As String = GetUserReg(SortKey, "ScheduleSort")
-
-    Public Sub New()
-        For Each sSub As String In {"Remote", "List", "Output", "Web", "Backup", "Log", "Mail", "rpt"}
-            Directory.CreateDirectory(Path.Combine(D, sSub))
-        Next
-        Srv.AppName = "cViewSERVER12.exe" : Srv.AppVersion = "12.0.0.0"
-        Srv.xmlFile = D & "\cView.xml"
-        Srv.Initialise()
-        Srv.GetVersionSettings()
-        Srv.xmlDir = D : Srv.ServerDir = D : Srv.ServerName = "srv1"
-        Srv.SaveVersionSettings(True)
-        Srv.InitialiseLog()
-        Srv.LoadConnect() : Srv.LoadMap(D)
-        RMain.GetField("AppDir").SetValue(Nothing, D)
-        RMain.GetField("AppVersion").SetValue(Nothing, "12.0.0.0")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        F.Dispose()
-        RMain.GetField("xmlServer").SetValue(Nothing, Nothing)
-        SetUserReg(SysKey, "Server", sServer)
-        SetUserReg(SortKey, "ScheduleSort", sSort)
-        Directory.Delete(D, True)
-    End Sub
-
-    Private Function Run(ByVal sName As String, ByVal ParamArray args() As Object) As Object
-        Return GetType(cView.frmcViewMain).GetMethod(sName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(F, args)
-    End Function
-
-    Private Function Ctl(ByVal sName As String) As Object
-        Return GetType(cView.frmcViewMain).GetProperty(sName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F)
-    End Function
-
-    Private Function Grid() As DataTable
-        Return CType(GetType(cView.frmcViewMain).GetField("dtGrid", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F), DataTable)
-    End Function
-
-    ' The grid row named sProp, as the user edits its Value cell.
-    Private Function GridRow(ByVal sProp As String) As DataRow
-        Return Grid.Select("Property = '" & sProp & "'")(0)
-    End Function
-
-    ' File > Open on the server's cView.xml; the console's schedule.
-    Private Function Open() As clsSchedule
-        Run("ClearGridTable")
-        Run("LoadServer", D & "\cView.xml")
-        Return CType(RMain.GetField("xmlServer").GetValue(Nothing), clsSchedule)
-    End Function
-
-    Private Function Node(ByVal sTag As String) As TreeNode
-        Dim stack As New Stack(Of TreeNode)(CType(Ctl("tvSchedule"), TreeView).Nodes.Cast(Of TreeNode))
-        While stack.Count > 0
-            Dim n As TreeNode = stack.Pop()
-            If n.Tag IsNot Nothing AndAlso n.Tag.ToString = sTag Then Return n
-            For Each c As TreeNode In n.Nodes : stack.Push(c) : Next
-        End While
-        Return Nothing
-    End Function
-
-    ' The server's tick: the queued requests applied, then cView.xml read back as a new reader would.
-    Private Function Tick() As clsSchedule
-        Srv.ServerMsgProcess(D & "\Remote")
-        Dim C As New clsSchedule
-        C.LoadFile(D & "\cView.xml", "Schedule")
-        C.GetVersionSettings()
-        Return C
-    End Function
+    Inherits ConsoleFixture
 
     Private Function Report(ByVal sName As String) As String
         Dim sFile As String = D & "/rpt/" & sName & ".rpt"

@@ -6,54 +6,28 @@ Imports System.Windows.Forms
 Imports cViewCLASS
 Imports Elletra.StaticElletra
 
-' Console jobs R6, R7, R8, R10 and R12 through the handlers of frmcViewMain (reached by reflection,
-' as the menus reach them) and the clsSchedule calls behind them, against a server schedule on a
-' temporary data folder: requests go to its Remote folder and the server applies them as its tick
-' does. Message and input boxes the handlers open are answered as a user would. Needs a display.
+' Console jobs R6, R7, R8, R10 and R12 through the menu handlers and the clsSchedule calls behind
+' them. Message and input boxes the handlers open are answered as a user would.
 Public Class ConsoleToolsTests
-    Implements IDisposable
+    Inherits ConsoleFixture
 
-    Private Const SysKey As String = "Software\Elletra Technologies\cViewREMOTE12\System"
-    Private Const FormKey As String = "Software\Chelsea Technologies\cViewREMOTE12\MainForm"
-    Private ReadOnly D As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly Srv As New clsSchedule
-    Private ReadOnly F As New cView.frmcViewMain
     Private ReadOnly Smtp As New LoopbackSmtp
-    Private ReadOnly RMain As Type = GetType(cView.frmcViewMain).Assembly.GetType("cView.RMain")
-    Private ReadOnly sSaved() As String = {GetUserReg(SysKey, "Server"), GetUserReg(FormKey, "ScheduleSort"), GetUserReg(FormKey, "HideMembers")}
 
     ' A server schedule with reports sales (1, Region North) and stock (2), collection Month End (3) holding
     ' stock, projects Finance (1) and Stores (2), and mail to the loopback SMTP server.
     Public Sub New()
-        For Each sSub As String In {"Remote", "List", "Output", "Web", "Backup", "Log", "Mail", "rpt"}
-            Directory.CreateDirectory(Path.Combine(D, sSub))
-        Next
-        Srv.AppName = "cViewSERVER12.exe" : Srv.AppVersion = "12.0.0.0"
-        Srv.xmlFile = D & "\cView.xml"
-        Srv.Initialise()
-        Srv.GetVersionSettings()
-        Srv.xmlDir = D : Srv.ServerDir = D : Srv.ServerName = "srv1"
-        Srv.InitialiseLog()
-        Srv.LoadConnect() : Srv.LoadMap(D)
         Apply("SMTP-Server", "127.0.0.1", "SMTPPort", Smtp.Port.ToString, "SMTP-From", "cview@test", "SMTPMethod", "cViewSERVER", "TestMessageTo", "admin@test",
               "LoadNewFile", Report("sales"), "LoadNewFile", Report("stock"), "NewCollection", "Month End", "NewGroup", "Finance", "NewGroup", "Stores",
               "GetRpt", "3", "NewMember", "[2] stock", "GetParmRptID", "1", "GetParm", "{?Region}", "ParmValue", "North")
         Srv.SaveVersionSettings(True)
-        RMain.GetField("AppDir").SetValue(Nothing, D)
-        RMain.GetField("AppVersion").SetValue(Nothing, "12.0.0.0")
         ' The window opens on the stored schedule, so that its tree and grid take clicks.
         SetUserReg(SysKey, "Server", D & "\cView.xml")
         F.Show()
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        F.Dispose()
+    Public Overrides Sub Dispose()
         Smtp.Dispose()
-        RMain.GetField("xmlServer").SetValue(Nothing, Nothing)
-        SetUserReg(SysKey, "Server", sSaved(0))
-        SetUserReg(FormKey, "ScheduleSort", sSaved(1))
-        SetUserReg(FormKey, "HideMembers", sSaved(2))
-        Directory.Delete(D, True)
+        MyBase.Dispose()
     End Sub
 
     Private Function Report(ByVal sName As String) As String
@@ -71,41 +45,10 @@ Public Class ConsoleToolsTests
         Srv.SaveFile(Srv.xmlFile)
     End Sub
 
-    Private Function Run(ByVal sName As String, ByVal ParamArray args() As Object) As Object
-        Dim m As MethodInfo = GetType(cView.frmcViewMain).GetMethod(sName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
-        If m.GetParameters.Length = 2 And args.Length = 0 Then args = {Nothing, EventArgs.Empty}
-        Return m.Invoke(F, args)
-    End Function
-
-    Private Function Ctl(ByVal sName As String) As Object
-        Return GetType(cView.frmcViewMain).GetProperty(sName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F)
-    End Function
-
-    Private Function Grid() As DataTable
-        Return CType(GetType(cView.frmcViewMain).GetField("dtGrid", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F), DataTable)
-    End Function
-
-    Private Function GridRow(ByVal sProp As String) As DataRow
-        Return Grid.Select("Property = '" & sProp & "'")(0)
-    End Function
-
-    ' File > Open on the server's cView.xml; the console's schedule.
-    Private Function Open() As clsSchedule
-        Run("ClearGridTable")
-        Run("LoadServer", D & "\cView.xml")
-        Return CType(RMain.GetField("xmlServer").GetValue(Nothing), clsSchedule)
-    End Function
-
     ' Clicks a tree node, as the user does before a menu.
     Private Function Pick(ByVal sTag As String) As TreeNode
-        Dim tv As TreeView = CType(Ctl("tvSchedule"), TreeView)
-        Dim stack As New Stack(Of TreeNode)(tv.Nodes.Cast(Of TreeNode))
-        While stack.Count > 0
-            Dim n As TreeNode = stack.Pop()
-            If n.Tag IsNot Nothing AndAlso n.Tag.ToString = sTag Then tv.SelectedNode = n : Return n
-            For Each c As TreeNode In n.Nodes : stack.Push(c) : Next
-        End While
-        Return Nothing
+        Pick = Node(sTag)
+        CType(Ctl("tvSchedule"), TreeView).SelectedNode = Pick
     End Function
 
     ' Runs a handler and answers each box it opens with the next reply (a button, or the text
@@ -129,15 +72,6 @@ Public Class ConsoleToolsTests
             Run(sHandler)
         End Using
         Return seen
-    End Function
-
-    ' The server's tick: the queued requests applied, then cView.xml read back as a new reader would.
-    Private Function Tick() As clsSchedule
-        Srv.ServerMsgProcess(D & "\Remote")
-        Dim C As New clsSchedule
-        C.LoadFile(D & "\cView.xml", "Schedule")
-        C.GetVersionSettings()
-        Return C
     End Function
 
     Private Function Queued() As Integer
