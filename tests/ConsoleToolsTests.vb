@@ -293,6 +293,8 @@ Public Class ConsoleToolsTests
     <Fact>
     Public Sub BlackListAndPurchaseReportWhatIsNotThere()
         Open()
+        ' The download is pointed at a closed port of this machine, so no lookup leaves it.
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9")
         Assert.StartsWith("Error Retrieving BlackList: ", Answer("mnuGetBlackList_Click").Single)
         Assert.False(File.Exists(D & "\License.000"))
         Dim R As New clsReseller With {.ResellerSite = ""}
