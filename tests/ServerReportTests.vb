@@ -112,6 +112,15 @@ Public Class ServerReportTests
     End Sub
 
     <Fact>
+    Public Sub TableMapOfAnotherReportLeavesTheSubreportLoggedOn()
+        Dim sID As String = NewItem("D", "Text File")
+        File.WriteAllText(D & "/TableMap.xml", "<TableMappingDoc><TableMap><ReportMapID>other</ReportMapID><OriginalTable>TEST</OriginalTable><NewTable>PROD</NewTable></TableMap></TableMappingDoc>")
+        S.LoadMap(D)
+        S.ProcessScheduleItem(sID)
+        Assert.Contains("Table Lines: Server=SQLTEST Database=Ref User=ref", File.ReadAllText(D & "/Output/sales"))
+    End Sub
+
+    <Fact>
     Public Sub PrintingToAMissingPrinterIsAnError()
         Dim sID As String = NewItem("P", "Crystal Report")
         S.ReportPrinter = "NoSuchPrinter"

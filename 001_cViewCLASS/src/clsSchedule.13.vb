@@ -361,7 +361,6 @@ Partial Public Class clsSchedule
                 crDoc.DataSourceConnections.Item(i).SetConnection(sServerName, sDatabase, sUserId, sPassword)
             Else
                 ' An unchanged connection still needs logon credentials, which SetLogon supplies.
-                ' Unchanged subreport connections below get no call.
                 crDoc.DataSourceConnections.Item(i).SetLogon(sUserId, sPassword)
             End If
         Next
@@ -417,6 +416,8 @@ Partial Public Class clsSchedule
                             sLog = WriteLogMessage(sLogFile, sLog, "New Database=" & sDatabase, WriteEventFiles)
 
                             crSub.DataSourceConnections.Item(i).SetConnection(sServerName, sDatabase, sUserId, sPassword)
+                        Else
+                            crSub.DataSourceConnections.Item(i).SetLogon(sUserId, sPassword)
                         End If
                     Next
 
