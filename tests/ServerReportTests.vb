@@ -100,6 +100,17 @@ Public Class ServerReportTests
     End Sub
 
     <Fact>
+    Public Sub RefreshKeepsStoredValuesAndLeavesANewParameterEmpty()
+        Dim sID As String = NewItem("D", "Acrobat File")
+        File.WriteAllText(D & "/sales.rpt", File.ReadAllText(D & "/sales.rpt").Replace("<Body>Sales", "<Parameter Name=""Year""/><Body>Sales"))
+        S.RefreshReport(sID)
+        S.FindParmName(sID, "Region")
+        Assert.Equal("North", S.ParameterValue)
+        S.FindParmName(sID, "Year")
+        Assert.Equal("", S.ParameterValue)
+    End Sub
+
+    <Fact>
     Public Sub TableMapMovesMainReportAndSubreportConnections()
         Dim sID As String = NewItem("D", "Text File")
         File.WriteAllText(D & "/TableMap.xml", "<TableMappingDoc><TableMap><ReportMapID>" & sID & "</ReportMapID><OriginalTable>TEST</OriginalTable><NewTable>PROD</NewTable></TableMap></TableMappingDoc>")

@@ -478,10 +478,11 @@ Partial Public Class clsSchedule
                     sDRType = oParm.DiscreteOrRangeKind.ToString
                     sLogMsg = WriteLogMessage(sLog, sLogMsg, "Processing Parameter=" & sParmNm, WriteEventFiles)
                     ' sParmVal is taken from ParameterValue after FindParmName and before
-                    ' RemoveParmName. This carries any stored value into the entry that NewParam
+                    ' RemoveParmName, when FindParmName found sParmNm; a new parameter starts empty.
+                    ' This carries any stored value into the entry that NewParam
                     ' recreates with the report's current type settings.
                     Call FindParmName(sRptID, sParmNm)
-                    sParmVal = ParameterValue
+                    If ParameterName = sParmNm Then sParmVal = ParameterValue Else sParmVal = ""
                     Call RemoveParmName(sRptID, sParmNm)
                     Call NewParam(sRptID, sParmNm, sPVType, sMulti, sParmVal, sDRType)
 
