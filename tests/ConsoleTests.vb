@@ -33,7 +33,7 @@ Public Class ConsoleTests
 
         Dim tv As TreeView = CType(Ctl("tvSchedule"), TreeView)
         Assert.Equal("srv1", tv.Nodes(0).Text)
-        Assert.Equal(D & "\cView.xml", GetUserReg(SysKey, "Server"))
+        Assert.Equal(D & "/cView.xml", GetUserReg(SysKey, "Server"))
         Dim sCaptions As New List(Of String)
         Dim stack As New Stack(Of TreeNode)(tv.Nodes.Cast(Of TreeNode))
         While stack.Count > 0

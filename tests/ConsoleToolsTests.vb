@@ -140,6 +140,18 @@ Public Class ConsoleToolsTests
     End Sub
 
     <Fact>
+    Public Sub TheTreeShowsWhatTheServerWroteAtTheNextClick()
+        Open()
+        Apply("NewTrigger", "Inbox")
+        Dim t As Date = Now.AddSeconds(5)
+        Do While Node("Trigger:Inbox") Is Nothing And Now < t
+            Threading.Thread.Sleep(100)
+            Pick(If(Node("Report:1").IsSelected, "Report:2", "Report:1"))
+        Loop
+        Assert.NotNull(Node("Trigger:Inbox"))
+    End Sub
+
+    <Fact>
     Public Sub ListEntriesAreAddedRemovedAndSaved()
         Open()
         Dim sList As String = D & "/List/people.lst"

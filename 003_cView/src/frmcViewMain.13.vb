@@ -570,7 +570,7 @@ Partial Public Class frmcViewMain
     ''' <summary>
     ''' Only records the changed path for a later refresh; no UI is touched here.
     ''' </summary>
-    Private Sub ScheduleWatch_Changed(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs)
+    Private Sub ScheduleWatch_Changed(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles ScheduleWatch.Changed
         RefreshView = e.FullPath
     End Sub
 

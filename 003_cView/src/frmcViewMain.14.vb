@@ -10,6 +10,8 @@ Partial Public Class frmcViewMain
         Dim sType As String
         Dim sStatus As String = ""
         Dim iCount As Integer
+        ' The full path is the one ScheduleWatch reports, so RefreshSchedule matches it with xmlFile.
+        FName = Path.GetFullPath(FName)
         xmlServer = New clsSchedule
         xmlServer.AppName = AppName
         xmlServer.AppVersion = AppVersion
@@ -57,6 +59,8 @@ Partial Public Class frmcViewMain
         Elletra.StaticElletra.SaveAppKey("Scheduler", "cViewSERVER12")
         Elletra.StaticElletra.SaveAppKey("LogFolder", xmlServer.ServerDir & "\Remote")
         xmlServer.LoadMap(xmlServer.xmlDir)
+        ScheduleWatch = New FileSystemWatcher(xmlServer.ServerDir, Path.GetFileName(FName))
+        ScheduleWatch.EnableRaisingEvents = True
         LoadTree()
         mnuWriteEventLogs.Checked = xmlServer.WriteEventFiles
         ' Main reads this value on the next start to find license.xml beside the schedule file.

@@ -15,6 +15,7 @@ Partial Public Class frmcViewMain
 	Dim dvGrid As DataView
 
 	Dim RefreshView As String
+	Dim WithEvents ScheduleWatch As IO.FileSystemWatcher
 	''' <summary>
 	''' An Integer field starts at zero when no initializer is given.
 	''' </summary>
