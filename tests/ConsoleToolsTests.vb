@@ -63,6 +63,8 @@ Public Class ConsoleToolsTests
                                        Dim fi As FieldInfo = fo.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                                        seen.Add(fo.Text & ": " & If(fi Is Nothing, "", CStr(fi.GetValue(fo))))
                                        Dim sReply As String = If(q.Count > 0, q.Dequeue, "OK")
+                                       ' Mono's file dialog: the reply is typed as the file name, then Open.
+                                       If fo.Text = "Open" Then fo.Controls.OfType(Of ComboBox)()(1).Text = sReply : fo.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick() : Continue For
                                        Dim tb As TextBox = fo.Controls.OfType(Of TextBox).FirstOrDefault
                                        If tb IsNot Nothing Then tb.Text = sReply : sReply = "OK"
                                        fo.DialogResult = CType([Enum].Parse(GetType(DialogResult), sReply), DialogResult)
@@ -149,6 +151,18 @@ Public Class ConsoleToolsTests
             Pick(If(Node("Report:1").IsSelected, "Report:2", "Report:1"))
         Loop
         Assert.NotNull(Node("Trigger:Inbox"))
+    End Sub
+
+    <Fact>
+    Public Sub ARefusedOpenIsNotStoredAndLeavesTheConsoleClosedOnANewStart()
+        Pick("Report:1")
+        SetUserReg(SysKey, "Server", "")
+        Assert.Contains("Invalid Schedule: That is not a valid schedule database file", Answer("OpenConnect", D & "/Connect.xml"))
+        Assert.Equal("(Closed)", CType(Ctl("tvSchedule"), TreeView).Nodes(0).Text)
+        Run("cmdSave_Click")
+        Answer("frmcViewMain_Load")
+        Assert.Equal("(Closed)", CType(Ctl("tvSchedule"), TreeView).Nodes(0).Text)
+        Assert.Equal("", GetUserReg(SysKey, "Server"))
     End Sub
 
     <Fact>

@@ -481,6 +481,10 @@ Partial Public Class frmcViewMain
 
     Private Sub mnuCloseSchedule_Click(ByVal sender As System.Object, _
             ByVal e As System.EventArgs) Handles mnuCloseSchedule.Click
+        ' The closed schedule is no longer watched, and no node stays selected.
+        ScheduleWatch = Nothing
+        RefreshView = ""
+        tvSchedule.SelectedNode = Nothing
         tvSchedule.Nodes.Clear()
         Dim tn As New TreeNode("(Closed)")
         ' The "NoServer" tag marks the placeholder node. xmlServer is Nothing after this point.

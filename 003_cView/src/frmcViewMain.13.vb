@@ -595,9 +595,7 @@ Partial Public Class frmcViewMain
         dlgOpen.InitialDirectory = DataDir
         If dlgOpen.ShowDialog = Windows.Forms.DialogResult.OK Then
             slocal = dlgOpen.FileName
-            ' The chosen file is stored only when the dialog returns OK, before the server is
-            ' loaded.
-            SetUserReg("Software\Elletra Technologies\cViewREMOTE12\System", "Server", slocal)
+            ' LoadServer stores the chosen file once it is accepted as a schedule.
             LoadServer(slocal)
         End If
 

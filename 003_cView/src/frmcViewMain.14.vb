@@ -17,11 +17,11 @@ Partial Public Class frmcViewMain
         xmlServer.AppVersion = AppVersion
         xmlServer.LoadFile(FName, "Schedule")
         sType = xmlServer.GetApplicationTag.ToLower
-        ' The tag is lower-cased, so the check ignores case. On a mismatch xmlServer is cleared
-        ' and nothing below runs.
+        ' The tag is lower-cased, so the check ignores case. On a mismatch the console is closed,
+        ' as File > Close leaves it, and nothing below runs.
         If sType <> "cviewserver12" Then
             MsgBox("That is not a valid schedule database file", MsgBoxStyle.Critical, "Invalid Schedule")
-            xmlServer = Nothing
+            mnuCloseSchedule_Click(Nothing, Nothing)
             Return
         End If
         xmlServer.ServerApp = FName

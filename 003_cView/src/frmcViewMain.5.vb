@@ -85,6 +85,7 @@ Partial Public Class frmcViewMain
         Else
             HideMenus(True)
             LoadServer(sServerFile)
+            If xmlServer Is Nothing Then Exit Sub
             xServerLicense = New cViewCLASS.clsLicense
             ' Any failure reading or checking the licence puts the form back into the no-server
             ' state, even though LoadServer has already run.
