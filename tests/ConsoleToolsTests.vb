@@ -216,6 +216,22 @@ Public Class ConsoleToolsTests
     End Sub
 
     <Fact>
+    Public Sub MultiRunNewLineFromTheMenuIsTheLineRunFrom()
+        Apply("GetRpt", "2", "ReportDestName", "Multirun", "ReportPrompt", D & "/List/stock-mr.txt", "MultiRunParameter", "{?Region}", "MultiRunDest", "Disk", "SaveRpt", "2")
+        Open()
+        Pick("Multirun:2")
+        For Each sRegion As String In {"North", "Late"}
+            If sRegion = "North" Then Pick("NewMultiLine:2") Else Run("mnuNewMultiLine_Click")
+            GridRow("{?Region}")("Value") = sRegion
+            GridRow("FileName")("Value") = D & "/Output/" & sRegion & ".rpt"
+            Run("SaveDatatoServer")
+        Next
+        Run("mnuMultiRunFrom_Click")
+        Tick()
+        Assert.Equal({"Late.rpt"}, Directory.GetFiles(D & "/Output").Select(Function(s) Path.GetFileName(s)))
+    End Sub
+
+    <Fact>
     Public Sub ToolRequestsChangeTheServerOnItsTick()
         File.WriteAllText(D & "\Users.xml", "<UserDoc><UserNode><RemoteUser>old</RemoteUser></UserNode></UserDoc>")
         Open()

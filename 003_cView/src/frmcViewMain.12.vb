@@ -54,9 +54,11 @@ Partial Public Class frmcViewMain
 
                 sTag = noNode.Tag.ToString
                 If sTag.StartsWith("NewMultiLine") Then
-                    tvSchedule.SelectedNode = noNode
-
+                    ' The placeholder takes its line before it is selected, so that the selection
+                    ' shows this line instead of adding another.
                     iNewLine = NewMultiLineComment(noNode)
+
+                    tvSchedule.SelectedNode = noNode
 
                     DisplayMultiLine(iNewLine)
 
@@ -86,9 +88,11 @@ Partial Public Class frmcViewMain
 
                 sTag = noNode.Tag.ToString
                 If sTag.StartsWith("NewMultiLine") Then
-                    tvSchedule.SelectedNode = noNode
-
+                    ' The placeholder takes its line before it is selected, so that the selection
+                    ' shows this line instead of adding another.
                     iNewLine = NewMultiLine(noNode)
+
+                    tvSchedule.SelectedNode = noNode
 
                     DisplayMultiLine(iNewLine)
 
