@@ -424,6 +424,7 @@ Partial Public Class frmcViewMain
 
     Private Sub mnuOpenReport_Click(ByVal sender As System.Object, _
         ByVal e As System.EventArgs) Handles mnuOpenReport.Click
+        Process.Start(xmlServer.ReportLocation)
     End Sub
 
     Private Sub mnuGetBlackList_Click(ByVal sender As System.Object, _
