@@ -154,6 +154,21 @@ Public Class ConsoleToolsTests
     End Sub
 
     <Fact>
+    Public Sub AClickOnTheServerNodeAfterTheServerWroteReloadsTheTreeWithTheServerNodeSelected()
+        Open()
+        Pick("Report:1")
+        Apply("NewTrigger", "Inbox")
+        Dim fView As FieldInfo = GetType(cView.frmcViewMain).GetField("RefreshView", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim t As Date = Now.AddSeconds(5)
+        Do While CStr(fView.GetValue(F)) = "" And Now < t
+            Threading.Thread.Sleep(100)
+        Loop
+        Pick("Server")
+        Assert.NotNull(Node("Trigger:Inbox"))
+        Assert.Same(Node("Server"), CType(Ctl("tvSchedule"), TreeView).SelectedNode)
+    End Sub
+
+    <Fact>
     Public Sub ARefusedOpenIsNotStoredAndLeavesTheConsoleClosedOnANewStart()
         Pick("Report:1")
         SetUserReg(SysKey, "Server", "")

@@ -299,6 +299,8 @@ Partial Public Class frmcViewMain
                 ExpandLoop(nServer, sCurrentNode)
             End If
         End If
+        ' ExpandLoop selects nothing for the server node itself or a path outside it.
+        If tvSchedule.SelectedNode Is Nothing Then tvSchedule.SelectedNode = nServer
 
     End Sub
 
