@@ -82,15 +82,17 @@ Public Class ServerItemTests
 
     <Theory>
     <InlineData("Copy File", "out", "Skip", "Completed copy", "in/a.txt=new|out/a.txt=old")>
-    <InlineData("Copy File", "out", "Replace", "Completed copy", "in/a.txt=new|out/a.txt=new")>
-    <InlineData("Move File", "out", "Replace", "Completed move", "in/a.txt=|out/a.txt=new")>
+    <InlineData("Copy File", "out", "Replace", "Completed copy", "in/a.txt=new|out/a.txt=new|out/a,1.txt=comma")>
+    <InlineData("Move File", "out", "Replace", "Completed move", "in/a.txt=|out/a.txt=new|out/a,1.txt=comma")>
     <InlineData("Move File", "out", "Skip", "Completed move", "in/a.txt=new|out/a.txt=old")>
-    <InlineData("Rename File", "", "Skip", "Completed rename", "in/a.txt=|in/b.txt=new")>
+    <InlineData("Rename File", "", "Skip", "Completed rename", "in/a.txt=|in/b.txt=new|in/a,1.txt=comma")>
     <InlineData("Delete File", "", "Skip", "Completed Delete", "in/a.txt=|out/a.txt=old")>
     <InlineData("Copy File", "", "Skip", "ERROR: No destination folder specified", "in/a.txt=new")>
     <InlineData("Zap File", "out", "Skip", "ERROR: Do not recognise file command=Zap File", "in/a.txt=new")>
     Public Sub FileCommandRules(ByVal sCommand As String, ByVal sTo As String, ByVal sReplace As String, ByVal sMsg As String, ByVal sFiles As String)
         File.WriteAllText(D & "/out/a.txt", "old")
+        ' A name with a comma keeps it.
+        File.WriteAllText(D & "/in/a,1.txt", "comma")
         Dim sID As String = NewItem("NewFileCommand", "", False)
         S.DiskFileCommand = sCommand : S.DiskFileFrom = D & "/in/a*.txt" : S.DiskFileReplaceExisting = sReplace
         If sTo <> "" Then S.DiskFileTo = D & "/" & sTo

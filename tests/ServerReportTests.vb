@@ -58,6 +58,10 @@ Public Class ServerReportTests
     <InlineData("Excel Worksheet", "sales.xls", "Sales of North in 2030-01-01 00:00:00 to {0} for 10, 20")>
     <InlineData("HTML Document", "sales.html", "Sales of North in 2030-01-01 00:00:00 to {0} for 10, 20")>
     <InlineData("Crystal Report", "sales.rpt", "<Range Start=""2030-01-01 00:00:00"" End=""{0}"" />")>
+    <InlineData("Tab Separated Text", "sales", vbTab & "Sales of North in 2030-01-01 00:00:00 to {0} for 10, 20" & vbCrLf)>
+    <InlineData("Csv File", "sales", ",""Sales of North in 2030-01-01 00:00:00 to {0} for 10, 20""")>
+    <InlineData("Text File", "sales", "Sales of North in 2030-01-01 00:00:00 to {0} for 10, 20" & vbCrLf)>
+    <InlineData("Paginated Text", "sales", "Sales of North in 2030-01-01 00:00:00 to {0} for 10, 20" & vbCrLf)>
     Public Sub DueReportIsExportedLoggedAndRescheduled(ByVal sFormat As String, ByVal sFile As String, ByVal sText As String)
         Dim sID As String = NewItem("D", sFormat)
         S.ReportSchedule = "Y" : S.ReportFrequency = "Day(s)" : S.NextRun = DateTimeFormat(Now.AddDays(-2))
@@ -116,10 +120,12 @@ Public Class ServerReportTests
         File.WriteAllText(D & "/TableMap.xml", "<TableMappingDoc><TableMap><ReportMapID>" & sID & "</ReportMapID><OriginalTable>TEST</OriginalTable><NewTable>PROD</NewTable></TableMap></TableMappingDoc>")
         S.LoadMap(D)
         S.xmlConnect.Add("", "SQLPROD", "Sales", "rep", "pw3")
+        S.xmlConnect.Add("", "SQLPROD", "Ref", "refprod", "pw4")
         S.ProcessScheduleItem(sID)
         Dim sOut As String = File.ReadAllText(D & "/Output/sales")
         Assert.Contains("Table Orders: Server=SQLPROD Database=Sales User=rep", sOut)
-        Assert.Contains("Table Lines: Server=SQLPROD Database=Ref User=ref", sOut)
+        ' The subreport logs on with the account kept for the server it is moved to.
+        Assert.Contains("Table Lines: Server=SQLPROD Database=Ref User=refprod", sOut)
     End Sub
 
     <Fact>
@@ -129,6 +135,16 @@ Public Class ServerReportTests
         S.LoadMap(D)
         S.ProcessScheduleItem(sID)
         Assert.Contains("Table Lines: Server=SQLTEST Database=Ref User=ref", File.ReadAllText(D & "/Output/sales"))
+    End Sub
+
+    ' A name that ends in the collection tag marker is written without it.
+    <Fact>
+    Public Sub OutputNameEndingInTheTagMarker()
+        Dim sID As String = NewItem("D", "Text File")
+        S.ReportLocation = D & "\Output\sales%c"
+        S.SaveReport(sID, True)
+        S.ProcessScheduleItem(sID)
+        Assert.True(File.Exists(D & "/Output/sales"))
     End Sub
 
     <Fact>
@@ -187,8 +203,10 @@ Public Class ServerReportTests
             S.PurgeBackup()
             Dim sFile As String = D & "\Backup\cView" & Now.ToString("yyyyMMdd") & ".xml"
             S.SaveBackup(sFile)
+            ' A frequency the console offers beyond Never, Daily and Weekly still moves the date on.
+            S.BackupFrequency = "Monthly"
             S.SaveVersionSettings(True)
-            S.SetNextBackup()
+            Assert.True(Threading.Tasks.Task.Run(AddressOf S.SetNextBackup).Wait(10000))
 
             Assert.Equal({"cViewSERVER log report", "cViewSERVER Statistics report"}, smtp.Subjects)
             Assert.True(S.LogNextEmailDate > Now And S.LogReviewDate > Now And S.BackupDate > Now)
@@ -242,6 +260,8 @@ Public Class ServerReportTests
         Assert.InRange(CDate(S.NextRun), Now, Now.AddDays(1))
         File.WriteAllText(D & "/List/dates.txt", "2001-01-01 06:00" & vbCrLf & "2040-03-20 07:30" & vbCrLf & "2040-03-18 07:30" & vbCrLf)
         Assert.Equal(#3/18/2040 7:30:00 AM#, S.NextCustomDate("dates.txt"))
+        ' The file is free again for the user to edit.
+        File.AppendAllText(D & "/List/dates.txt", "2040-03-17 07:30" & vbCrLf)
         S.ReportSchedule = "Y" : S.ReportFrequency = "Custom Calendar" : S.CustomCalendarFile = "missing.txt"
         S.NextRun = DateTimeFormat(Now.AddDays(-1))
         S.SetNextReportRunTime()
@@ -267,6 +287,21 @@ Public Class ServerReportTests
     Public Sub DynamicDates(ByVal sParm As String, ByVal sDate As String)
         S.WeekStart = 2
         Assert.Equal(sDate, S.GetDynParameter(#3/14/2040 10:00:00 AM#, sParm, #3/1/2040#).ToString("yyyy-MM-dd"))
+    End Sub
+
+    ' Weeks start on Monday; the 4-4-5 year starts on 2040-01-01 and the one before on 2039-01-02,
+    ' each with a first period of 28 days. 2039-03-20 is a Sunday.
+    <Theory>
+    <InlineData("2040-03-20", "week.start.ly", "2039-03-14")>
+    <InlineData("2040-03-20", "week.end.ly", "2039-03-20")>
+    <InlineData("2040-01-10", "lastmth.start.ty", "2039-11-27")>
+    <InlineData("2040-01-10", "lastmth.start.ly", "2038-11-27")>
+    <InlineData("2040-01-10", "nextmth.end.ty", "2040-02-25")>
+    <InlineData("2040-01-10", "nextmth.end.ly", "2039-02-26")>
+    Public Sub LastYearAndFiscalPeriodDates(ByVal sToday As String, ByVal sParm As String, ByVal sDate As String)
+        S.WeekStart = 2 : S.MonthLength = 2
+        S.YearStart = #1/1/2040# : S.PeriodOne = #1/28/2040# : S.PeriodOneLY = #1/29/2039#
+        Assert.Equal(sDate, S.GetDynDate(CDate(sToday), sParm).ToString("yyyy-MM-dd"))
     End Sub
 
 End Class

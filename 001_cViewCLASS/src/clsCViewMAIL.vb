@@ -368,6 +368,8 @@ Public Class clsCViewMAIL
                 Catch ex As Exception
                     AddLog(ReportID, Now, Now, "cViewMAIL Cannot send message to " & MsgTo & "  Subject: " & MsgSubject & ex.Message, 0)
                 End Try
+                ' Releases this copy's attached files before the next copy opens them again.
+                objMessage.Dispose()
             End If
         Next sUDV
         'give the count of deliveries here

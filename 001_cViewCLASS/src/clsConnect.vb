@@ -123,8 +123,10 @@ Public Class clsConnect : Inherits clsCViewDoc
 		Dim sServer, sDB As String
 
         xNode1 = xmlDoc.SelectSingleNode("ConnectionDoc")
-		If iNode >= 0 And iNode < xNode1.ChildNodes.Count Then
-            xNode2 = xNode1.ChildNodes(iNode)
+        ' iNode counts the Connect entries, as ScanConnectNode does, not the settings element.
+        GetConnectList()
+		If iNode >= 0 And iNode < Count() Then
+            xNode2 = xmlConnectlist(iNode)
             sServer = SearchForTag(xNode2, "ConnectServer")
             sDB = SearchForTag(xNode2, "ConnectDB")
             If sServer = cServer And sDB = cDB Then

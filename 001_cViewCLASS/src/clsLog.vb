@@ -239,7 +239,7 @@ Public Class clsLog
 		
 		dtEarly = Now.AddDays(-RetainLog)
 		xmlLogNodes = xmlDoc.GetElementsByTagName("LogDate")
-		MsgBox(xmlLogNodes.Count.ToString & " entries to process")
+		Debug.WriteLine(xmlLogNodes.Count.ToString & " entries to process")
 		Dim iPurged As Integer = 0
 		Dim iScan As Integer = 0
 		If xmlLogNodes.Count = 0 Then aok = False
@@ -259,6 +259,8 @@ Public Class clsLog
 			iScan += 1
 			If iScan > xmlLogNodes.Count - 1 Then aok = False
 		Loop 
+		'the new log file, with the entries kept, replaces the old one from here on
+		xmlDoc = xmldoc1
 		
 		Call Add("LOG", dtScan, Now, iPurged.ToString & " old entries removed from log file", 0, False)
 		
@@ -498,9 +500,8 @@ Public Class clsLog
 			Case "Yesterday"
 				dtEarly = Now.Date.AddDays(-1)
 			Case "This Week"
-				' DayOfWeek counts from Sunday as 0, so on a Wednesday (3) this goes back 2 days
-				' to Monday.
-				dtEarly = Now.Date.AddDays(1 - Now.DayOfWeek)
+				' The week starts on Monday: on a Wednesday this goes back 2 days, on a Sunday 6.
+				dtEarly = Now.Date.AddDays(-((Now.DayOfWeek + 6) Mod 7))
 			Case "Last 7 Days"
 				dtEarly = Now.Date.AddDays(-7)
 			Case "This Month"

@@ -151,6 +151,8 @@ Partial Public Class clsSchedule
             Case "week.start.ly"
                 dtMthAlpha = dtToday.AddYears(-1)
                 iDOW = Weekday(dtMthAlpha, vbSunday)
+                ' A week start after that weekday steps back seven days, as for this year.
+                If WeekStart > iDOW Then iDOW += 7
                 dtMthAlpha = dtMthAlpha.AddDays(offset + WeekStart-iDOW).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 Return dtMthAlpha
             Case "week.end.ty"
@@ -158,6 +160,7 @@ Partial Public Class clsSchedule
             Case "week.end.ly"
                 dtMthAlpha = dtToday.AddYears(-1)
                 iDOW = Weekday(dtMthAlpha, vbSunday)
+                If WeekStart > iDOW Then iDOW += 7
                 dtMthAlpha = dtMthAlpha.AddDays(Offset + 6 + WeekStart - iDOW).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 Return dtMthAlpha
             Case "month.start.ty"
@@ -280,9 +283,10 @@ Partial Public Class clsSchedule
                         If MonthLength = 1 Then 'start of first period and +309 = LM start
                             ' 309 = 1 + 11 × 28: the day after PeriodOneLY plus eleven 28-day
                             ' periods, which is the start of the thirteenth period of last year.
+                            ' 302 = 1 + 7 × 28 + 3 × 35, the start of the twelfth 4-4-5 period.
                             Return PeriodOneLY.AddDays(Offset + 309).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                         Else
-                            Return PeriodOneLY.AddDays(Offset + 301).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                            Return PeriodOneLY.AddDays(Offset + 302).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                         End If
                     End If
                     dtMthAlpha = PeriodOne.AddDays(1)
@@ -311,9 +315,9 @@ Partial Public Class clsSchedule
                     i = 2
                     If dtToday.AddYears(-1) <= PeriodOneLY Then 'we are in the "first" period
                         If MonthLength = 1 Then 'start of first period and +309 = LM start
-                            Return PeriodOneLY.AddDays(Offset + 309).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                            Return PeriodOneLY.AddYears(-1).AddDays(Offset + 309).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                         Else
-                            Return PeriodOneLY.AddDays(Offset + 301).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                            Return PeriodOneLY.AddYears(-1).AddDays(Offset + 302).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                         End If
                     End If
                     dtMthAlpha = PeriodOneLY.AddDays(1)
@@ -428,8 +432,9 @@ Partial Public Class clsSchedule
                     Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 ElseIf MonthLength > 0 Then
                     i = 2
+                    ' In the first period, next month is the second, which ends 28 days later.
                     If dtToday <= PeriodOne Then
-                        Return PeriodOne.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                        Return PeriodOne.AddDays(Offset + 28).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
                     dtMthAlpha = PeriodOne.AddDays(1)
                     dtMthBeta = dtMthAlpha
@@ -457,7 +462,7 @@ Partial Public Class clsSchedule
                 ElseIf MonthLength > 0 Then
                     i = 2
                     If dtToday.AddYears(-1) <= PeriodOneLY Then
-                        Return PeriodOneLY.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                        Return PeriodOneLY.AddDays(Offset + 28).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
                     dtMthAlpha = PeriodOneLY.AddDays(1)
                     dtMthBeta = dtMthAlpha
@@ -537,8 +542,9 @@ Partial Public Class clsSchedule
 
         s2 = s.Substring(iPos + 1)
 
+        ' Minutes take the sign of the hours, so "-05:30" is 5 hours 30 minutes back.
         If IsNumeric(s2) Then
-            Return CInt(s2)
+            Return If(s.Trim.StartsWith("-"), -CInt(s2), CInt(s2))
         Else
             Return 0
         End If

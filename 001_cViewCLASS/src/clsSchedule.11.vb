@@ -32,6 +32,7 @@ Partial Public Class clsSchedule
         Try
             Dim sr As StreamReader = New StreamReader(sCustomFile)
             Dim sTXT As String = sr.ReadToEnd
+            sr.Close()
             ' Lines must end in CR LF; a file with other line endings is read as a single line.
             Dim sDates() As String = Split(sTXT, vbNewLine)
             ReDim dtDates(UBound(sDates))
@@ -166,7 +167,7 @@ Partial Public Class clsSchedule
         xRoot = xmlDoc.SelectSingleNode("Schedule/Report_Parameters")
         If xRoot Is Nothing Then
             xRoot = xmlDoc.CreateElement("Report_Parameters")
-            xRoot = xmlDoc.AppendChild(xRoot)
+            xRoot = xmlDoc.SelectSingleNode("Schedule").AppendChild(xRoot)
         End If
         xPar = AddXMLElement(xmlDoc, xRoot, "Parameter", "")
         ' EditParmValue expects ParameterName ahead of ParameterValue, so this order has to be
@@ -333,7 +334,7 @@ Partial Public Class clsSchedule
         Dim iCount As Integer
         Dim xNode, xNode2, xNode3 As XmlNode
         xNode = xmlDoc.SelectSingleNode("Schedule/Report_Parameters")
-        If xNode.ChildNodes.Count = 0 Then Exit Sub
+        If xNode Is Nothing OrElse xNode.ChildNodes.Count = 0 Then Exit Sub
         iCount = 0
         Do
             xNode2 = xNode.ChildNodes(iCount)
@@ -457,16 +458,17 @@ Partial Public Class clsSchedule
             CheckListString = CheckListString.Substring(0, iStart) & CheckListString.Substring(iEnd + 1)
             If InStr(sLine, "\") = 0 Then sLine = xmlDir & "\List\" & sLine
             If File.Exists(sLine) Then
-                ' A list file met a second time ends the expansion at once, which stops a list
-                ' that names itself, directly or through another list, from looping. The string is
-                ' returned as it stands, without the domain step.
-                If InStr(sCurrentLists, sLine) > 0 Then Return CheckListString
+                ' A list file met a second time adds nothing more: its entries are already in, and
+                ' its token is gone, so a list that names itself, directly or through another
+                ' list, does not loop.
+                If InStr(sCurrentLists, sLine) > 0 Then Continue Do
                 sCurrentLists = sCurrentLists & "|" & sLine
                 sr = File.OpenText(sLine)
+                Using sr
                 Do
                     sContent = sr.ReadLine
                     If sContent Is Nothing Then Exit Do
-                    If sContent.StartsWith(Chr(34)) And sContent.EndsWith(Chr(34)) Then sContent = sContent.Substring(1, sContent.Length - 2)
+                    If sContent.Length > 1 And sContent.StartsWith(Chr(34)) And sContent.EndsWith(Chr(34)) Then sContent = sContent.Substring(1, sContent.Length - 2)
                     sContent = sContent.Trim
                     If sContent <> "" Then
                         ' The duplicate test is a substring match, so an entry that already
@@ -480,7 +482,7 @@ Partial Public Class clsSchedule
                         End If
                     End If
                 Loop Until sContent Is Nothing
-                sr.Close()
+                End Using
             Else
                 AddLog(CurrentlyProcessingID, Now, Now, "Cannot Find List File: " & sLine, 0)
             End If

@@ -161,6 +161,7 @@ Partial Public Class clsSchedule
             Case "ReportDest"
                 For iNode = 0 To iCount - 1
                     sData = ReportNodes.Item(iNode).InnerText
+                    sValue = ""
                     If sData = "D" Then
                         sValue = "Disk: " & Chelsea.StaticChelsea.SearchForTag(ReportNodes.Item(iNode).ParentNode, "ReportLocation")
                     ElseIf sData = "E" Then

@@ -386,10 +386,6 @@ Partial Public Class clsSchedule
                         sLog = WriteLogMessage(sLogFile, sLog, "Database=" & sDatabase, WriteEventFiles)
                         sLog = WriteLogMessage(sLogFile, sLog, "User=" & sUserId, WriteEventFiles)
                         sLog = WriteLogMessage(sLogFile, sLog, "Type=" & crSub.DataSourceConnections.Item(i).Type, WriteEventFiles)
-                        ' Unlike the main report, credentials here are looked up before mapping,
-                        ' using the subreport's original server and database.
-                        sPassword = xmlConnect.FindPassword("", sServerName, sDatabase, sUserId)
-                        sUserId = xmlConnect.ConnectUser
 
                         For j = 0 To xmlMap.Count - 1
 
@@ -408,6 +404,10 @@ Partial Public Class clsSchedule
                                 End If
                             End If
                         Next
+
+                        ' As for the main report, credentials are looked up after mapping.
+                        sPassword = xmlConnect.FindPassword("", sServerName, sDatabase, sUserId)
+                        sUserId = xmlConnect.ConnectUser
 
                         If crSub.DataSourceConnections.Item(i).ServerName <> sServerName Or crSub.DataSourceConnections.Item(i).DatabaseName <> sDatabase Then
                             ' must have a change to apply

@@ -10,7 +10,7 @@ Partial Public Class clsSchedule
         Dim N As XmlNode
         Dim xNode As XmlNode = Nothing
         Dim xTriggerNames As XmlNodeList = xmlDoc.GetElementsByTagName("TriggerName")
-        If xTriggerNames Is Nothing Then
+        If xTriggerNames.Count = 0 Then
             NewTrigger(sTrigger)
             xTriggerNames = xmlDoc.GetElementsByTagName("TriggerName") 'Get the newly created group name
             xNode = xTriggerNames(0).ParentNode
@@ -108,7 +108,7 @@ Partial Public Class clsSchedule
         Dim sList As String = ""
         Dim xNode As XmlNode
         GetTimeZones()
-        If xmlTimeZones Is Nothing Then Return Nothing
+        If xmlTimeZones.Count = 0 Then Return New String() {}
         For Each xNode In xmlTimeZones
             ' Codes are joined with "|" and split again, so a code containing "|" comes back as
             ' several entries.

@@ -383,17 +383,18 @@ Partial Public Class clsSchedule
     'Called by SERVER to set the next backup when it is completed
     Public Sub SetNextBackup()
         GetVersionSettings()
-        ' BackupFrequency must be "Never", "Daily" or "Weekly". Any other value leaves BackupDate
-        ' unchanged, so this loop never ends. "Never" still moves the date forward a month at a
-        ' time.
+        ' "Never" and "Monthly" move the date forward a month at a time, "Weekly" a week, and
+        ' "Daily" or any other value a day, so the loop always ends.
         Do While BackupDate <= Now
             Select Case BackupFrequency
-                Case "Never"
+                Case "Never", "Monthly"
                     BackupDate = BackupDate.AddMonths(1)
                 Case "Daily"
                     BackupDate = BackupDate.AddDays(1)
                 Case "Weekly"
                     BackupDate = BackupDate.AddDays(7)
+                Case Else
+                    BackupDate = BackupDate.AddDays(1)
             End Select
         Loop
         SaveVersionSettings(True)

@@ -173,7 +173,8 @@ Partial Public Class clsSchedule
                 Exit For
             End If
         Next
-        If xRptID Is Nothing Then Exit Sub
+        ' No report has that ID: nothing to remove.
+        If xRptID Is Nothing OrElse xRpt.InnerText <> sID Then Exit Sub
         xmlDoc.RemoveChild(xRptID)
         xmlDoc.Save(xmlFile)
     End Sub

@@ -455,7 +455,7 @@ Partial Public Class clsSchedule
                         ' A year above 1600 is the sign that the text resolved to a dynamic date.
                         ' Otherwise the text is passed on as a literal through CheckCollectionTag.
                         If dv.Year > 1600 Then
-                            If ParameterValueType = "Date" Or DynamicDateString = "" Then
+                            If ParameterValueType.IndexOf("Date") >= 0 Or DynamicDateString = "" Then
                                 dValue.Value = DateTimeFormat(dv)
                             Else
                                 dValue.Value = dv.ToString(DynamicDateString)

@@ -44,10 +44,10 @@ Partial Public Class clsSchedule
                     crDoc.ExportToDisk(ExportFormatType.RichText, sLocation)
 
                 Case "tab separated text"
-                    crDoc.ExportToDisk(ExportFormatType.RichText, sLocation)
+                    crDoc.ExportToDisk(ExportFormatType.TabSeperatedText, sLocation)
 
                 Case "csv file"
-                    crDoc.ExportToDisk(ExportFormatType.RichText, sLocation)
+                    crDoc.ExportToDisk(ExportFormatType.CharacterSeparatedValues, sLocation)
 
                 Case "html document"
                     ' Only the file name is passed; DoHTMLExport supplies the folder.
@@ -69,11 +69,11 @@ Partial Public Class clsSchedule
                     crDoc.ExportToDisk(ExportFormatType.PortableDocFormat, sLocation)
 
                 Case "text file"
-                    crDoc.ExportToDisk(ExportFormatType.RichText, sLocation)
+                    crDoc.ExportToDisk(ExportFormatType.Text, sLocation)
 
 
                 Case "paginated text"
-                    crDoc.ExportToDisk(ExportFormatType.RichText, sLocation)
+                    crDoc.ExportToDisk(ExportFormatType.Text, sLocation)
 
                 ' An unknown format is still exported, as a Crystal report file.
                 Case Else
@@ -186,7 +186,7 @@ Partial Public Class clsSchedule
 
             ' HTML exports write a .html file plus supporting files, so the whole folder is
             ' attached rather than a single file.
-            If sFmt = "HTML Document" Or sFmt = "DHTML Document" Then
+            If sFmt.ToLower = "html document" Or sFmt.ToLower = "dhtml document" Then
                 sFileLocation = Path.ChangeExtension(sFileLocation, "html")
                 msgMail.FolderAttach = Path.GetDirectoryName(sFileLocation)
                 If EMailAttach = "In Body" Then
@@ -196,7 +196,7 @@ Partial Public Class clsSchedule
             Else
                 ' For a text file sent "In Body", the file contents replace the message body and
                 ' nothing is attached.
-                If EMailAttach = "In Body" And sFmt = "Text File" Then
+                If EMailAttach = "In Body" And sFmt.ToLower = "text file" Then
                     msgMail.MsgBody = GetFileString(sFileLocation)  ' Add the file direct to the body
                 Else
                     ' Attachments are joined with "|"; wildcard names are expanded to actual files
@@ -218,9 +218,9 @@ Partial Public Class clsSchedule
                 End If
                 msgMail.SaveMsg(MailFileName())
             End If
-            ServerProcess = "Report emailed to " & EmailReportTo
+            ServerProcess = "Report emailed to " & sTo
         Catch ex As Exception
-            ServerProcess = "ERROR sending mail to " & EmailReportTo & " : " & ex.Message
+            ServerProcess = "ERROR sending mail to " & sTo & " : " & ex.Message
         End Try
     End Sub
 
@@ -430,7 +430,8 @@ Partial Public Class clsSchedule
 
     Public Sub LoadCrystal(ByVal sFile As String)
 
-        ' A new document is created on every load, replacing any previous one.
+        ' A new document is created on every load, replacing any previous one, which is closed.
+        UnloadCrystal()
         crDoc = New ReportDocument
         Try
             crDoc.Load(sFile)
@@ -440,6 +441,7 @@ Partial Public Class clsSchedule
     End Sub
 
     Public Sub UnloadCrystal()
+        If crDoc IsNot Nothing Then crDoc.Close()
         crDoc = Nothing
     End Sub
 

@@ -101,6 +101,7 @@ Partial Public Class clsSchedule
 
         Catch ex
             WriteEventError("cViewSERVER", "Error writing file=" & sBatchFile & " Error=" & ex.Message)
+            If hWriter IsNot Nothing Then hWriter.Close()
         End Try
 
         Try
@@ -208,9 +209,9 @@ Partial Public Class clsSchedule
             Dim s As String
             For Each s In Split(sFiles, "|")
                 sFrom = s
-                ' The target goes through CheckFile, so placeholders in the destination folder are
-                ' expanded for each file.
-                sTo = CheckFile(DiskFileTo & IO.Path.GetFileName(s))
+                ' The destination folder goes through CheckFile, so its placeholders are expanded for
+                ' each file; the file name is kept as it is, commas included.
+                sTo = CheckFile(DiskFileTo) & IO.Path.GetFileName(s)
                 If IO.File.Exists(sTo) = True Then
                     ' Only the exact value "Replace" overwrites. Otherwise the existing file is
                     ' logged and skipped, and the loop goes on to the next file.
@@ -253,7 +254,7 @@ Partial Public Class clsSchedule
             Dim s As String
             For Each s In Split(sFiles, "|")
                 sFrom = s
-                sTo = CheckFile(DiskFileTo & IO.Path.GetFileName(s))
+                sTo = CheckFile(DiskFileTo) & IO.Path.GetFileName(s)
                 If IO.File.Exists(sTo) = True Then
                     If DiskFileReplaceExisting = "Replace" Then
                         IO.File.Delete(sTo)
@@ -295,8 +296,9 @@ Partial Public Class clsSchedule
             For Each s In Split(sFiles, "|")
                 sFrom = s
                 ' The replacement applies to the whole path, not only the file name. Matching text
-                ' in a folder part therefore changes the target folder as well.
-                sTo = CheckFile(s.Replace(DiskFileEditFrom, DiskFileEditTo))
+                ' in a folder part therefore changes the target folder as well. Only the new text
+                ' goes through CheckFile, so commas in the existing path are kept.
+                sTo = s.Replace(DiskFileEditFrom, CheckFile(DiskFileEditTo))
                 If IO.File.Exists(sTo) = True Then
                     If DiskFileReplaceExisting = "Replace" Then
                         IO.File.Delete(sTo)
@@ -487,7 +489,7 @@ Partial Public Class clsSchedule
         sContent = source
         y = sContent.ToLower.IndexOf("%c")
         Do While y >= 0
-            sRest = sContent.Substring(y + 2, 1)
+            sRest = Mid(sContent, y + 3, 1)
             x = 0
             If sRest = "#" Then
                 sContent = sContent.Substring(0, y) & CurrentlyProcessingCollectionIndex.ToString & sContent.Substring(y + 3)

@@ -230,8 +230,11 @@ Partial Public Class clsSchedule
             sRemoteFile = sRemotePath & "\Update" & iFileNo & ".xml"
             If File.Exists(sRemoteFile) = False Then
                 ServerLock()
-                xmlRemoteDoc.Save(sRemoteFile)
-                ServerUnlock()
+                Try
+                    xmlRemoteDoc.Save(sRemoteFile)
+                Finally
+                    ServerUnlock()
+                End Try
                 Exit Sub
             End If
         Next

@@ -487,9 +487,10 @@ Partial Public Class clsSchedule
         Dim lend As Integer
 
         lend = MappedDrive.IndexOf(":")
-        If lend = -1 Then Return ""
-        ' Skips the colon and the one separator after it, so "X:\Reports" gives "Reports". A value
-        ' that ends at the colon, like "X:", makes Substring throw; "X:\" gives "".
+        ' A value that ends at the colon, like "X:", has no path.
+        If lend = -1 Or lend + 2 > MappedDrive.Length Then Return ""
+        ' Skips the colon and the one separator after it, so "X:\Reports" gives "Reports" and "X:\"
+        ' gives "".
         Return MappedDrive.Substring(lend + 2)
     End Function
 

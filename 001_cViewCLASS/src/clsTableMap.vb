@@ -103,6 +103,7 @@ Public Class clsTableMap : Inherits clsCViewDoc
             xNode2 = xNode.ChildNodes(iNode)
             xNode2 = xNode.RemoveChild(xNode2)
         End If
+        GetList()
         If Count() = 0 Then
             RemoveFile(xmlFile)
         Else

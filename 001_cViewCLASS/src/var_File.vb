@@ -47,7 +47,9 @@ Public Class clsCViewDoc
             Catch e As Exception
                 WriteEventError(AppName, sFile & " is not a valid XML document")
                 WriteEventError(AppName, "Clear of " & sFile & vbCrLf & e.StackTrace)
-                ' The diagnostic copy must be taken before Clear overwrites the file on disk.
+                ' The diagnostic copy must be taken before Clear overwrites the file on disk, in
+                ' the folder of the file itself.
+                xmlDir = Path.GetDirectoryName(sFile)
                 SaveDiagnosticsFile(sFile)
                 SaveDiagnosticsText(Path.ChangeExtension(sFile, "txt"), e.StackTrace)
             End Try
@@ -68,8 +70,6 @@ Public Class clsCViewDoc
             xmlDoc.Load(sFile)
         End If
 
-        ' These are assigned only after loading, so the diagnostics calls above build their
-        ' folder from the previous xmlDir.
         BaseDoc = sBase
         xmlFile = sFile
         xmlDir = Path.GetDirectoryName(sFile)
@@ -156,7 +156,7 @@ Public Class clsCViewDoc
             ChildNode = xmlDoc.SelectSingleNode(BaseDoc)
             xmlOutput = New XmlDocument
             xmlOutput.LoadXml(XMLHeader(BaseDoc, sAppname, sAppVersion))
-            Dim RootNode As XmlNode = xmlOutput.SelectSingleNode("Schedule")
+            Dim RootNode As XmlNode = xmlOutput.SelectSingleNode(BaseDoc)
             RootNode.InnerXml = ChildNode.InnerXml
             xmlOutput.Save(xmlFile)
             Me.LoadFile(xmlFile, BaseDoc)

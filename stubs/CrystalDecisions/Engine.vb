@@ -24,6 +24,9 @@
 '
 ' Rendering: "Report: name", one line per table with its logon, then the body with each {?Name}
 ' replaced by the parameter's values, then each subreport the same way; LinesPerPage lines a page.
+' Exports: Text as those lines with a form feed between pages, RichText as an RTF document of them,
+' Excel, ExcelRecord and CharacterSeparatedValues as "Page,Line,Text" rows (TabSeperatedText with
+' tabs), HTML32/HTML40 as HTML pages, CrystalReport as the report file with its values.
 ' It throws when a parameter that is not optional has no value, or (unless the data is saved) when a
 ' table with a user has no password.
 
@@ -100,6 +103,12 @@ Namespace CrystalDecisions.CrystalReports.Engine
             For Each sr As ReportDocument In mSubs
                 DataDefinition.ParameterFields.AddRange(sr.mParams)
             Next
+        End Sub
+
+        ''' <summary>Releases the loaded report.</summary>
+        Public Sub Close()
+            mXml = Nothing
+            mSubs.Clear()
         End Sub
 
         Public ReadOnly Property HasSavedData As Boolean
@@ -191,7 +200,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Select Case format
                 Case ExportFormatType.CrystalReport
                     SaveCopy(fileName)
-                Case ExportFormatType.Excel, ExportFormatType.ExcelRecord
+                Case ExportFormatType.Excel, ExportFormatType.ExcelRecord, ExportFormatType.CharacterSeparatedValues
                     sb.Append("Page,Line,Text" & vbCrLf)
                     For i As Integer = 0 To pages.Count - 1
                         For j As Integer = 0 To pages(i).Count - 1
@@ -199,6 +208,23 @@ Namespace CrystalDecisions.CrystalReports.Engine
                         Next
                     Next
                     File.WriteAllText(fileName, sb.ToString)
+                Case ExportFormatType.TabSeperatedText
+                    sb.Append("Page" & vbTab & "Line" & vbTab & "Text" & vbCrLf)
+                    For i As Integer = 0 To pages.Count - 1
+                        For j As Integer = 0 To pages(i).Count - 1
+                            sb.Append((i + 1) & vbTab & (j + 1) & vbTab & pages(i)(j).Replace(vbTab, " ") & vbCrLf)
+                        Next
+                    Next
+                    File.WriteAllText(fileName, sb.ToString)
+                Case ExportFormatType.RichText
+                    sb.Append("{\rtf1\ansi" & vbCrLf)
+                    For i As Integer = 0 To pages.Count - 1
+                        If i > 0 Then sb.Append("\page" & vbCrLf)
+                        For Each sLine As String In pages(i)
+                            sb.Append(sLine.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}") & "\par" & vbCrLf)
+                        Next
+                    Next
+                    File.WriteAllText(fileName, sb.Append("}").ToString)
                 Case ExportFormatType.HTML32, ExportFormatType.HTML40
                     WriteHtml(pages, format, fileName, html)
                 Case Else

@@ -12,6 +12,9 @@ Namespace CrystalDecisions.Shared
         ExcelRecord
         HTML32
         HTML40
+        Text
+        CharacterSeparatedValues
+        TabSeperatedText
     End Enum
 
     Public Enum ExportDestinationType
