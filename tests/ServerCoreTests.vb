@@ -1,6 +1,7 @@
 Imports Xunit
 Imports System.IO
 Imports System.Xml
+Imports System.Reflection
 Imports cViewCLASS
 
 ' Server jobs S1 (start), S2 (remote requests) and S7 (stop), through the clsSchedule calls that
@@ -99,6 +100,10 @@ Public Class ServerCoreTests
         Send("GetRpt", "1", "ReportName", "Sales", "ReportGroup", "1", "SaveRpt", "1")
         Send("GetParmRptID", "1", "GetParm", "{?Period} To", "ParmValue", "2026-01-31", "SaveParm", "1")
         Send("GetRpt", "2", "NewMember", "Sales [1]", "SaveRpt", "2")
+        ' A drive letter alone, then another letter; a removal that another console already made.
+        Send("GetRpt", "1", "MappedDrive", "X:", "SaveRpt", "1")
+        Send("GetRpt", "1", "MappedDriveVol", "Y:", "SaveRpt", "1")
+        Send("RemoveScheduleID", "99", "NewTimeZone", "LON")
         S.ServerMsgProcess(D & "\Remote")
 
         Assert.Empty(Directory.GetFiles(D & "/Remote"))
@@ -118,6 +123,8 @@ Public Class ServerCoreTests
         ' A new item's output goes under the data folder's Output.
         Assert.StartsWith(D & "\Output\SCH2\", Saved("//Report[ReportID='2']/ReportLocation"))
         Assert.Equal("Finance", Saved("//GroupRecord[GroupID='1']/GroupName"))
+        Assert.Equal("Y: ", Saved("//Report[ReportID='1']/MappedDrive"))
+        Assert.True(c.TimeZoneExists("LON"))
         Assert.Contains("<RemoteUser>" & Environment.UserName & "<", File.ReadAllText(D & "/Users.xml"))
     End Sub
 
@@ -148,6 +155,44 @@ Public Class ServerCoreTests
         File.Delete(D & "/Remote/console.lck")
         Assert.True(S.ServerMsgProcess(D & "\Remote"))
         Assert.False(S.HaltReports)
+        ' A request that cannot be written leaves no lock behind.
+        Directory.CreateDirectory(D & "/Remote/Update10000.xml")
+        Assert.ThrowsAny(Of Exception)(Sub() Send("ResumeReports", ""))
+        Assert.Empty(Directory.GetFiles(D & "/Remote", "*.lck"))
+    End Sub
+
+    ' An older schedule file with no parameters section takes and removes items.
+    <Fact>
+    Public Sub ScheduleWithoutAParametersSectionTakesAndRemovesItems()
+        S.xmlDoc.DocumentElement.RemoveChild(S.xmlDoc.SelectSingleNode("Schedule/Report_Parameters"))
+        S.SaveFile(S.xmlFile)
+        File.WriteAllText(D & "/plain.rpt", "<Report Name=""Plain""><Body>x</Body></Report>")
+        File.WriteAllText(D & "/sales.rpt", "<Report Name=""Sales""><Parameter Name=""Region""/><Body>x</Body></Report>")
+        Send("LoadNewFile", D & "/plain.rpt")
+        Send("RemoveScheduleID", "1", "NewTimeZone", "LON")
+        Send("LoadNewFile", D & "/sales.rpt")
+        S.ServerMsgProcess(D & "\Remote")
+
+        Assert.Null(Saved("//Report[contains(ReportFile, 'plain.rpt')]"))
+        Assert.True(S.TimeZoneExists("LON"))
+        Assert.Equal("Region", Saved("/Schedule/Report_Parameters/Parameter[ParameterReportID='1']/ParameterName"))
+    End Sub
+
+    ' The service's timer tick: a tick that fails (here the Mail folder is gone) leaves the next
+    ' tick free to do its work.
+    <Fact>
+    Public Sub AFailedTickDoesNotStopTheNextTicks()
+        Dim svc As New cViewSERVER12.cViewServer12
+        Dim f As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        GetType(cViewSERVER12.cViewServer12).GetField("xmlServer", f).SetValue(svc, S)
+        GetType(cViewSERVER12.cViewServer12).GetField("Trigger", f).SetValue(svc, New Timers.Timer(30000))
+        Dim tick As MethodInfo = GetType(cViewSERVER12.cViewServer12).GetMethod("TriggerTick", f)
+        Directory.Delete(D & "/Mail")
+        Assert.ThrowsAny(Of Exception)(Sub() tick.Invoke(svc, {Nothing, EventArgs.Empty}))
+        Directory.CreateDirectory(D & "/Mail")
+        Send("NewTimeZone", "LON")
+        tick.Invoke(svc, {Nothing, EventArgs.Empty})
+        Assert.True(S.TimeZoneExists("LON"))
     End Sub
 
     <Fact>

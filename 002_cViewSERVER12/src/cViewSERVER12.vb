@@ -134,9 +134,9 @@ Public Class cViewServer12
 
             Catch x As Exception
                 StaticElletra.WriteEventError("cViewSERVER12", "Error Checking Folder=" & DataDir)
-                ' Returning here leaves both timers uncreated, so the service keeps running
-                ' without doing any scheduled work.
-                Exit Sub
+                ' The service cannot work without its data folder, so the start fails rather than
+                ' running with no timers.
+                Throw
             End Try
 
         End If
@@ -273,10 +273,9 @@ Public Class cViewServer12
         TempLog = StaticElletra.WriteLogMessage(StartFile, TempLog, "Setting Timer values", xmlServer.WriteEventFiles)
         Trigger = New System.Timers.Timer(30000)
         AddHandler Trigger.Elapsed, AddressOf TriggerTick
-        ' Setting Enabled already starts the 30,000 ms (30 second) timer. A tick can therefore
-        ' arrive while the Remote and Mail folders below are still being processed, and
-        ' Trigger.Start later has no further effect.
-        Trigger.Enabled = True
+        ' The 30,000 ms (30 second) timer stays off until Trigger.Start below, so no tick arrives
+        ' while the Remote and Mail folders are still being processed.
+        Trigger.Enabled = False
         Me.bErrorWritten = False
         GC.KeepAlive(Trigger)
         ' SaveWebStatus already ran during start, so the first timed refresh comes one hour later.
@@ -400,8 +399,12 @@ Public Class cViewServer12
             Exit Sub
         End If
 
-        DoTimer()
-        bTimerLive = False
+        ' An error in DoTimer must not leave the flag set, or every later tick would return here.
+        Try
+            DoTimer()
+        Finally
+            bTimerLive = False
+        End Try
 
     End Sub
 
