@@ -115,6 +115,25 @@ Public Class ConsoleToolsTests
         C = Tick()
         C.FindParm("2", 0)
         Assert.Equal("East", C.ParameterValue)
+
+        ' Two rows that hold the same value save it once.
+        Apply("GetParmRptID", "2", "GetParm", "{?Region}", "ParmValue", "East|West")
+        Run("mnuRefreshServer_Click")
+        Pick("Parm:2")
+        Grid.Rows(0)("Value") = "West"
+        Run("SaveDatatoServer")
+        C = Tick()
+        C.FindParm("2", 0)
+        Assert.Equal("West", C.ParameterValue)
+    End Sub
+
+    ' Insert > Project with no node selected puts the project at the top.
+    <Fact>
+    Public Sub InsertProjectWithNoNodeSelected()
+        Open()
+        CType(Ctl("tvSchedule"), TreeView).SelectedNode = Nothing
+        Answer("mnuInsertGroup_Click", "Depot")
+        Assert.Equal("Depot", Tick().FindGroupName("3"))
     End Sub
 
     <Fact>

@@ -51,6 +51,14 @@ Public Class ServiceTests
             Process.Start(New ProcessStartInfo("mono", """" & sTool & """ """ & sExe & """") With {.UseShellExecute = False}).WaitForExit()
             Assert.Equal("cViewSERVER12 already installed as a service", Message(frm, True))
             Assert.Equal("Cannot find service installer", Message(frm, False))
+            ' The uninstall script runs its bare names from the program folder, whatever the
+            ' console's current folder (Mono cannot start the script itself).
+            File.WriteAllText(Path.Combine(sDir, "InstallUtil.exe"), "")
+            Try
+                Message(frm, False)
+            Catch ex As Exception
+            End Try
+            Assert.Equal({"cd /d """ & sDir & """", "InstallUtil.exe cViewSERVER12.exe /u"}, File.ReadAllLines(Path.Combine(sDir, "InstallService.bat")))
         Finally
             Environment.SetEnvironmentVariable("XDG_DATA_HOME", sXdg)
             fAppDir.SetValue(Nothing, sAppDir)

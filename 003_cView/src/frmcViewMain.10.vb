@@ -296,11 +296,11 @@ Partial Public Class frmcViewMain
         End If
         ClearGridTable()
         LoadGridRow("Custom Calendar File", sCalFile, "", "FileList")
-        ' Any read or parse error is swallowed. The grid still shows the rows loaded before the
-        ' failure.
+        ' A read or parse error is shown. The grid still shows the rows loaded before the failure.
         Try
             Dim objReader As New StreamReader(sCalFile)
             Dim sPeople As String = objReader.ReadToEnd
+            objReader.Close()
             ' Lines are split on CR+LF only, so a file with bare LF line endings is read as one
             ' long line.
             Dim _Dates() As String = Split(sPeople, vbCrLf)
@@ -321,10 +321,9 @@ Partial Public Class frmcViewMain
                     dtDate(iChr) = dDate
                 End If
             Next
-            ' Array.Sort sorts by the line text, not by date, and moves dtDate along with it so
-            ' each text stays paired with its date. The grid is therefore in text order, and
-            ' "10-Jan" sorts before "2-Jan".
-            Array.Sort(_Dates, dtDate)
+            ' Array.Sort sorts by date and moves each line text along with its date, so the grid
+            ' is in date order.
+            Array.Sort(dtDate, _Dates)
             For iChr = 0 To UBound(_Dates)
                 If Year(dtDate(iChr)) > 1900 Then
                     LoadGridRow(_Dates(iChr), DateTimeFormat(dtDate(iChr)), "", "")
@@ -335,7 +334,7 @@ Partial Public Class frmcViewMain
                 End If
             Next
         Catch Ex As Exception
-
+            MsgBox(Ex.Message, MsgBoxStyle.Exclamation, "Display Custom Calendar")
         End Try
         DisplayGrid("Custom Calendar")
 
@@ -419,6 +418,7 @@ Partial Public Class frmcViewMain
             fLog.LoadLogTable()
         Catch ex As Exception
             Dim sMsg As String = ex.Message
+            MsgBox(sMsg, MsgBoxStyle.Exclamation, "View Log")
         End Try
     End Sub
 
@@ -440,17 +440,22 @@ Partial Public Class frmcViewMain
     Private Sub mnuDeleteLog_Click(ByVal sender As System.Object, _
             ByVal e As System.EventArgs) Handles mnuDeleteLog.Click
         Dim sFiles() As String
-        ' Only *.log files directly in xmlDir are removed. An exception from File.Delete ends the
-        ' loop before the message is shown.
+        Dim iDeleted As Integer = 0
+        ' Only *.log files directly in xmlDir are removed. A file that cannot be deleted is
+        ' reported and the others are still deleted.
         sFiles = Directory.GetFiles(xmlServer.xmlDir, "*.log")
         If sFiles.Length > 0 Then
             Dim sFile As String
             For Each sFile In sFiles
-                File.Delete(sFile)
+                Try
+                    File.Delete(sFile)
+                    iDeleted += 1
+                Catch ex As Exception
+                    MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Delete Log Files")
+                End Try
             Next
         End If
-        ' The count is the number of files found, not a count of confirmed deletions.
-        MsgBox(sFiles.Length.ToString & " log files deleted", MsgBoxStyle.OkOnly, "Delete Log Files")
+        MsgBox(iDeleted.ToString & " log files deleted", MsgBoxStyle.OkOnly, "Delete Log Files")
     End Sub
 
     Private Sub mnuImport_Click(ByVal sender As System.Object, _

@@ -83,7 +83,8 @@ Partial Public Class frmcViewMain
         Dim tnCur As TreeNode
 
         tnCur = tvSchedule.SelectedNode
-        sTag = tnCur.Tag.ToString
+        ' With no node selected, or a node without a tag, the project goes in at the top.
+        If tnCur IsNot Nothing AndAlso tnCur.Tag IsNot Nothing Then sTag = tnCur.Tag.ToString
 
         If sTag Is Nothing Then
             sTag = ""
@@ -138,7 +139,7 @@ Partial Public Class frmcViewMain
         ClearGridTable()
 
         LoadGridRow("Mapped Drive", xmlServer.MappedDriveVol, "Rpt\MappedDriveVol", "Drive")
-        LoadGridRow("Mapped Path", xmlServer.MappedDriveVol, "Rpt\MappedDrivePath", "")
+        LoadGridRow("Mapped Path", xmlServer.MappedDrivePath, "Rpt\MappedDrivePath", "")
 
         DisplayGrid("New Mapped Drive for Schedule ID=" & xmlServer.ReportID)
 

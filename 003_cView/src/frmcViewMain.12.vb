@@ -709,6 +709,7 @@ Partial Public Class frmcViewMain
                 mnuGridCalendar.Visible = False
                 mnuGridDynamicDate.Visible = False
                 mnuGridNULL.Visible = False
+                mnuCollectionFieldG.Visible = False
                 mnuGridSpecific.Visible = False
 
             ' Date, date-time and string parameters can take a calendar date, a dynamic date,
@@ -871,6 +872,8 @@ Partial Public Class frmcViewMain
 
         SetUserReg("Software\Chelsea Technologies\cViewREMOTE12\MainForm", "ScheduleSort", "ReportGroup")
         LoadRptTree()
+        sCurrentNode = sNode
+        RefreshCurrentNode()
 
     End Sub
 

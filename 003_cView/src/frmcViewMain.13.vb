@@ -110,14 +110,14 @@ Partial Public Class frmcViewMain
                     ' A prefix block opens when the prefix changes and closes before the next one.
                     ' Rows with the same prefix must be next to each other, or that block is
                     ' opened and closed more than once.
-                    If PrefT <> SavePref Then
+                    If PrefT <> SavePref And BuildServer Then
                         If SavePref <> "" Then BuildSuffix(SavePref)
                         SavePref = PrefT
                         BuildPrefix(PrefT)
                     End If
                     ' Fields starting "{?" are report parameters. They go through the parameter
                     ' messages and skip the per-section save below.
-                    If FieldName.Substring(0, 2) = "{?" Then
+                    If FieldName.Substring(0, 2) = "{?" And BuildServer Then
                         BuildParm(FieldName)
                         xmlServer.EditParmValue(CurrentReportID, FieldName, GetParmList(FieldName))
                     Else
@@ -166,7 +166,7 @@ Partial Public Class frmcViewMain
                     rc += 1
                 End If
             Catch ex As Exception
-                xmlServer.SaveWebTrace(ex.Message & "<br>" & ex.StackTrace)
+                If BuildServer Then xmlServer.SaveWebTrace(ex.Message & "<br>" & ex.StackTrace)
                 MsgBox(ex.Message)
             End Try
         Next
@@ -260,7 +260,7 @@ Partial Public Class frmcViewMain
         sArray = Split(sList, "|")
         Array.Sort(sArray)
         ' After sorting, duplicates sit next to each other. All but the last copy are blanked, and
-        ' the second sort moves the blanks to the front.
+        ' the second sort moves the blanks to the front, where their separators are all trimmed.
         For ir = 0 To sArray.Length - 2
             If sArray(ir) = sArray(ir + 1) Then
                 sArray(ir) = ""
@@ -269,7 +269,7 @@ Partial Public Class frmcViewMain
         Array.Sort(sArray)
 
         If sArray(0) = "" Then
-            Return Join(sArray, "|").Substring(1)
+            Return Join(sArray, "|").TrimStart("|"c)
         Else
             Return Join(sArray, "|")
         End If

@@ -111,9 +111,10 @@ Partial Public Class frmcViewMain
             Exit Sub
         End If
 
-        ' The batch file is rewritten on every call. Its commands use bare file names, so they
-        ' resolve from the batch's working directory.
+        ' The batch file is rewritten on every call. Its commands use bare file names, so it first
+        ' changes to the program folder, where they are.
         sw = New StreamWriter(AppDir & "\InstallService.bat")
+        sw.WriteLine("cd /d """ & AppDir & """")
         sw.WriteLine(command)
         If bInstall Then
             ' The description is only set on install, after InstallUtil has created the service.

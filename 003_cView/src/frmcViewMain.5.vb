@@ -111,8 +111,8 @@ Partial Public Class frmcViewMain
 #Region " Utility Functions "
 
     Private Sub WriteInstallFiles()
-        PutFileString(RMain.AppDir & "\InstallService.bat", "cd \" & RMain.AppDir & vbCrLf & "InstallUtil.exe cViewSERVER12.exe" & vbCrLf & "sc description cViewSERVER12 " & Chr(34) & "Schedule Crystal Reports and Database Utilities" & Chr(34))
-        PutFileString(RMain.AppDir & "\RemoveService.bat", "cd \" & RMain.AppDir & vbCrLf & "InstallUtil.exe cViewSERVER12.exe /u" & vbCrLf)
+        PutFileString(RMain.AppDir & "\InstallService.bat", "cd /d """ & RMain.AppDir & """" & vbCrLf & "InstallUtil.exe cViewSERVER12.exe" & vbCrLf & "sc description cViewSERVER12 " & Chr(34) & "Schedule Crystal Reports and Database Utilities" & Chr(34))
+        PutFileString(RMain.AppDir & "\RemoveService.bat", "cd /d """ & RMain.AppDir & """" & vbCrLf & "InstallUtil.exe cViewSERVER12.exe /u" & vbCrLf)
     End Sub
 
     Private Sub LoadFormSettings()
