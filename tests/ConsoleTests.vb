@@ -122,6 +122,21 @@ Public Class ConsoleTests
         Assert.Equal("X: \\files\reports", C.MappedDrive)
     End Sub
 
+    ' A dynamic date with an offset keeps it when its cell is clicked.
+    <Fact>
+    Public Sub DynamicDateCellKeepsItsOffset()
+        File.WriteAllText(D & "/rpt/due.rpt", "<Report Name=""due""><Parameter Name=""When"" Type=""DateParameter""/><Body>{?When}</Body></Report>")
+        Srv.ParseRemoteNode("LoadNewFile", D & "/rpt/due.rpt")
+        Srv.EditParmValue("1", "{?When}", "Today+3")
+        Srv.SaveFile(Srv.xmlFile)
+        SetUserReg(SysKey, "Server", D & "\cView.xml")
+        F.Show()
+        Open()
+        Run("CheckNode", Node("Parm:1"))
+        CType(Ctl("dgSchedule"), DataGrid).CurrentCell = New DataGridCell(0, 1)
+        Assert.Equal("Today+3", Grid.Rows(0)("Value"))
+    End Sub
+
     <Fact>
     Public Sub ImportBackupAndRestoreMoveWholeSchedules()
         Dim I As New clsSchedule

@@ -583,7 +583,9 @@ Partial Public Class frmcViewMain
         udRemote.Maximum = RMain.xmlServer.DynamicAdjustmentRange
         udRemote.Minimum = 0 - RMain.xmlServer.DynamicAdjustmentRange
         udRemote.Visible = True
-        udRemote.Text = ExtractDynamicAdj(sCurrent).ToString
+        ' Set as a value, within the spinner's range: a value set only as text can stay 0, and the
+        ' cell then loses its offset.
+        udRemote.Value = Math.Min(udRemote.Maximum, Math.Max(udRemote.Minimum, ExtractDynamicAdj(sCurrent)))
 
     End Sub
 
