@@ -200,19 +200,14 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Select Case format
                 Case ExportFormatType.CrystalReport
                     SaveCopy(fileName)
-                Case ExportFormatType.Excel, ExportFormatType.ExcelRecord, ExportFormatType.CharacterSeparatedValues
-                    sb.Append("Page,Line,Text" & vbCrLf)
+                Case ExportFormatType.Excel, ExportFormatType.ExcelRecord, ExportFormatType.CharacterSeparatedValues, ExportFormatType.TabSeperatedText
+                    ' Quoted comma-separated rows, or tab-separated rows with no tab inside a field.
+                    Dim sSep As String = If(format = ExportFormatType.TabSeperatedText, vbTab, ",")
+                    sb.Append("Page" & sSep & "Line" & sSep & "Text" & vbCrLf)
                     For i As Integer = 0 To pages.Count - 1
                         For j As Integer = 0 To pages(i).Count - 1
-                            sb.Append((i + 1) & "," & (j + 1) & ",""" & pages(i)(j).Replace("""", """""") & """" & vbCrLf)
-                        Next
-                    Next
-                    File.WriteAllText(fileName, sb.ToString)
-                Case ExportFormatType.TabSeperatedText
-                    sb.Append("Page" & vbTab & "Line" & vbTab & "Text" & vbCrLf)
-                    For i As Integer = 0 To pages.Count - 1
-                        For j As Integer = 0 To pages(i).Count - 1
-                            sb.Append((i + 1) & vbTab & (j + 1) & vbTab & pages(i)(j).Replace(vbTab, " ") & vbCrLf)
+                            Dim sText As String = If(sSep = vbTab, pages(i)(j).Replace(vbTab, " "), """" & pages(i)(j).Replace("""", """""") & """")
+                            sb.Append((i + 1) & sSep & (j + 1) & sSep & sText & vbCrLf)
                         Next
                     Next
                     File.WriteAllText(fileName, sb.ToString)
