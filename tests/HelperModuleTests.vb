@@ -5,7 +5,7 @@ Imports System.Threading
 Imports cViewCLASS
 Imports Elletra.StaticElletra
 
-' Rules of the helper modules (004_Elletra) that the jobs rest on, through the library's own
+' Rules of the helper modules (Elletra) that the jobs rest on, through the library's own
 ' callers where it is short. Covered elsewhere: the parameter-range helpers by
 ' ServerReportTests.DueReportIsExportedLoggedAndRescheduled and
 ' ServerCoreTests.ConsoleRequestsAreAppliedInTheOrderQueued; an empty licence code (trial) by

@@ -1,5 +1,5 @@
 ' Stand-in for the Crystal Reports engine (CrystalDecisions.CrystalReports.Engine), which is not
-' available on this machine. Only the types and members that 001_cViewCLASS/src calls. It reads a
+' available on this machine. Only the types and members that cViewCLASS/src calls. It reads a
 ' report file of its own, a small plain XML file:
 '
 '   <Report Name="Sales" LinesPerPage="60">

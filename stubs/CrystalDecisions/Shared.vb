@@ -1,5 +1,5 @@
 ' Stand-in for the Crystal Reports engine (CrystalDecisions.Shared), which is not available on this
-' machine. Only the types and members that 001_cViewCLASS/src calls; the engine is in Engine.vb.
+' machine. Only the types and members that cViewCLASS/src calls; the engine is in Engine.vb.
 
 Namespace CrystalDecisions.Shared
 
