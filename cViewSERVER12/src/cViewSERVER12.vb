@@ -597,7 +597,7 @@ Public Class cViewServer12
         If Directory.Exists(DataDir & "\Mail") = False Then Directory.CreateDirectory(DataDir & "\Mail")
         If Directory.Exists(DataDir & "\List") = False Then Directory.CreateDirectory(DataDir & "\List")
         If Directory.Exists(DataDir & "\Backup") = False Then Directory.CreateDirectory(DataDir & "\Backup")
-        If Directory.Exists(DataDir & "\Batch") = False Then Directory.CreateDirectory(DataDir & "\batch")
+        If Directory.Exists(DataDir & "\batch") = False Then Directory.CreateDirectory(DataDir & "\batch")
         If Directory.Exists(DataDir & "\Log") = False Then Directory.CreateDirectory(DataDir & "\Log")
 
         sFile = DataDir & "\cView.xml"
