@@ -1,5 +1,4 @@
 Option Explicit On
-Imports System.net.mail
 Imports System.Xml
 
 ''' <summary>

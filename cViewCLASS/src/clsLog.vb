@@ -281,44 +281,44 @@ Public Class clsLog
 		'strips out out of date log entries
 		'returns date of next purge
 		'delete backup log file if it exists
-		Dim bPurgeCount As Boolean = False
-		Dim sReport As String = ""
-		Dim dtFile As Date = Now
-		Dim dtScan As Date
+		Dim bBackupReplaced As Boolean = False
+		Dim sElement As String = ""
+		Dim dtStart As Date = Now
+		Dim dtEarly As Date
 		Dim iPurged As Integer = 0
 		Dim iKept As Integer = 0
 		Dim bWriteHeader As Boolean = True
-		dtScan = Now.AddDays(-7)
+		dtEarly = Now.AddDays(-7)
 		
 		' One backup per day, named from the log file name plus today's date as yyyyMMdd. A second
-		' purge on the same day replaces it, and bPurgeCount records that in the new log.
+		' purge on the same day replaces it, and bBackupReplaced records that in the new log.
 		Dim sBackupFile As String = xmlDir & "\Backup\" & System.IO.Path.GetFileNameWithoutExtension(sLogFile) & Now.ToString("yyyyMMdd") & ".xml"
 		
 		If System.IO.File.Exists(sBackupFile) Then
-			bPurgeCount = True
+			bBackupReplaced = True
 			System.IO.File.Delete(sBackupFile)
 		End If
 		
-		Dim mr As New System.Xml.XmlTextReader(sLogFile)
+		Dim logReader As New System.Xml.XmlTextReader(sLogFile)
 		Dim sLogFileNew As String = System.IO.Path.GetDirectoryName(sLogFile) & "\" & System.IO.Path.GetFileNameWithoutExtension(sLogFile) & ".new"
 		
-		Dim mw As New System.Xml.XmlTextWriter(sLogFileNew, System.Text.Encoding.UTF8)
-		mw.Formatting = Xml.Formatting.Indented
-		mw.WriteStartDocument(True)
-		mw.WriteComment("XML File Created by cViewSERVER")
-		mw.WriteComment("Developed by Elletra Technologies Ltd")
-		mw.WriteComment("(c) " & Now.Year.ToString & " Elletra Technologies Ltd")
-		mw.WriteComment("cViewSERVER  version " & AppVersion)
-		mw.WriteComment("www.elletratech.example for further details")
-		mw.WriteComment("Created " & Elletra.DateTimeFormat(Now))
-		mw.WriteStartElement("cViewLogDoc")
+		Dim logWriter As New System.Xml.XmlTextWriter(sLogFileNew, System.Text.Encoding.UTF8)
+		logWriter.Formatting = Xml.Formatting.Indented
+		logWriter.WriteStartDocument(True)
+		logWriter.WriteComment("XML File Created by cViewSERVER")
+		logWriter.WriteComment("Developed by Elletra Technologies Ltd")
+		logWriter.WriteComment("(c) " & Now.Year.ToString & " Elletra Technologies Ltd")
+		logWriter.WriteComment("cViewSERVER  version " & AppVersion)
+		logWriter.WriteComment("www.elletratech.example for further details")
+		logWriter.WriteComment("Created " & Elletra.DateTimeFormat(Now))
+		logWriter.WriteStartElement("cViewLogDoc")
 		
 		' Defaults apply when the file has no header or lacks a field; ReadTag overwrites them as
 		' header text nodes are read.
 		RetainLog = 30
 		DeleteLogDate = Now.AddDays(7)
 		CheckRetainLog = "W"
-		dtScan = Now.AddDays(-RetainLog)
+		dtEarly = Now.AddDays(-RetainLog)
 		WebLogSetting = "Today"
 		
 		Dim sNodeType As String
@@ -326,11 +326,11 @@ Public Class clsLog
 		Dim sPrefix As String
 		Dim sValue As String
 		
-		Do While mr.Read
-			sNodeType = mr.NodeType.ToString
-			sName = mr.Name
-			sPrefix = mr.Prefix
-			sValue = mr.Value
+		Do While logReader.Read
+			sNodeType = logReader.NodeType.ToString
+			sName = logReader.Name
+			sPrefix = logReader.Prefix
+			sValue = logReader.Value
 			
 			Select Case sNodeType
 				Case "XmlDeclaration"
@@ -339,9 +339,9 @@ Public Class clsLog
 				Case "Element"
 					' Each Text node is credited to the most recent element name. An empty element
 					' yields no Text node, so its field keeps the value it had before.
-					sReport = sName
+					sElement = sName
 				Case "Text"
-					ReadTag(sReport, sValue)
+					ReadTag(sElement, sValue)
 				Case "EndElement"
 					Select Case sName
 						' Cutoff and next review date are recalculated from the header just read,
@@ -352,40 +352,40 @@ Public Class clsLog
 							Else
 								DeleteLogDate = Now.AddDays(30)
 							End If
-							dtScan = Now.AddDays(-RetainLog)
+							dtEarly = Now.AddDays(-RetainLog)
 							
 							If bWriteHeader Then
-								mw.WriteStartElement("LogHeader")
-								mw.WriteElementString("RetainLog", RetainLog.ToString)
-								mw.WriteElementString("DeleteLogDate", Elletra.DateTimeFormat(DeleteLogDate))
-								mw.WriteElementString("CheckRetainLog", CheckRetainLog)
-								mw.WriteElementString("WebLogSetting", WebLogSetting)
-								mw.WriteEndElement()
+								logWriter.WriteStartElement("LogHeader")
+								logWriter.WriteElementString("RetainLog", RetainLog.ToString)
+								logWriter.WriteElementString("DeleteLogDate", Elletra.DateTimeFormat(DeleteLogDate))
+								logWriter.WriteElementString("CheckRetainLog", CheckRetainLog)
+								logWriter.WriteElementString("WebLogSetting", WebLogSetting)
+								logWriter.WriteEndElement()
 								bWriteHeader = False
 							End If
 						Case "cViewLog"
 							' The header is also written before the first entry when the file has
 							' no LogHeader; bWriteHeader keeps it to one copy.
 							If bWriteHeader Then
-								mw.WriteStartElement("LogHeader")
-								mw.WriteElementString("RetainLog", RetainLog.ToString)
-								mw.WriteElementString("DeleteLogDate", Elletra.DateTimeFormat(DeleteLogDate))
-								mw.WriteElementString("CheckRetainLog", CheckRetainLog)
-								mw.WriteElementString("WebLogSetting", WebLogSetting)
-								mw.WriteEndElement()
+								logWriter.WriteStartElement("LogHeader")
+								logWriter.WriteElementString("RetainLog", RetainLog.ToString)
+								logWriter.WriteElementString("DeleteLogDate", Elletra.DateTimeFormat(DeleteLogDate))
+								logWriter.WriteElementString("CheckRetainLog", CheckRetainLog)
+								logWriter.WriteElementString("WebLogSetting", WebLogSetting)
+								logWriter.WriteEndElement()
 								bWriteHeader = False
 							End If
 							' Entries dated exactly at the cutoff are kept.
-							If LogStart >= dtScan Then
-								mw.WriteStartElement("cViewLog")
-								mw.WriteElementString("LogReportID", LogReportID)
-								mw.WriteElementString("LogDate", Elletra.DateTimeFormat(LogStart))
+							If LogStart >= dtEarly Then
+								logWriter.WriteStartElement("cViewLog")
+								logWriter.WriteElementString("LogReportID", LogReportID)
+								logWriter.WriteElementString("LogDate", Elletra.DateTimeFormat(LogStart))
 								If LogFinish.Year > 2000 Then
-									mw.WriteElementString("LogFinish", Elletra.DateTimeFormat(LogFinish))
+									logWriter.WriteElementString("LogFinish", Elletra.DateTimeFormat(LogFinish))
 								End If
-								mw.WriteElementString("LogText", LogText)
-								If LogPages Then mw.WriteElementString("LogPages", LogPages.ToString)
-								mw.WriteEndElement()
+								logWriter.WriteElementString("LogText", LogText)
+								If LogPages Then logWriter.WriteElementString("LogPages", LogPages.ToString)
+								logWriter.WriteEndElement()
 								iKept += 1
 							Else
 								'skip this because log entry is too old
@@ -394,31 +394,29 @@ Public Class clsLog
 							'find the beginning of the next entry
 							Call ClearLogNode()
 					End Select
-				Case Else
-					sName = sName
 			End Select
 		Loop 
 		
-		If bPurgeCount Then
-			mw.WriteStartElement("cViewLog")
-			mw.WriteElementString("LogReportID", "LOG")
-			mw.WriteElementString("LogDate", Elletra.DateTimeFormat(dtFile))
-			mw.WriteElementString("LogFinish", Elletra.DateTimeFormat(dtFile))
-			mw.WriteElementString("LogText", sBackupFile & " already exists when trying to save a copy of the cViewlog.xml file.  It was deleted and replaced")
-			mw.WriteEndElement()
+		If bBackupReplaced Then
+			logWriter.WriteStartElement("cViewLog")
+			logWriter.WriteElementString("LogReportID", "LOG")
+			logWriter.WriteElementString("LogDate", Elletra.DateTimeFormat(dtStart))
+			logWriter.WriteElementString("LogFinish", Elletra.DateTimeFormat(dtStart))
+			logWriter.WriteElementString("LogText", sBackupFile & " already exists when trying to save a copy of the cViewlog.xml file.  It was deleted and replaced")
+			logWriter.WriteEndElement()
 		End If
 		
-		mw.WriteStartElement("cViewLog")
-		mw.WriteElementString("LogReportID", "LOG")
-		mw.WriteElementString("LogDate", Elletra.DateTimeFormat(dtFile))
-		mw.WriteElementString("LogFinish", Elletra.DateTimeFormat(Now))
-		mw.WriteElementString("LogText", "History entries older than " & Elletra.DateTimeFormat(dtScan) & " removed from Log File (" & iPurged.ToString & " log items removed. " & iKept.ToString & " log items remain).  Log will next be reviewed at " & Elletra.DateTimeFormat(DeleteLogDate))
-		mw.WriteEndElement()
-		mw.WriteEndDocument()
+		logWriter.WriteStartElement("cViewLog")
+		logWriter.WriteElementString("LogReportID", "LOG")
+		logWriter.WriteElementString("LogDate", Elletra.DateTimeFormat(dtStart))
+		logWriter.WriteElementString("LogFinish", Elletra.DateTimeFormat(Now))
+		logWriter.WriteElementString("LogText", "History entries older than " & Elletra.DateTimeFormat(dtEarly) & " removed from Log File (" & iPurged.ToString & " log items removed. " & iKept.ToString & " log items remain).  Log will next be reviewed at " & Elletra.DateTimeFormat(DeleteLogDate))
+		logWriter.WriteEndElement()
+		logWriter.WriteEndDocument()
 		' Both streams are closed before the moves, since an open handle on either file would
 		' block File.Move.
-		mw.Close()
-		mr.Close()
+		logWriter.Close()
+		logReader.Close()
 		Try
 			'copy files on the disk after closing stream
 			System.IO.File.Move(sLogFile, sBackupFile)
@@ -480,7 +478,7 @@ Public Class clsLog
 		Dim dtEarly As Date
 		Dim dtStart As Date
 		Dim iScan As Integer
-		Dim xmlLogFile As System.IO.StreamWriter
+		Dim wFile As System.IO.StreamWriter
 		Dim sHost As String = System.Net.Dns.GetHostName
 		
 		' With no target directory the page is silently not written.
@@ -515,41 +513,41 @@ Public Class clsLog
 				
 		End Select
 		
-		xmlLogFile = New System.IO.StreamWriter(sFileName)
+		wFile = New System.IO.StreamWriter(sFileName)
 		
 		'write html header
-		xmlLogFile.WriteLine("<html>")
-		xmlLogFile.WriteLine(WebHeading(sHost & ": cViewSERVER Log", Links))
-		xmlLogFile.WriteLine("<p><font size=""2"" face=""Arial"">Printed on " & Elletra.DateTimeFormat(Now) & "</font><p>")
-		xmlLogFile.WriteLine("<p><font size=""2"" face=""Arial"">Show all events after " & Elletra.DateTimeFormat(dtEarly) & "</font><p>")
+		wFile.WriteLine("<html>")
+		wFile.WriteLine(WebHeading(sHost & ": cViewSERVER Log", Links))
+		wFile.WriteLine("<p><font size=""2"" face=""Arial"">Printed on " & Elletra.DateTimeFormat(Now) & "</font><p>")
+		wFile.WriteLine("<p><font size=""2"" face=""Arial"">Show all events after " & Elletra.DateTimeFormat(dtEarly) & "</font><p>")
 		
-		xmlLogFile.WriteLine("<table width=""100%"" bgcolor=""#000000""><tr>" & WhiteCell("Start", "15%") & WhiteCell("Finish", "15%") & WhiteCell("Schedule", "35%") & WhiteCell("Message", "35%") & "</tr></font></b></table>")
+		wFile.WriteLine("<table width=""100%"" bgcolor=""#000000""><tr>" & WhiteCell("Start", "15%") & WhiteCell("Finish", "15%") & WhiteCell("Schedule", "35%") & WhiteCell("Message", "35%") & "</tr></font></b></table>")
 		
 		Call GetLogList()
-		xmlLogFile.WriteLine("<table width=""100%"">")
+		wFile.WriteLine("<table width=""100%"">")
 		
 		For iScan = 0 To Count() - 1
 			Call ScanLogNode(iScan)
 			' Strictly after the cutoff; an entry exactly at the cutoff is not listed.
 			If LogStart > dtEarly Then
-				xmlLogFile.WriteLine("<tr>")
-				xmlLogFile.WriteLine("<td width=""15%"" valign=""top""><font size=""1"" face=""Arial"">" & Elletra.DateTimeFormat(LogStart) & "</font></td>")
+				wFile.WriteLine("<tr>")
+				wFile.WriteLine("<td width=""15%"" valign=""top""><font size=""1"" face=""Arial"">" & Elletra.DateTimeFormat(LogStart) & "</font></td>")
 				If LogFinish.Year > 2000 Then
-					xmlLogFile.WriteLine("<td width=""15%"" valign=""top""><font size=""1"" face=""Arial"">" & Elletra.DateTimeFormat(LogFinish) & "</font></td>")
+					wFile.WriteLine("<td width=""15%"" valign=""top""><font size=""1"" face=""Arial"">" & Elletra.DateTimeFormat(LogFinish) & "</font></td>")
 				Else
-					xmlLogFile.WriteLine("<td width=""15%""></td>")
+					wFile.WriteLine("<td width=""15%""></td>")
 				End If
-				xmlLogFile.WriteLine("<td width=""35%"" valign=""top""><font size=""1"" face=""Arial"">" & ReportName(LogReportID) & "</font></td>")
-				xmlLogFile.WriteLine("<td width=""35%"" valign=""top""><font size=""1"" face=""Arial"">" & LogText & "</font></td>")
-				xmlLogFile.WriteLine("</tr>")
+				wFile.WriteLine("<td width=""35%"" valign=""top""><font size=""1"" face=""Arial"">" & ReportName(LogReportID) & "</font></td>")
+				wFile.WriteLine("<td width=""35%"" valign=""top""><font size=""1"" face=""Arial"">" & LogText & "</font></td>")
+				wFile.WriteLine("</tr>")
 			End If
 		Next iScan
-		xmlLogFile.WriteLine("</table></p>")
-		xmlLogFile.WriteLine("<hr><font size=""1"" face=""Arial"">cViewSERVER (c) " & Today.Year.ToString & " Elletra Technologies Ltd</font></p>")
+		wFile.WriteLine("</table></p>")
+		wFile.WriteLine("<hr><font size=""1"" face=""Arial"">cViewSERVER (c) " & Today.Year.ToString & " Elletra Technologies Ltd</font></p>")
 		
-		xmlLogFile.WriteLine("</html>")
+		wFile.WriteLine("</html>")
 		
-		xmlLogFile.Close()
+		wFile.Close()
 		
 	End Sub
 	

@@ -315,15 +315,13 @@ Partial Public Class clsSchedule
 
     Private Sub ParseTimeZone(sCode As String, sText As String)
         Dim intPos As Integer
-        Dim sType As String
         Dim sIndex As String
 
         ' Splits at the first underscore, so Timezone_3 passes index 3. Keys with no
         ' underscore, or with any other prefix, are ignored.
         intPos = sCode.IndexOf("_")                                'separate type and index
         If intPos < 0 Then Exit Sub
-        sType = sCode.Substring(0, intPos)
-        Select Case sType
+        Select Case sCode.Substring(0, intPos)
             Case "Timezone"
                 sIndex = sCode.Substring(intPos + 1)
                 GetTimeZones()

@@ -15,7 +15,7 @@ Partial Public Class clsSchedule
     '-----------------------------------------------------
     Public Sub SaveVersionSettings(ByVal bSaveFile As Boolean)
         Dim xNode As XmlNode
-        Dim xVer As XmlNode
+        Dim xSchedule As XmlNode
         Dim sLogFile As String
         Dim sMsg As String
 
@@ -25,14 +25,14 @@ Partial Public Class clsSchedule
         ' Each call gets back the log text built so far and passes it to the next call.
         sMsg = WriteLogMessage(sLogFile, sMsg, "Searching for Schedule Node", WriteEventFiles)
 
-        xVer = xmlDoc.SelectSingleNode("Schedule")
-        If xVer Is Nothing Then
+        xSchedule = xmlDoc.SelectSingleNode("Schedule")
+        If xSchedule Is Nothing Then
             Exit Sub
         End If
 
         ' Only the first Current_Version child is written. The Exit Sub below means the final
         ' message is logged only when none is found.
-        For Each xNode In xVer.ChildNodes
+        For Each xNode In xSchedule.ChildNodes
             If xNode.Name = "Current_Version" Then
                 sMsg = WriteLogMessage(sLogFile, sMsg, "Found Current-Version Node", WriteEventFiles)
 
@@ -201,10 +201,7 @@ Partial Public Class clsSchedule
 
     '-----------------------------------------------------
     Public Function CheckOutputOK() As String
-        Dim s As String
-
-        s = ReportDest
-        Select Case s
+        Select Case ReportDest
             Case "E"
                 If EmailReportTo = "" Then
                     Return "Please enter an email address to send report to"
@@ -297,11 +294,11 @@ Partial Public Class clsSchedule
     '-----------------------------------------------------
     Private Sub SaveDomainNode()
         Dim xNode As XmlNode
-        Dim xReports As XmlNode
+        Dim xSchedule As XmlNode
         Dim bLoop As Boolean
         Dim i As Integer
 
-        xReports = xmlDoc.SelectSingleNode("Schedule")
+        xSchedule = xmlDoc.SelectSingleNode("Schedule")
         bLoop = True
         ' SelectSingleNode returns only the first match, so it is called again until every
         ' DefaultDomains node is gone and exactly one fresh node is written.
@@ -310,10 +307,10 @@ Partial Public Class clsSchedule
             If xNode Is Nothing Then
                 bLoop = False
             Else
-                xReports.RemoveChild(xNode)
+                xSchedule.RemoveChild(xNode)
             End If
         Loop
-        xNode = AddXMLElement(xmlDoc, xReports, "DefaultDomains", "")
+        xNode = AddXMLElement(xmlDoc, xSchedule, "DefaultDomains", "")
 
         ' sDomain must hold at least ten entries (0 to 9). Blank entries are left out, so the
         ' Domain_n numbers can have gaps.
@@ -411,18 +408,18 @@ Partial Public Class clsSchedule
 
     Public Function ReportCountActive() As Integer
         Dim xNode As XmlNode
-        Dim xReports As XmlNodeList
+        Dim xNextRuns As XmlNodeList
         Dim i As Integer
 
         i = 0
         ' A report counts as active when its NextRun text parses as a date. Blank or other text
         ' counts as inactive.
-        xReports = xmlDoc.GetElementsByTagName("NextRun")
-        If xReports Is Nothing Then
+        xNextRuns = xmlDoc.GetElementsByTagName("NextRun")
+        If xNextRuns Is Nothing Then
             Return 0
         End If
 
-        For Each xNode In xReports
+        For Each xNode In xNextRuns
             If IsDate(xNode.InnerText) Then
                 i += 1
             End If

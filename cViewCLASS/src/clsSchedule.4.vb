@@ -11,8 +11,6 @@ Imports Chelsea.StaticChelsea
 Partial Public Class clsSchedule
     Inherits clsCViewDoc
 
-    'Class for Schedule
-
 
     Public Sub ParseRptNode(ByVal sKey As String, ByVal sText As String)
         'Place XML file items with key=sText to RptSched key or internal variables
@@ -411,10 +409,8 @@ Partial Public Class clsSchedule
     Private Sub NewMailMessage(ByVal sTo As String)
         'Add new Mail Message Command
         Dim Id As String
-        Dim sName As String
         'Need to set Id fist NextID reads Rpt Schedule file
         Id = NextReportID()
-        sName = sTo
         Call ClearRptNode()
         ReportID = Id
         ReportName = "Message to " & sTo

@@ -134,19 +134,17 @@ Partial Public Class clsSchedule
     Public Sub SaveNewReport(ByVal RptID As String)
         Dim xmlRpts As XmlNode
         Dim xmlRpt As XmlNode
-        Dim xmlRptID As XmlNode
         xmlRpts = xmlDoc.SelectSingleNode("Schedule/Report_Schedule")
         If xmlRpts Is Nothing Then
             WriteEventError("cViewSERVER", "Cannot add new report=" & RptID)
             Exit Sub
         End If
         xmlRpt = AddXMLElement(xmlDoc, xmlRpts, "Report", "")
-        xmlRptID = AddXMLElement(xmlDoc, xmlRpt, "ReportID", RptID)
+        AddXMLElement(xmlDoc, xmlRpt, "ReportID", RptID)
         SaveReportNode(xmlRpt, True)
     End Sub
     Public Sub RemoveReport(ByVal sID As String)
         Dim xRpts As XmlNode
-        Dim xRtn As XmlNode
         Dim xRpt As XmlNode
         Dim xRptID As XmlNode
         xRpts = xmlDoc.SelectSingleNode("Schedule/Report_Schedule")
@@ -160,7 +158,7 @@ Partial Public Class clsSchedule
                     Else
                         ' Removing the report also removes its parameters and saves the file
                         ' before logging.
-                        xRtn = xRpts.RemoveChild(xRpt)
+                        xRpts.RemoveChild(xRpt)
                         RemoveParm(sID)
                         xmlDoc.Save(xmlFile)
                         AddLog(sID, Now, Now, "Report removed from schedule", 0)
@@ -184,15 +182,15 @@ Partial Public Class clsSchedule
     ''' </summary>
     Private Function NextReportID() As String
         Dim iCurrentMaxId As Integer = 1
-        Dim iNewOrder As Integer
+        Dim iReportID As Integer
         Dim xmlRpts As XmlNodeList
         Dim xmlRpt As XmlNode
         xmlRpts = xmlDoc.GetElementsByTagName("ReportID")
         If xmlRpts Is Nothing Then Return "1"
         For Each xmlRpt In xmlRpts
-            iNewOrder = CInt(xmlRpt.InnerText)
-            If iNewOrder >= iCurrentMaxId Then
-                iCurrentMaxId = iNewOrder + 1
+            iReportID = CInt(xmlRpt.InnerText)
+            If iReportID >= iCurrentMaxId Then
+                iCurrentMaxId = iReportID + 1
             End If
         Next
         Return iCurrentMaxId.ToString
@@ -424,16 +422,16 @@ Partial Public Class clsSchedule
         Dim datTemp As Date
         Dim iMonth As Integer
         Dim iYear As Integer
-        Dim sLogSecond As String
+        Dim sLogMsg As String
         Dim sLogFile As String = xmlDir & "\Log\NextRun.log"
 
-        sLogSecond = DateTimeFormat(Now) & " cViewSERVER Calculate Run Time Log For Item=" & ReportID
+        sLogMsg = DateTimeFormat(Now) & " cViewSERVER Calculate Run Time Log For Item=" & ReportID
 
         ' With a zero multiplier the plain interval kinds would return the same date and the
         ' caller would never get past now, so 1 January 1500 is returned as the marker for no more
         ' runs.
         If FreqTimes = 0 Then
-            sLogSecond = WriteLogMessage(sLogFile, sLogSecond, "Frequency is Zero - Ignore", WriteEventFiles)
+            sLogMsg = WriteLogMessage(sLogFile, sLogMsg, "Frequency is Zero - Ignore", WriteEventFiles)
             Return DateSerial(1500, 1, 1)
         End If
 
@@ -442,8 +440,8 @@ Partial Public Class clsSchedule
             ' When sNextRun is not a date, datNextRun keeps the year-1 default, which callers
             ' treat as the end of the schedule.
             If IsDate(sNextRun) Then
-                sLogSecond = WriteLogMessage(sLogFile, sLogSecond, "Calculating next run from " & sNextRun, WriteEventFiles)
-                sLogSecond = WriteLogMessage(sLogFile, sLogSecond, "Using a Frequency of " & ReportFrequency & " and a multiplier of " & FreqTimes.ToString, WriteEventFiles)
+                sLogMsg = WriteLogMessage(sLogFile, sLogMsg, "Calculating next run from " & sNextRun, WriteEventFiles)
+                sLogMsg = WriteLogMessage(sLogFile, sLogMsg, "Using a Frequency of " & ReportFrequency & " and a multiplier of " & FreqTimes.ToString, WriteEventFiles)
                 datNextRun = CDate(sNextRun)
                 Select Case ReportFrequency
                     Case "H", "Hour(s)"
@@ -504,7 +502,7 @@ Partial Public Class clsSchedule
                         ' meantime.
                         datNextRun = Now.AddYears(1)
                     Case Else
-                        sLogSecond = WriteLogMessage(sLogFile, sLogSecond, "Error during calculation - Frequency <" & ReportFrequency & "> not found", WriteEventFiles)
+                        sLogMsg = WriteLogMessage(sLogFile, sLogMsg, "Error during calculation - Frequency <" & ReportFrequency & "> not found", WriteEventFiles)
                         datNextRun = DateSerial(1500, 1, 1)
                         ' Exit Function returns Date's default value, year 1, not datNextRun;
                         ' callers treat that like the 1500 marker.
@@ -512,13 +510,13 @@ Partial Public Class clsSchedule
                 End Select
             End If
         Catch ex As Exception
-            sLogSecond = WriteLogMessage(sLogFile, sLogSecond, "Error during calculation " & ex.Message, WriteEventFiles)
-            sLogSecond = WriteLogMessage(sLogFile, sLogSecond, "Stack Trace " & ex.Message & ex.StackTrace, WriteEventFiles)
+            sLogMsg = WriteLogMessage(sLogFile, sLogMsg, "Error during calculation " & ex.Message, WriteEventFiles)
+            sLogMsg = WriteLogMessage(sLogFile, sLogMsg, "Stack Trace " & ex.Message & ex.StackTrace, WriteEventFiles)
         End Try
         If DateDiff(DateInterval.Minute, datStart, Now) > 2 Then
-            sLogSecond = WriteLogMessage(sLogFile, sLogSecond, "Warning - Took longer than 2 minutes", WriteEventFiles)
+            sLogMsg = WriteLogMessage(sLogFile, sLogMsg, "Warning - Took longer than 2 minutes", WriteEventFiles)
         End If
-        sLogSecond = WriteLogMessage(sLogFile, sLogSecond, "Next Run Calculated as " & DateTimeFormat(datNextRun), WriteEventFiles)
+        sLogMsg = WriteLogMessage(sLogFile, sLogMsg, "Next Run Calculated as " & DateTimeFormat(datNextRun), WriteEventFiles)
         Return datNextRun
 
     End Function

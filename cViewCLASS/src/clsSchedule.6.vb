@@ -12,22 +12,16 @@ Imports CrystalDecisions.Shared
 Partial Public Class clsSchedule
     Inherits clsCViewDoc
 
-    'ServerMode members
-
-    'Disk settings class items
-
-    'Multi record class items
-
     ''' <summary>
     ''' Counts distinct domains across all ReportEmail entries, and returns 0 when there are none.
     ''' </summary>
     Public Function CountEmailDomains() As Integer
-        Dim bFound As Boolean
+        Dim bNewDomain As Boolean
         Dim nCount As Integer 'Domain array size
         Dim DomainList(30) As String 'List of domains that can be used
         Dim iDomain As Integer
         Dim iAt As Integer 'Location of the @ char
-        Dim Domains() As String 'array of email addresses
+        Dim EmailAddresses() As String 'array of email addresses
         Dim EmailDomain As String 'Domain part of email address
         Dim EmailUser As String 'Single users email address
         Dim xList As XmlNodeList
@@ -39,8 +33,8 @@ Partial Public Class clsSchedule
 
         For Each xNode In xList
             If xNode.InnerText <> "" Then 'Range of users found
-                Domains = Split(CheckListString(xNode.InnerText, ";"), ";")
-                For Each EmailUser In Domains
+                EmailAddresses = Split(CheckListString(xNode.InnerText, ";"), ";")
+                For Each EmailUser In EmailAddresses
                     ' IndexOf must be above 0, so an entry with no "@" or one starting with "@" is
                     ' skipped.
                     iAt = EmailUser.IndexOf("@")
@@ -53,13 +47,13 @@ Partial Public Class clsSchedule
                             ' Grows 30 slots at a time: after 30 distinct domains the array goes
                             ' from 31 to 61 slots.
                             If DomainList.GetUpperBound(0) = nCount Then ReDim Preserve DomainList(nCount + 30)
-                            ' bFound stays True only when the domain is not already in the list,
+                            ' bNewDomain stays True only when the domain is not already in the list,
                             ' so each domain is stored once.
-                            bFound = True
+                            bNewDomain = True
                             For iDomain = 0 To nCount - 1
-                                If EmailDomain = DomainList(iDomain) Then bFound = False
+                                If EmailDomain = DomainList(iDomain) Then bNewDomain = False
                             Next iDomain
-                            If bFound Then
+                            If bNewDomain Then
                                 DomainList(nCount) = EmailDomain
                                 nCount = nCount + 1
                             End If
@@ -75,12 +69,12 @@ Partial Public Class clsSchedule
     ''' Same scan as CountEmailDomains, but it returns the working array itself.
     ''' </summary>
     Public Function GetEmailDomains() As String()
-        Dim bFound As Boolean
+        Dim bNewDomain As Boolean
         Dim nCount As Integer 'Domain array size
         Dim DomainList(30) As String 'List of domains that can be used
         Dim iDomain As Integer
         Dim iAt As Integer 'Location of the @ char
-        Dim Domains() As String 'array of email addresses
+        Dim EmailAddresses() As String 'array of email addresses
         Dim EmailDomain As String 'Domain part of email address
         Dim EmailUser As String 'Single users email address
         Dim xList As XmlNodeList
@@ -93,8 +87,8 @@ Partial Public Class clsSchedule
 
         For Each xNode In xList
             If xNode.InnerText <> "" Then 'Range of users found
-                Domains = Split(CheckListString(xNode.InnerText, ";"), ";")
-                For Each EmailUser In Domains
+                EmailAddresses = Split(CheckListString(xNode.InnerText, ";"), ";")
+                For Each EmailUser In EmailAddresses
                     iAt = EmailUser.IndexOf("@")
                     If iAt > 0 Then
                         EmailDomain = EmailUser.Substring(iAt + 1)
@@ -103,11 +97,11 @@ Partial Public Class clsSchedule
                             nCount = 1
                         Else
                             If DomainList.GetUpperBound(0) = nCount Then ReDim Preserve DomainList(nCount + 30)
-                            bFound = True
+                            bNewDomain = True
                             For iDomain = 0 To nCount - 1
-                                If EmailDomain = DomainList(iDomain) Then bFound = False
+                                If EmailDomain = DomainList(iDomain) Then bNewDomain = False
                             Next iDomain
-                            If bFound Then
+                            If bNewDomain Then
                                 DomainList(nCount) = EmailDomain
                                 nCount = nCount + 1
                             End If
@@ -410,7 +404,7 @@ Partial Public Class clsSchedule
         Dim dValue As ParameterDiscreteValue = New ParameterDiscreteValue
         Dim SingleValues As String
         Dim ArrSingleValues() As String
-        Dim Start As CrystalDecisions.Shared.ParameterRangeValue = New CrystalDecisions.Shared.ParameterRangeValue
+        Dim crRange As CrystalDecisions.Shared.ParameterRangeValue = New CrystalDecisions.Shared.ParameterRangeValue
 
         LogMsg = WriteLogMessage(sLogFile, LogMsg, "Processing Report " & ReportID, WriteEventFiles)
 
@@ -489,7 +483,7 @@ Partial Public Class clsSchedule
                     If thisParam.DiscreteOrRangeKind.ToString = "RangeValue" And ParameterRange = "RangeValue" Then 'If the value is a range
                         LogMsg = WriteLogMessage(sLogFile, LogMsg, "Parameter is Range", WriteEventFiles)
                         LogMsg = WriteLogMessage(sLogFile, LogMsg, "Extracting range from " & ParameterValue, WriteEventFiles)
-                        Start = New CrystalDecisions.Shared.ParameterRangeValue
+                        crRange = New CrystalDecisions.Shared.ParameterRangeValue
 
                         'First set the start value of the range
                         PvalOrg = GetStartRange(ParameterValue)
@@ -499,12 +493,12 @@ Partial Public Class clsSchedule
                             ' DynamicDateString applies only to other types that resolve to a
                             ' date.
                             If ParameterValueType.IndexOf("Date") >= 0 Or DynamicDateString = "" Then
-                                Start.StartValue = DateTimeFormat(dv)
+                                crRange.StartValue = DateTimeFormat(dv)
                             Else
-                                Start.StartValue = dv.ToString(DynamicDateString)
+                                crRange.StartValue = dv.ToString(DynamicDateString)
                             End If
                         Else
-                            Start.StartValue = CheckCollectionTag(PvalOrg)
+                            crRange.StartValue = CheckCollectionTag(PvalOrg)
                         End If
 
                         'Allow for blanks on numerics in range " to 2"
@@ -512,18 +506,18 @@ Partial Public Class clsSchedule
                         dv = GetDynParameter(Today.AddDays(TodayAdjust), ENDValue, LastReportDate)
                         If dv.Year > 1600 Then
                             If ParameterValueType.IndexOf("Date") >= 0 Or DynamicDateString = "" Then
-                                Start.EndValue = DateTimeFormat(dv)
+                                crRange.EndValue = DateTimeFormat(dv)
                             Else
-                                Start.EndValue = dv.ToString(DynamicDateString)
+                                crRange.EndValue = dv.ToString(DynamicDateString)
                             End If
                         Else
-                            Start.EndValue = CheckCollectionTag(ENDValue)
+                            crRange.EndValue = CheckCollectionTag(ENDValue)
                         End If
-                        LogMsg = WriteLogMessage(sLogFile, LogMsg, "Using a range value of " & Start.StartValue.ToString & " to " & Start.EndValue.ToString, WriteEventFiles)
+                        LogMsg = WriteLogMessage(sLogFile, LogMsg, "Using a range value of " & crRange.StartValue.ToString & " to " & crRange.EndValue.ToString, WriteEventFiles)
 
                         'Clear the parameters before adding to it, very important! Otherwise, you will see the old parameters in the report.
                         thisParam.CurrentValues.Clear()
-                        pValues.Add(Start)
+                        pValues.Add(crRange)
                     Else
                         dValue = New ParameterDiscreteValue
                         ' $NULL$ becomes a null only when the field allows nulls. Otherwise it

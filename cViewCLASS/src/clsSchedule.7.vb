@@ -11,9 +11,6 @@ Imports cViewCLASS.clsCViewMAIL
 Partial Public Class clsSchedule
     Inherits clsCViewDoc
 
-    ' ************** Crystal Variables
-    ' *********************************************************************************************************
-
     Private Sub DoExport(ByVal sFormat As String, ByVal sLocation As String)
         Dim xOptions As ExportOptions = New ExportOptions()
         Dim DDO As New CrystalDecisions.Shared.DiskFileDestinationOptions
@@ -227,14 +224,14 @@ Partial Public Class clsSchedule
     Private Function MailFileName() As String
         Dim iCount As Integer
         Dim OutFile As String = ""
-        Dim msgbox As String
+        Dim sMailExe As String
         Dim OutboxFolder As String
 
-        msgbox = GetFeatureEXE("cViewMAIL")
-        If msgbox = "" Then
+        sMailExe = GetFeatureEXE("cViewMAIL")
+        If sMailExe = "" Then
             AddLog("cViewMAIL", Now, Now, "ERROR: Cannot find cViewMAIL application", 0)
         End If
-        OutboxFolder = Path.GetDirectoryName(msgbox) & "\Outbox"
+        OutboxFolder = Path.GetDirectoryName(sMailExe) & "\Outbox"
         ' Outbox files are numbered from Mail10000.xml upward, so names keep five digits; the
         ' first name not yet on disk is used.
         iCount = 10000
@@ -315,13 +312,12 @@ Partial Public Class clsSchedule
         Dim sFile() As String
         Dim iPos As Integer
         Dim iBrace As Integer
-        Dim sFmt As String
         Dim sLoc As String
         Dim sStr As String
         Dim asItem() As String
         Dim iLine As Integer
         Dim i As Integer
-        Dim sDnow As Date
+        Dim dtLineStart As Date
 
         If Not File.Exists(MultiRunFile) Then
             AddLog(ReportID, Now, Now, "ERROR: Cannot Find Multirun Control file=" & MultiRunFile, 0)
@@ -335,7 +331,7 @@ Partial Public Class clsSchedule
 
         iCount = 0
         For iLine = iStartItem To UBound(sFile)
-            sDnow = Now
+            dtLineStart = Now
             ' iPos is the 1-based line number used in log messages and folder names.
             iPos = iLine + 1
             ' The comment marker "//" is only tested on lines longer than two characters.
@@ -382,8 +378,7 @@ Partial Public Class clsSchedule
                 ' Reset so that a line with an unmatched destination logs 0 pages instead of the
                 ' previous line's count.
                 CurrentPageCount = 0
-                sFmt = asItem(2)
-                Select Case sFmt
+                Select Case asItem(2)
                     Case "D", "Disk File", "Disk"
                         ' ***
                         ' *** Disk File Destination
@@ -395,7 +390,7 @@ Partial Public Class clsSchedule
                         Else
                             CollectionReportList = CollectionReportList & "|" & sLoc
                         End If
-                        AddLog(ReportID, sDnow, Now, "Multirun has processed line=" & iPos.ToString & " Disk=" & sLoc, CurrentPageCount)
+                        AddLog(ReportID, dtLineStart, Now, "Multirun has processed line=" & iPos.ToString & " Disk=" & sLoc, CurrentPageCount)
                     Case "E", "EMail"
                         ' ***
                         ' *** EMail File Destination
@@ -413,14 +408,14 @@ Partial Public Class clsSchedule
                         ' ServerProcess is not cleared between lines, so an ERROR left by an
                         ' earlier line also stops mail on this line.
                         If ServerProcess.StartsWith("ERROR") = False Then DoMail(asItem(3), sLoc, asItem(4), "", "", asItem(5))
-                        AddLog(ReportID, sDnow, Now, "Multirun has processed line=" & iPos.ToString & " Email=" & sLoc, CurrentPageCount)
+                        AddLog(ReportID, dtLineStart, Now, "Multirun has processed line=" & iPos.ToString & " Email=" & sLoc, CurrentPageCount)
                     Case "P", "Printer"
                         ' ***
                         ' *** Printer Destination
                         ' ***
                         DoPrinter(asItem(4))
                         sLoc = asItem(4)
-                        AddLog(ReportID, sDnow, Now, "Multirun has processed line=" & iPos.ToString & " Printer=" & sLoc, CurrentPageCount)
+                        AddLog(ReportID, dtLineStart, Now, "Multirun has processed line=" & iPos.ToString & " Printer=" & sLoc, CurrentPageCount)
                 End Select
                 iCount += 1
             End If

@@ -427,10 +427,7 @@ Partial Public Class clsSchedule
     End Sub
 
     Private Function GetAppName(ByVal sFile As String) As String
-        Dim sExtension As String
-        'Set file extension
-        sExtension = Path.GetExtension(sFile).ToLower
-        Select Case sExtension
+        Select Case Path.GetExtension(sFile).ToLower
             ' Keep these extensions in step with IsCrystal.
             Case ".rpt", ".rpp"
                 GetAppName = "Crystal Report"
@@ -447,7 +444,7 @@ Partial Public Class clsSchedule
 
     Private Function GetXMLApp(ByVal sFile As String) As String
         Dim xmlApp As New XmlDocument
-        Dim xmlRoot As XmlNode
+        Dim xmlAppNode As XmlNode
 
         ' With no resolver, Load does not fetch external resources such as a DTD named in the
         ' file.
@@ -456,11 +453,11 @@ Partial Public Class clsSchedule
         xmlApp.Load(sFile)
         ' Matches only an Application element directly under the root element, and takes the first
         ' one.
-        xmlRoot = xmlApp.SelectSingleNode("*/Application")
-        If xmlRoot Is Nothing Then
+        xmlAppNode = xmlApp.SelectSingleNode("*/Application")
+        If xmlAppNode Is Nothing Then
             Return "Unknown Application"
         End If
-        Return xmlRoot.InnerText
+        Return xmlAppNode.InnerText
     End Function
 
 

@@ -8,9 +8,7 @@ Public Class myReverserClass : Implements IComparer
 
         ' Compare the two files
 
-        Dim caseInsensitiveComparer As New CaseInsensitiveComparer()
-
-        Compare = caseInsensitiveComparer.Compare(y, x)
+        Compare = New CaseInsensitiveComparer().Compare(y, x)
 
     End Function ' IComparer.Compare
 

@@ -109,11 +109,8 @@ Public Class clsCViewDoc
     ''' unsaved content is discarded.
     ''' </summary>
     Public Sub ClearXML(ByVal sBase As String)
-        Dim strHead As String
-
         xmlDoc = New XmlDocument
-        strHead = Me.XMLHeader(sBase, Me.AppName, Me.AppVersion)
-        xmlDoc.LoadXml(strHead)
+        xmlDoc.LoadXml(Me.XMLHeader(sBase, Me.AppName, Me.AppVersion))
         BaseDoc = sBase
 
         If StackTrace Then WriteEventError(AppName, "XMLDocument cleared at " & Environment.StackTrace)
