@@ -2,7 +2,6 @@ Imports System.IO
 Imports Chelsea
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
     ' used by cViewSERVER to send stats
 
@@ -85,8 +84,8 @@ Partial Public Class clsSchedule
         'business week is defined by weekstart variable
 
         Dim iPos As Integer
-        Dim dtMthAlpha As Date
-        Dim dtMthBeta As Date
+        Dim dtMthNext As Date
+        Dim dtMthThis As Date
         Dim dtMthLast As Date
         Dim dtWkStart As Date
         Dim i, iDOW As Integer
@@ -143,26 +142,26 @@ Partial Public Class clsSchedule
                 ' ReportDynamicTimeZone is empty or the looked-up value has no colon.
                 Return dtToday.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
             Case "today.ly"
-                dtMthAlpha = dtToday.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin())
+                dtMthNext = dtToday.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin())
                 ' AddYears(-1) on 29 February gives 28 February.
-                Return dtMthAlpha.AddYears(-1)
+                Return dtMthNext.AddYears(-1)
             Case "week.start.ty"
                 return dtWkStart.AddDays(offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
             Case "week.start.ly"
-                dtMthAlpha = dtToday.AddYears(-1)
-                iDOW = Weekday(dtMthAlpha, vbSunday)
+                dtMthNext = dtToday.AddYears(-1)
+                iDOW = Weekday(dtMthNext, vbSunday)
                 ' A week start after that weekday steps back seven days, as for this year.
                 If WeekStart > iDOW Then iDOW += 7
-                dtMthAlpha = dtMthAlpha.AddDays(offset + WeekStart-iDOW).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
-                Return dtMthAlpha
+                dtMthNext = dtMthNext.AddDays(offset + WeekStart-iDOW).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                Return dtMthNext
             Case "week.end.ty"
                 Return dtWkStart.AddDays(Offset + 6).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
             Case "week.end.ly"
-                dtMthAlpha = dtToday.AddYears(-1)
-                iDOW = Weekday(dtMthAlpha, vbSunday)
+                dtMthNext = dtToday.AddYears(-1)
+                iDOW = Weekday(dtMthNext, vbSunday)
                 If WeekStart > iDOW Then iDOW += 7
-                dtMthAlpha = dtMthAlpha.AddDays(Offset + 6 + WeekStart - iDOW).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
-                Return dtMthAlpha
+                dtMthNext = dtMthNext.AddDays(Offset + 6 + WeekStart - iDOW).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                Return dtMthNext
             Case "month.start.ty"
                 If MonthLength = 0 Then
                     Return DateSerial(dtToday.Year, dtToday.Month, 1).AddDays(offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
@@ -176,107 +175,107 @@ Partial Public Class clsSchedule
                     If dtToday <= PeriodOne Then
                         Return YearStart.AddDays(offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
-                    dtMthAlpha = PeriodOne.AddDays(1)
-                    dtMthBeta = dtMthAlpha
-                    ' On exit dtMthBeta is the start of the period holding dtToday and dtMthAlpha
+                    dtMthNext = PeriodOne.AddDays(1)
+                    dtMthThis = dtMthNext
+                    ' On exit dtMthThis is the start of the period holding dtToday and dtMthNext
                     ' is the start of the next one. The first period never reaches this loop
                     ' because of the early return above.
-                    Do While dtMthAlpha <= dtToday
+                    Do While dtMthNext <= dtToday
                         i = i + 1
-                        dtMthBeta = dtMthAlpha
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    Return dtMthBeta.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthThis.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "month.start.ly"
                 If MonthLength = 0 Then
-                    dtMthAlpha = DateSerial(dtToday.Year, dtToday.Month, 1).AddDays(offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
-                    Return dtMthAlpha.AddYears(-1)
+                    dtMthNext = DateSerial(dtToday.Year, dtToday.Month, 1).AddDays(offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddYears(-1)
                 ElseIf MonthLength > 0 Then
                     i = 2
                     If dtToday <= PeriodOne Then
-                        dtMthAlpha = YearStart.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
-                        Return dtMthAlpha.AddYears(-1)
+                        dtMthNext = YearStart.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                        Return dtMthNext.AddYears(-1)
                     End If
-                    dtMthAlpha = PeriodOne.AddDays(1)
-                    dtMthBeta = dtMthAlpha
-                    Do While dtMthAlpha <= dtToday
+                    dtMthNext = PeriodOne.AddDays(1)
+                    dtMthThis = dtMthNext
+                    Do While dtMthNext <= dtToday
                         i = i + 1
-                        dtMthBeta = dtMthAlpha
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
                     ' This start is found by walking this year's periods and then shifting by one
                     ' calendar year. month.end.ly instead walks last year's periods from
                     ' PeriodOneLY.
-                    dtMthAlpha = dtMthBeta.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
-                    Return dtMthAlpha.AddYears(-1)
+                    dtMthNext = dtMthThis.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddYears(-1)
                 End If
             Case "month.end.ty"
                 If MonthLength = 0 Then
-                    dtMthAlpha = DateSerial(dtToday.Year, dtToday.Month, 1)
-                    dtMthAlpha = dtMthAlpha.AddMonths(1)
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    dtMthNext = DateSerial(dtToday.Year, dtToday.Month, 1)
+                    dtMthNext = dtMthNext.AddMonths(1)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 ElseIf MonthLength > 0 Then
                     i = 2
                     If dtToday <= PeriodOne Then
                         Return PeriodOne.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
-                    dtMthAlpha = PeriodOne.AddDays(1)
-                    dtMthBeta = dtMthAlpha
-                    Do While dtMthAlpha <= dtToday
+                    dtMthNext = PeriodOne.AddDays(1)
+                    dtMthThis = dtMthNext
+                    Do While dtMthNext <= dtToday
                         i = i + 1
-                        dtMthBeta = dtMthAlpha
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    ' dtMthAlpha is the start of the next period, so one day less is the last day
+                    ' dtMthNext is the start of the next period, so one day less is the last day
                     ' of the period holding dtToday.
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "month.end.ly"
                 If MonthLength = 0 Then
-                    dtMthAlpha = DateSerial(dtToday.Year, dtToday.Month, 1)
-                    dtMthAlpha = dtMthAlpha.AddMonths(1)
-                    dtMthAlpha = dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
-                    Return dtMthAlpha.AddYears(-1)
+                    dtMthNext = DateSerial(dtToday.Year, dtToday.Month, 1)
+                    dtMthNext = dtMthNext.AddMonths(1)
+                    dtMthNext = dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddYears(-1)
                 ElseIf MonthLength > 0 Then
                     i = 2
                     If dtToday <= PeriodOne Then
                         Return PeriodOneLY.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
-                    dtMthAlpha = PeriodOneLY.AddDays(1)
-                    dtMthBeta = dtMthAlpha
+                    dtMthNext = PeriodOneLY.AddDays(1)
+                    dtMthThis = dtMthNext
                     ' Compares last year's period starts with the same day one year back.
-                    Do While dtMthAlpha <= dtToday.AddYears(-1)
+                    Do While dtMthNext <= dtToday.AddYears(-1)
                         i = i + 1
-                        dtMthBeta = dtMthAlpha
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "lastmth.start.ty"
                 If MonthLength = 0 Then
-                    dtMthAlpha = dtToday.AddMonths(-1)
-                    Return DateSerial(dtMthAlpha.Year, dtMthAlpha.Month, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    dtMthNext = dtToday.AddMonths(-1)
+                    Return DateSerial(dtMthNext.Year, dtMthNext.Month, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 Else
                     i = 2
                     If dtToday <= PeriodOne Then 'we are in the "first" period
@@ -289,28 +288,28 @@ Partial Public Class clsSchedule
                             Return PeriodOneLY.AddDays(Offset + 302).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                         End If
                     End If
-                    dtMthAlpha = PeriodOne.AddDays(1)
-                    dtMthBeta = YearStart
+                    dtMthNext = PeriodOne.AddDays(1)
+                    dtMthThis = YearStart
                     dtMthLast = YearStart
-                    ' dtMthLast trails dtMthBeta by one period. Both start at YearStart, so in the
+                    ' dtMthLast trails dtMthThis by one period. Both start at YearStart, so in the
                     ' second period the result is YearStart.
-                    Do While dtMthAlpha <= dtToday
+                    Do While dtMthNext <= dtToday
                         i = i + 1
-                        dtMthLast = dtMthBeta
-                        dtMthBeta = dtMthAlpha
+                        dtMthLast = dtMthThis
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
                     Return dtMthLast.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "lastmth.start.ly"
                 If MonthLength = 0 Then
-                    dtMthAlpha = dtToday.AddMonths(-1).AddYears(-1)
-                    Return DateSerial(dtMthAlpha.Year, dtMthAlpha.Month, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    dtMthNext = dtToday.AddMonths(-1).AddYears(-1)
+                    Return DateSerial(dtMthNext.Year, dtMthNext.Month, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 Else
                     i = 2
                     If dtToday.AddYears(-1) <= PeriodOneLY Then 'we are in the "first" period
@@ -320,164 +319,164 @@ Partial Public Class clsSchedule
                             Return PeriodOneLY.AddYears(-1).AddDays(Offset + 302).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                         End If
                     End If
-                    dtMthAlpha = PeriodOneLY.AddDays(1)
-                    dtMthBeta = YearStart.AddYears(-1)
+                    dtMthNext = PeriodOneLY.AddDays(1)
+                    dtMthThis = YearStart.AddYears(-1)
                     dtMthLast = YearStart.AddYears(-1)
-                    Do While dtMthAlpha <= dtToday.AddYears(-1)
+                    Do While dtMthNext <= dtToday.AddYears(-1)
                         i = i + 1
-                        dtMthLast = dtMthBeta
-                        dtMthBeta = dtMthAlpha
+                        dtMthLast = dtMthThis
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
                     Return dtMthLast.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "lastmth.end.ty"
                 If MonthLength = 0 Then
-                    dtMthAlpha = DateSerial(dtToday.Year, dtToday.Month, 1)
+                    dtMthNext = DateSerial(dtToday.Year, dtToday.Month, 1)
                     ' The first of this month minus one day is the last day of last month. Offset
                     ' - 1 folds that day into the offset.
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 ElseIf MonthLength > 0 Then
                     i = 2
                     If dtToday <= PeriodOne Then
                         Return YearStart.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
-                    dtMthAlpha = PeriodOne.AddDays(1)
-                    dtMthBeta = dtMthAlpha
-                    Do While dtMthAlpha <= dtToday
+                    dtMthNext = PeriodOne.AddDays(1)
+                    dtMthThis = dtMthNext
+                    Do While dtMthNext <= dtToday
                         i = i + 1
-                        dtMthBeta = dtMthAlpha
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    Return dtMthBeta.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthThis.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "lastmth.end.ly"
                 If MonthLength = 0 Then
-                    dtMthAlpha = DateSerial(dtToday.Year - 1, dtToday.Month, 1)
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    dtMthNext = DateSerial(dtToday.Year - 1, dtToday.Month, 1)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 ElseIf MonthLength > 0 Then
                     i = 2
                     If dtToday.AddYears(-1) <= PeriodOneLY Then
                         Return YearStart.AddYears(-1).AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
-                    dtMthAlpha = PeriodOneLY.AddDays(1)
-                    dtMthBeta = dtMthAlpha
-                    Do While dtMthAlpha <= dtToday.AddYears(-1)
+                    dtMthNext = PeriodOneLY.AddDays(1)
+                    dtMthThis = dtMthNext
+                    Do While dtMthNext <= dtToday.AddYears(-1)
                         i = i + 1
-                        dtMthBeta = dtMthAlpha
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    Return dtMthBeta.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthThis.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "nextmth.start.ty"
                 If MonthLength = 0 Then
-                    dtMthAlpha = dtToday.AddMonths(1)
-                    Return DateSerial(dtMthAlpha.Year, dtMthAlpha.Month, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    dtMthNext = dtToday.AddMonths(1)
+                    Return DateSerial(dtMthNext.Year, dtMthNext.Month, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 Else
                     i = 2
-                    dtMthAlpha = PeriodOne.AddDays(1)
+                    dtMthNext = PeriodOne.AddDays(1)
                     ' No first-period check is needed here. If dtToday is on or before PeriodOne
                     ' the loop does not run, and PeriodOne + 1, the second period's start, is
                     ' returned.
-                    Do While dtMthAlpha <= dtToday
+                    Do While dtMthNext <= dtToday
                         i = i + 1
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    Return dtMthAlpha.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "nextmth.start.ly"
                 If MonthLength = 0 Then
-                    dtMthAlpha = dtToday.AddMonths(1)
-                    Return DateSerial(dtMthAlpha.Year - 1, dtMthAlpha.Month, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    dtMthNext = dtToday.AddMonths(1)
+                    Return DateSerial(dtMthNext.Year - 1, dtMthNext.Month, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 Else
                     i = 2
-                    dtMthAlpha = PeriodOneLY.AddDays(1)
-                    Do While dtMthAlpha <= dtToday.AddYears(-1)
+                    dtMthNext = PeriodOneLY.AddDays(1)
+                    Do While dtMthNext <= dtToday.AddYears(-1)
                         i = i + 1
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    Return dtMthAlpha.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "nextmth.end.ty"
                 If MonthLength = 0 Then
-                    dtMthAlpha = DateSerial(dtToday.Year, dtToday.Month, 1)
+                    dtMthNext = DateSerial(dtToday.Year, dtToday.Month, 1)
                     ' The first of this month plus two months, less one day, is the last day of
                     ' next month.
-                    dtMthAlpha = dtMthAlpha.AddMonths(2)
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    dtMthNext = dtMthNext.AddMonths(2)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 ElseIf MonthLength > 0 Then
                     i = 2
                     ' In the first period, next month is the second, which ends 28 days later.
                     If dtToday <= PeriodOne Then
                         Return PeriodOne.AddDays(Offset + 28).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
-                    dtMthAlpha = PeriodOne.AddDays(1)
-                    dtMthBeta = dtMthAlpha
-                    ' This loop tests dtMthBeta, which lags dtMthAlpha by one step, so it runs
+                    dtMthNext = PeriodOne.AddDays(1)
+                    dtMthThis = dtMthNext
+                    ' This loop tests dtMthThis, which lags dtMthNext by one step, so it runs
                     ' once more than the month loops. Example: with dtToday in the second period
-                    ' it exits with dtMthBeta at the third period's start and dtMthAlpha at the
+                    ' it exits with dtMthThis at the third period's start and dtMthNext at the
                     ' fourth's, and the result is the third period's last day.
-                    Do While dtMthBeta <= dtToday
+                    Do While dtMthThis <= dtToday
                         i = i + 1
-                        dtMthBeta = dtMthAlpha
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "nextmth.end.ly"
                 If MonthLength = 0 Then
-                    dtMthAlpha = DateSerial(dtToday.Year - 1, dtToday.Month, 1)
-                    dtMthAlpha = dtMthAlpha.AddMonths(2)
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    dtMthNext = DateSerial(dtToday.Year - 1, dtToday.Month, 1)
+                    dtMthNext = dtMthNext.AddMonths(2)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 ElseIf MonthLength > 0 Then
                     i = 2
                     If dtToday.AddYears(-1) <= PeriodOneLY Then
                         Return PeriodOneLY.AddDays(Offset + 28).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                     End If
-                    dtMthAlpha = PeriodOneLY.AddDays(1)
-                    dtMthBeta = dtMthAlpha
+                    dtMthNext = PeriodOneLY.AddDays(1)
+                    dtMthThis = dtMthNext
                     ' Same lagging test as nextmth.end.ty, applied to last year's periods.
-                    Do While dtMthBeta <= dtToday.AddYears(-1)
+                    Do While dtMthThis <= dtToday.AddYears(-1)
                         i = i + 1
-                        dtMthBeta = dtMthAlpha
+                        dtMthThis = dtMthNext
                         If i > 3 And MonthLength = 2 Then
                             i = 1
-                            dtMthAlpha = dtMthAlpha.AddDays(35)
+                            dtMthNext = dtMthNext.AddDays(35)
                         Else
-                            dtMthAlpha = dtMthAlpha.AddDays(28)
+                            dtMthNext = dtMthNext.AddDays(28)
                         End If
                     Loop
-                    Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                    Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
                 End If
             Case "period1.end.ty"
                 Return PeriodOne.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
@@ -487,17 +486,17 @@ Partial Public Class clsSchedule
                 Return PeriodOneNY.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
             Case "year.end.ty"
                 ' Last day of the fiscal year: one year after YearStart, less one day.
-                dtMthAlpha = YearStart.AddYears(1)
-                Return dtMthAlpha.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                dtMthNext = YearStart.AddYears(1)
+                Return dtMthNext.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
             Case "year.end.ly"
                 ' The day before YearStart is the last day of last fiscal year.
                 Return YearStart.AddDays(Offset - 1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
             Case "year.start.ty"
-                dtMthAlpha = YearStart
-                Return dtMthAlpha.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                dtMthNext = YearStart
+                Return dtMthNext.AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
             Case "year.start.ly"
-                dtMthAlpha = YearStart.AddYears(-1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
-                Return dtMthAlpha.AddDays(Offset)
+                dtMthNext = YearStart.AddYears(-1).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
+                Return dtMthNext.AddDays(Offset)
             Case Else
                 'probably date valued offset!
                 Return DateSerial(1500, 1, 1).AddDays(Offset).AddHours(GetDynamicHour).AddMinutes(GetDynamicMin)
@@ -507,7 +506,7 @@ Partial Public Class clsSchedule
     Private Function GetDynamicHour() As Integer
         If ReportDynamicTimeZone = "" Then Return 0
         Dim s As String
-        Dim s1 As String
+        Dim sHours As String
         Dim iPos As Integer
 
         s = GetTimeZoneValueByCode(ReportDynamicTimeZone)
@@ -519,9 +518,9 @@ Partial Public Class clsSchedule
 
         ' Hours are the text before the colon and minutes the text after it, read separately.
         ' Example: "05:30" gives 5 and 30.
-        s1 = s.Substring(0, iPos)
-        If IsNumeric(s1) Then
-            Return CInt(s1)
+        sHours = s.Substring(0, iPos)
+        If IsNumeric(sHours) Then
+            Return CInt(sHours)
         Else
             Return 0
         End If
@@ -530,7 +529,7 @@ Partial Public Class clsSchedule
     Private Function GetDynamicMin() As Integer
         If ReportDynamicTimeZone = "" Then Return 0
         Dim s As String
-        Dim s2 As String
+        Dim sMinutes As String
         Dim iPos As Integer
 
         s = GetTimeZoneValueByCode(ReportDynamicTimeZone)
@@ -540,11 +539,11 @@ Partial Public Class clsSchedule
             Return 0
         End If
 
-        s2 = s.Substring(iPos + 1)
+        sMinutes = s.Substring(iPos + 1)
 
         ' Minutes take the sign of the hours, so "-05:30" is 5 hours 30 minutes back.
-        If IsNumeric(s2) Then
-            Return If(s.Trim.StartsWith("-"), -CInt(s2), CInt(s2))
+        If IsNumeric(sMinutes) Then
+            Return If(s.Trim.StartsWith("-"), -CInt(sMinutes), CInt(sMinutes))
         Else
             Return 0
         End If

@@ -9,11 +9,9 @@ Imports System.Messaging
 Imports Chelsea.StaticChelsea
 Imports System.Web.Mail
 Partial Public Class clsSchedule
-	Inherits clsCViewDoc
 
     Public Function NextCustomDate(ByVal sCustomFile As String) As Date
         Dim dtDates() As Date
-        Dim dateStr As Date
         Dim i As Integer
         ' 1 Jan 1500 is the "no next run date" value returned on every failure path.
         NextCustomDate = DateSerial(1500, 1, 1)
@@ -42,11 +40,9 @@ Partial Public Class clsSchedule
                 ' text) go through CheckDateField even when IsDate accepts them, so the word is
                 ' resolved against now.
                 If IsDate(sDates(i)) And sDates(i).IndexOf("day ") = -1 Then
-                    dateStr = CDate(sDates(i))
-                    dtDates(i) = dateStr
+                    dtDates(i) = CDate(sDates(i))
                 Else
-                    dateStr = CheckDateField(sDates(i), Now)
-                    dtDates(i) = dateStr
+                    dtDates(i) = CheckDateField(sDates(i), Now)
                 End If
             Next
             ' Unparsable and blank lines hold the 1500 sentinel, which sorts first and fails the
@@ -92,16 +88,16 @@ Partial Public Class clsSchedule
     End Function
 
     Private Function CalcDateField(ByVal sField As String, ByVal sDay As String, ByVal iOffset As Integer, ByVal dtNow As Date) As String
-        Dim dtCalc, dtSunday As Date
+        Dim dtCalc, dtLastSaturday As Date
         Dim iPos As Integer
         CalcDateField = LCase(sField)
         ' Weekday counts Sunday as 1 and Saturday as 7, so this is the Saturday before the current
         ' week's Sunday, at dtNow's time of day. The offsets below count from that Saturday, which
         ' is why "saturday" uses 0.
-        dtSunday = dtNow.AddDays(-Weekday(dtNow))
+        dtLastSaturday = dtNow.AddDays(-Weekday(dtNow))
         iPos = InStr(CalcDateField, sDay)
         If iPos > 0 Then
-            dtCalc = dtSunday.AddDays(iOffset)
+            dtCalc = dtLastSaturday.AddDays(iOffset)
             ' A weekday that has already passed this week moves on seven days, so the word always
             ' becomes the next such day, today included. Example: on Wednesday at 10:00, "monday"
             ' gives next Monday at 10:00 and "wednesday" gives today at 10:00.
@@ -374,7 +370,7 @@ Partial Public Class clsSchedule
 	End Sub
 
     Public Sub VerifyParm(ByVal sRptID As String, ByVal crRpt As ReportDocument)
-        Dim bFound As Boolean
+        Dim bRemove As Boolean
         Dim i, j, iCount As Integer
         Dim xNode As XmlNode
         Dim xList As XmlNodeList
@@ -386,7 +382,7 @@ Partial Public Class clsSchedule
             xNode = xList(i)
             ScanParmNode(xNode)
             If ParameterReportID = sRptID Then
-                bFound = True
+                bRemove = True
                 iCount = crDoc.DataDefinition.ParameterFields.Count
                 ' A report with no parameter fields removes nothing.
                 If iCount > 0 Then
@@ -395,7 +391,7 @@ Partial Public Class clsSchedule
                         ' their subreport's name in ReportName.
                         If crDoc.DataDefinition.ParameterFields(j).ReportName = "" Then
                             If crDoc.DataDefinition.ParameterFields(j).Name = ParameterName Then
-                                bFound = False
+                                bRemove = False
                                 Exit For
                             End If
                         End If
@@ -403,7 +399,7 @@ Partial Public Class clsSchedule
                     ' The saved parameter names no main-report field, so it is dropped. Re-reading
                     ' the list and stepping i back means the node that moved into this position
                     ' gets checked.
-                    If bFound = True Then
+                    If bRemove = True Then
                         xList(i).ParentNode.RemoveChild(xList(i))
                         xList = xmlDoc.GetElementsByTagName("Parameter")
                         i = i - 1
@@ -442,7 +438,7 @@ Partial Public Class clsSchedule
     Private Function CheckListString(ByVal sList As String, ByVal Separator As String) As String
         Dim iStart, iEnd As Integer
         Dim sAddr As String
-        Dim sLine, sContent As String
+        Dim sListFile, sContent As String
         Dim sr As StreamReader
         CheckListString = sList
         sCurrentLists = ""
@@ -452,23 +448,23 @@ Partial Public Class clsSchedule
             ' No complete <...> token is left, so expansion is finished and the digit domain marks
             ' are filled in.
             If iStart = -1 Or iEnd = -1 Or iEnd < iStart Then Return CheckDomain(CheckListString)
-            sLine = CheckListString.Substring(iStart + 1, (iEnd - iStart - 1))
+            sListFile = CheckListString.Substring(iStart + 1, (iEnd - iStart - 1))
             ' The token is removed before the file is read, so a missing list file is logged and
             ' simply drops out of the string.
             CheckListString = CheckListString.Substring(0, iStart) & CheckListString.Substring(iEnd + 1)
-            If InStr(sLine, "\") = 0 Then sLine = xmlDir & "\List\" & sLine
-            If File.Exists(sLine) Then
+            If InStr(sListFile, "\") = 0 Then sListFile = xmlDir & "\List\" & sListFile
+            If File.Exists(sListFile) Then
                 ' A list file met a second time adds nothing more: its entries are already in, and
                 ' its token is gone, so a list that names itself, directly or through another
                 ' list, does not loop.
-                If InStr(sCurrentLists, sLine) > 0 Then Continue Do
-                sCurrentLists = sCurrentLists & "|" & sLine
-                sr = File.OpenText(sLine)
+                If InStr(sCurrentLists, sListFile) > 0 Then Continue Do
+                sCurrentLists = sCurrentLists & "|" & sListFile
+                sr = File.OpenText(sListFile)
                 Using sr
                 Do
                     sContent = sr.ReadLine
                     If sContent Is Nothing Then Exit Do
-                    If sContent.Length > 1 And sContent.StartsWith(Chr(34)) And sContent.EndsWith(Chr(34)) Then sContent = sContent.Substring(1, sContent.Length - 2)
+                    If sContent.Length > 1 And sContent.StartsWith(ControlChars.Quote) And sContent.EndsWith(ControlChars.Quote) Then sContent = sContent.Substring(1, sContent.Length - 2)
                     sContent = sContent.Trim
                     If sContent <> "" Then
                         ' The duplicate test is a substring match, so an entry that already
@@ -484,7 +480,7 @@ Partial Public Class clsSchedule
                 Loop Until sContent Is Nothing
                 End Using
             Else
-                AddLog(CurrentlyProcessingID, Now, Now, "Cannot Find List File: " & sLine, 0)
+                AddLog(CurrentlyProcessingID, Now, Now, "Cannot Find List File: " & sListFile, 0)
             End If
         Loop
     End Function
@@ -504,14 +500,14 @@ Partial Public Class clsSchedule
         Dim i, j, iCount As Integer
         Dim sReport() As String
         Dim sName As String
-        Dim xNode As XmlNodeList = xmlDoc.GetElementsByTagName("ReportID")
+        Dim xList As XmlNodeList = xmlDoc.GetElementsByTagName("ReportID")
         Dim iCollection As Integer = CollectionCount(sThisRpt)
-        If xNode Is Nothing Then
+        If xList Is Nothing Then
             ReDim sReport(0)
             sReport(0) = ""
             Return sReport
         End If
-        If xNode.Count = 0 Then
+        If xList.Count = 0 Then
             ReDim sReport(0)
             sReport(0) = ""
             Return sReport
@@ -519,17 +515,17 @@ Partial Public Class clsSchedule
         ' There is one slot per ReportID plus one, and indexes follow the XML order. Collections,
         ' sThisRpt itself and its collection members leave their slots Nothing, and the last slot
         ' is always Nothing, so callers have to skip Nothing entries.
-        ReDim sReport(xNode.Count)
-        For i = 0 To xNode.Count - 1
-            sName = SearchForTag(xNode(i).ParentNode, "ItemApplication")
-            If sName <> "Collection" And sThisRpt <> xNode(i).InnerText Then
-                sName = SearchForTag(xNode(i).ParentNode, "ReportName")
+        ReDim sReport(xList.Count)
+        For i = 0 To xList.Count - 1
+            sName = SearchForTag(xList(i).ParentNode, "ItemApplication")
+            If sName <> "Collection" And sThisRpt <> xList(i).InnerText Then
+                sName = SearchForTag(xList(i).ParentNode, "ReportName")
                 If iCollection > 0 Then
                     For j = 0 To iCollection - 1
-                        If xNode(i).InnerText = CollectionMember(sThisRpt, j) Then sName = ""
+                        If xList(i).InnerText = CollectionMember(sThisRpt, j) Then sName = ""
                     Next
                 End If
-                If sName <> "" Then sReport(i) = "[" & xNode(i).InnerText & "] " & sName
+                If sName <> "" Then sReport(i) = "[" & xList(i).InnerText & "] " & sName
             End If
         Next
         Return sReport

@@ -8,12 +8,6 @@ Imports System.IO
 Imports Chelsea.StaticChelsea
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
-
-    ' Table Mapping variables
-    ' trigger variables related to the current trigger
-    ' one trigger at a time is read from the schedule and stored here
-
 
     Public Function FindGroupParent(ByVal GroupID As String) As String
 
@@ -56,7 +50,6 @@ Partial Public Class clsSchedule
         'select all groups
         Dim nList As XmlNodeList = xmlDoc.GetElementsByTagName("GroupID")
         Dim sParent As String
-        Dim sRtnGroup As String
 
         If nList.Count = 0 Then Return ""
 
@@ -69,8 +62,7 @@ Partial Public Class clsSchedule
                     ' The parent chain must end at a group with an empty GroupParent, or this
                     ' recursion does not stop. The result runs from root to leaf, e.g.
                     ' "Sales/East". An unknown parent ID yields "", giving "/East".
-                    sRtnGroup = FindGroupPath(sParent)
-                    Return sRtnGroup & "/" & SearchForTag(xNode.ParentNode, "GroupName")
+                    Return FindGroupPath(sParent) & "/" & SearchForTag(xNode.ParentNode, "GroupName")
                 End If
             End If
         Next
@@ -307,7 +299,6 @@ Partial Public Class clsSchedule
         Dim sUserId As String
         Dim sPassword As String
 
-        Dim ex As Exception
 
         ' each connection in the main report
         For i = 0 To crDoc.DataSourceConnections.Count - 1
@@ -421,7 +412,7 @@ Partial Public Class clsSchedule
                         End If
                     Next
 
-                Catch ex
+                Catch ex As Exception
 
                     SaveWebTrace(ex.Message & "<br>" & ex.StackTrace)
                     AddLog(CurrentlyProcessingID, Now, Now, "ERROR=" & ex.Message, 0)
@@ -503,7 +494,7 @@ Partial Public Class clsSchedule
         GetTrigger = nList(iNode).InnerText
 
     End Function
-    Public Sub GetTriggerbyName(ByVal sNode As String)
+    Public Sub GetTriggerbyName(ByVal sTriggerName As String)
         Dim xTrigger As XmlNode
         Dim xTriggers As XmlNode
         Dim xNode As XmlNode
@@ -517,7 +508,7 @@ Partial Public Class clsSchedule
         ' Only the first trigger with this name is read. With no match, all fields stay at their
         ' cleared defaults.
         For Each xTrigger In nList
-            If xTrigger.InnerText = sNode Then
+            If xTrigger.InnerText = sTriggerName Then
 
                 xTriggers = xTrigger.ParentNode
                 For Each xNode In xTriggers.ChildNodes
@@ -564,13 +555,13 @@ Partial Public Class clsSchedule
     End Sub
     Public Sub ParseActionSettings(ByVal xAction As XmlNode)
         ' get settings for the associated action
-        Dim xIsect As XmlNode
-        Dim xIValue As XmlNode
+        Dim xActionItem As XmlNode
+        Dim xActionField As XmlNode
         Dim sItemName As String
         Dim sItemValue As String
 
         ' Actions accumulate across calls until ClearActionValues resets the count.
-        For Each xIsect In xAction
+        For Each xActionItem In xAction
             ' The count rises before the resize, so the arrays always have one spare slot at the
             ' end. After two actions the count is 2, the bounds are 0 to 2, and data sits in 0 and
             ' 1. Every child node of TriggerActions counts as an action.
@@ -580,9 +571,9 @@ Partial Public Class clsSchedule
             ReDim Preserve TriggerActionValue(TriggerActionCount)
             ReDim Preserve TriggerActionMessage(TriggerActionCount)
             ' loop through node set
-            For Each xIValue In xIsect
-                sItemName = xIValue.Name
-                sItemValue = xIValue.InnerText
+            For Each xActionField In xActionItem
+                sItemName = xActionField.Name
+                sItemValue = xActionField.InnerText
                 Select Case sItemName
                     Case "TriggerActionName"
                         TriggerActionName(TriggerActionCount - 1) = sItemValue

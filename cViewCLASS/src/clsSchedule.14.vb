@@ -4,7 +4,6 @@ Option Explicit On
 Imports System.Xml
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
     Public Sub SaveTrigger(ByVal sTrigger As String, ByVal sProp As String, ByVal sVal As String)
         Dim N As XmlNode
@@ -44,18 +43,18 @@ Partial Public Class clsSchedule
         AddXMLElement(xmlDoc, xNode, sProp, sVal)
     End Sub
 
-    Public Sub RemoveTrigger(ByVal sNode As String)
+    Public Sub RemoveTrigger(ByVal sTriggerName As String)
         Dim xTreeTop As XmlNode = xmlDoc.SelectSingleNode("Schedule/Triggers")
         If xTreeTop Is Nothing Then Exit Sub
 
-        Dim xGroup As XmlNode
+        Dim xTriggerItem As XmlNode
         Dim N As XmlNode
-        For Each xGroup In xTreeTop.ChildNodes
-            For Each N In xGroup.ChildNodes
-                If N.Name = "TriggerName" And N.InnerText = sNode Then
+        For Each xTriggerItem In xTreeTop.ChildNodes
+            For Each N In xTriggerItem.ChildNodes
+                If N.Name = "TriggerName" And N.InnerText = sTriggerName Then
                     ' Exits right after the removal so the loop does not go on over a collection
                     ' it just changed. Only the first matching group is removed.
-                    xTreeTop.RemoveChild(xGroup)
+                    xTreeTop.RemoveChild(xTriggerItem)
                     Exit Sub
                 End If
             Next
@@ -64,17 +63,17 @@ Partial Public Class clsSchedule
 
     Public Sub UpdateTriggerAction(ByVal xTrigger As XmlNode)
         Dim i As Integer
-        Dim XGroup As XmlNode
+        Dim xActions As XmlNode
         Dim xTriggerAction As XmlNode
 
         ' Clears the TriggerActions element and rebuilds it from the TriggerAction arrays.
         ' TriggerActionCount steps are written in array order, so each array needs at least that
         ' many entries.
-        For Each XGroup In xTrigger
-            If XGroup.Name = "TriggerActions" Then
-                XGroup.RemoveAll()
+        For Each xActions In xTrigger
+            If xActions.Name = "TriggerActions" Then
+                xActions.RemoveAll()
                 For i = 0 To TriggerActionCount - 1
-                    xTriggerAction = AddXMLElement(xmlDoc, XGroup, "TriggerAction", "")
+                    xTriggerAction = AddXMLElement(xmlDoc, xActions, "TriggerAction", "")
                     ' Type is always written. A blank name, value or message is left out.
                     If TriggerActionName(i) <> "" Then AddXMLElement(xmlDoc, xTriggerAction, "TriggerActionName", TriggerActionName(i))
                     AddXMLElement(xmlDoc, xTriggerAction, "TriggerActionType", TriggerActionType(i))
@@ -171,7 +170,7 @@ Partial Public Class clsSchedule
         Dim xNodeParent As XmlNode = xmlTimeZones.Item(index).ParentNode
         For Each xNode In xNodeParent.ChildNodes
             If xNode.Name = "TimeZoneValue" Then
-                Return (xNode.InnerText)
+                Return xNode.InnerText
             End If
         Next
         Return ""
@@ -189,7 +188,7 @@ Partial Public Class clsSchedule
                 ' the same code.
                 For Each xNodeTOD In xNodeParent
                     If xNodeTOD.Name = "TimeZoneValue" Then
-                        Return (xNodeTOD.InnerText)
+                        Return xNodeTOD.InnerText
                     End If
                 Next
             End If

@@ -11,7 +11,6 @@ Imports CrystalDecisions.Shared
 Imports CrystalDecisions.CrystalReports.Engine
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
 
     Public Sub ParseVersionSettings(ByVal sKey As String, ByVal sText As String)

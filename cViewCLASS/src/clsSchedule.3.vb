@@ -10,7 +10,6 @@ Imports Boards = Chelsea.clsBoards
 Imports Chelsea
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
     '-----------------------------------------------------
     Public Sub SaveVersionSettings(ByVal bSaveFile As Boolean)

@@ -9,7 +9,6 @@ Imports Chelsea.StaticChelsea
 
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
 
     Public Sub ParseRptNode(ByVal sKey As String, ByVal sText As String)

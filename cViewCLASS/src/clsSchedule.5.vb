@@ -3,7 +3,6 @@ Imports Elletra.StaticElletra
 
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
     ''' <summary>
     ''' Writes this object's fields into the given Report node. CheckOutputName and

@@ -10,7 +10,6 @@ Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
     ''' <summary>
     ''' Counts distinct domains across all ReportEmail entries, and returns 0 when there are none.

@@ -9,7 +9,6 @@ Imports Elletra.StaticElletra
 Imports cViewCLASS.clsCViewMAIL
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
     Private Sub DoExport(ByVal sFormat As String, ByVal sLocation As String)
         Dim xOptions As ExportOptions = New ExportOptions()

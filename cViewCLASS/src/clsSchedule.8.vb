@@ -9,7 +9,6 @@ Imports cViewCLASS.clsCViewDoc
 
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
     ''' <summary>
     ''' Writes a key=value batch file for the application and starts it with "@" plus that file's
     ''' path. The schedule then waits until the application exits.
@@ -23,7 +22,6 @@ Partial Public Class clsSchedule
         Dim hWriter As System.IO.StreamWriter
         Dim sMessageFile As String
         Dim sFileName As String
-        Dim ex As Exception
 
         If ExeFile = "" Then
             AddLog(CurrentlyProcessingID, Now(), Now(), "ERROR: Cannot find application for " & ItemApplication, 0)
@@ -99,7 +97,7 @@ Partial Public Class clsSchedule
             hWriter.Close()
 
 
-        Catch ex
+        Catch ex As Exception
             WriteEventError("cViewSERVER", "Error writing file=" & sBatchFile & " Error=" & ex.Message)
             If hWriter IsNot Nothing Then hWriter.Close()
         End Try
@@ -110,7 +108,7 @@ Partial Public Class clsSchedule
             ServerProcess = ItemApplication & " processing started for schedule id " & CurrentlyProcessingID & ": " & CurrentlyProcessing
             hProcess.WaitForExit()
             Threading.Thread.Sleep(100)
-        Catch ex
+        Catch ex As Exception
             ServerProcess = "ERROR Processing Program: " & ex.Message
         End Try
 
@@ -121,9 +119,7 @@ Partial Public Class clsSchedule
 
     End Sub
     Public Sub ProcesscViewMAIL()
-        Dim sMailFolder As String = cViewMAILFolder()
-
-        ProcessMailFolder(sMailFolder)
+        ProcessMailFolder(cViewMAILFolder())
 
     End Sub
     ''' <summary>
@@ -136,7 +132,7 @@ Partial Public Class clsSchedule
     End Function
     Public Sub ProcessBAT()
 
-        Dim iProcess As Process
+        Dim hProcess As Process
         If IO.File.Exists(ReportFile) = False Then
             ServerProcess = "ERROR: Cannot find file=" & ReportFile
             Exit Sub
@@ -145,8 +141,8 @@ Partial Public Class clsSchedule
         Try
             ' The file is started on its own rather than through an application, and the schedule
             ' waits until it exits.
-            iProcess = Process.Start(ReportFile)
-            iProcess.WaitForExit()
+            hProcess = Process.Start(ReportFile)
+            hProcess.WaitForExit()
             ServerProcess = "Success with program: " & ReportFile
         Catch ex As Exception
             ServerProcess = "ERROR Processing Program: " & ex.Message
@@ -160,13 +156,10 @@ Partial Public Class clsSchedule
 
     End Sub
     Private Sub ProcessFileCommand()
-        Dim sFileCommand As String
-
         Try
 
-            sFileCommand = DiskFileCommand
             ' Command names are matched exactly, including case and spaces.
-            Select Case sFileCommand
+            Select Case DiskFileCommand
                 Case "Copy File"
                     ProcessCopyCommand()
                 Case "Move File"
@@ -447,7 +440,6 @@ Partial Public Class clsSchedule
 
     End Sub
     Public Sub ProcessXML()
-        Dim ex As Exception
         Dim hProcess As Process
 
         If IO.File.Exists(ReportFile) = False Then
@@ -468,7 +460,7 @@ Partial Public Class clsSchedule
             hProcess = Process.Start(ExeFile, """" & ReportFile & """")
             hProcess.WaitForExit()
             ServerProcess = "Success with " & ItemApplication & ": " & ReportFile
-        Catch ex
+        Catch ex As Exception
             ServerProcess = "ERROR Processing Program: " & ex.Message
         End Try
 
@@ -483,28 +475,28 @@ Partial Public Class clsSchedule
     ''' 1 followed by "2".
     ''' </summary>
     Private Function CheckCollectionTag(ByVal source As String) As String
-        Dim x, y As Integer
-        Dim sRest As String
+        Dim iField, iPos As Integer
+        Dim sTagChar As String
         Dim sContent As String
         sContent = source
-        y = sContent.ToLower.IndexOf("%c")
-        Do While y >= 0
-            sRest = Mid(sContent, y + 3, 1)
-            x = 0
-            If sRest = "#" Then
-                sContent = sContent.Substring(0, y) & CurrentlyProcessingCollectionIndex.ToString & sContent.Substring(y + 3)
-            ElseIf sRest = "*" Then
-                sContent = sContent.Substring(0, y) & CollectionReportList & sContent.Substring(y + 3)
-            ElseIf IsNumeric(sRest) = True Then
-                x = CInt(sRest)
-                sContent = sContent.Substring(0, y) & CollectionField(x) & sContent.Substring(y + 3)
+        iPos = sContent.ToLower.IndexOf("%c")
+        Do While iPos >= 0
+            sTagChar = Mid(sContent, iPos + 3, 1)
+            iField = 0
+            If sTagChar = "#" Then
+                sContent = sContent.Substring(0, iPos) & CurrentlyProcessingCollectionIndex.ToString & sContent.Substring(iPos + 3)
+            ElseIf sTagChar = "*" Then
+                sContent = sContent.Substring(0, iPos) & CollectionReportList & sContent.Substring(iPos + 3)
+            ElseIf IsNumeric(sTagChar) = True Then
+                iField = CInt(sTagChar)
+                sContent = sContent.Substring(0, iPos) & CollectionField(iField) & sContent.Substring(iPos + 3)
             Else
                 'Skip out
-                sContent = sContent.Substring(0, y) & CollectionField(0) & sContent.Substring(y + 2)
+                sContent = sContent.Substring(0, iPos) & CollectionField(0) & sContent.Substring(iPos + 2)
             End If
             ' The search restarts from the beginning after each substitution, so a substituted
             ' value that itself contains "%c" is expanded again.
-            y = sContent.ToLower.IndexOf("%c")
+            iPos = sContent.ToLower.IndexOf("%c")
         Loop
 
         CheckCollectionTag = sContent

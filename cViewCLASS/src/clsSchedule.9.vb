@@ -5,7 +5,6 @@ Imports System.Security.Principal
 Imports CrystalDecisions.CrystalReports.Engine
 
 Partial Public Class clsSchedule
-    Inherits cViewCLASS.clsCViewDoc
 
 
 
@@ -265,7 +264,6 @@ Partial Public Class clsSchedule
 
     Public Function ServerMsgProcess(ByVal sRemoteFolder As String) As Boolean
         Dim laFiles() As String
-        Dim sFile As String
         Dim iLoop As Integer
 
         ServerMsgProcess = False
@@ -288,8 +286,7 @@ Partial Public Class clsSchedule
         End If
 
         For iLoop = 0 To UBound(laFiles)
-            sFile = laFiles(iLoop)
-            ProcessRemote(sFile)
+            ProcessRemote(laFiles(iLoop))
             ServerMsgProcess = True
         Next
 
@@ -301,7 +298,7 @@ Partial Public Class clsSchedule
     End Function
 
     Public Sub ProcessRemote(ByVal sFile As String)
-        Dim xmlDoc As XmlDocument = New XmlDocument
+        Dim xmlRequest As XmlDocument = New XmlDocument
         Dim xNode, xNode1 As XmlNode
         Dim oLogEntry As NewLog
         Dim oMail As clsCViewMAIL
@@ -310,9 +307,9 @@ Partial Public Class clsSchedule
         CurrentlyProcessing = "Processing Remote Folder " & sFile
 
         Try
-            xmlDoc.XmlResolver = Nothing
-            xmlDoc.Load(sFile)
-            For Each xNode In xmlDoc.ChildNodes
+            xmlRequest.XmlResolver = Nothing
+            xmlRequest.Load(sFile)
+            For Each xNode In xmlRequest.ChildNodes
                 Select Case xNode.Name
                     Case "Remote"
                         For Each xNode1 In xNode.ChildNodes
@@ -373,8 +370,5 @@ Partial Public Class clsSchedule
         oUsers.LoadFile(ServerDir & "\Users.xml", "UserDoc")
         If oUsers.UserExists(RemoteUser) = False Then oUsers.AddUser(RemoteUser, RemotePC, RemoteLicense, RemoteLicenseName)
     End Sub
-
-#Region " Report Document "
-#End Region
 
 End Class

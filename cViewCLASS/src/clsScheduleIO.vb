@@ -1,12 +1,11 @@
 Imports Chelsea.StaticChelsea
 
 Partial Public Class clsSchedule
-    Inherits clsCViewDoc
 
     Public Sub ParseRemoteNode(ByVal sKey As String, ByVal sText As String)
         Dim iPos As Integer
-        Dim xFolder As String
-        Dim xFile() As String
+        Dim sFolder As String
+        Dim sFiles() As String
         Dim i As Integer
         Dim sServiceKey As String
         iPos = sKey.IndexOf(":")
@@ -34,10 +33,10 @@ Partial Public Class clsSchedule
             Case "LoadNewFile"
                 NewReport(sText)
             Case "LoadNewFolder"
-                xFolder = System.IO.Path.GetDirectoryName(sText)
-                xFile = System.IO.Directory.GetFiles(xFolder, "*.rpt")
-                For iPos = 0 To UBound(xFile)
-                    NewReport(xFile(iPos))
+                sFolder = System.IO.Path.GetDirectoryName(sText)
+                sFiles = System.IO.Directory.GetFiles(sFolder, "*.rpt")
+                For iPos = 0 To UBound(sFiles)
+                    NewReport(sFiles(iPos))
                 Next iPos
             Case "RemoveScheduleID"
                 RemoveReport(sText)
@@ -275,14 +274,14 @@ Partial Public Class clsSchedule
             Exit Sub
         End If
         Try
-            Dim xProgram As String
+            Dim sProgram As String
             Dim p As System.Diagnostics.Process
-            xProgram = GetFeatureEXE("cViewMAIL")
-            If xProgram = "" Then
+            sProgram = GetFeatureEXE("cViewMAIL")
+            If sProgram = "" Then
                 AddLog("cViewMAIL", Now, Now, "Error: Not configured as a cViewSERVER application")
                 Exit Sub
             End If
-            p = System.Diagnostics.Process.Start(xProgram, """" & sFolder & """")
+            p = System.Diagnostics.Process.Start(sProgram, """" & sFolder & """")
             p.WaitForExit()
             AddLog("cViewMAIL", Now, Now, "Success mail folder processing: " & sFolder)
         Catch ex As Exception
@@ -332,17 +331,17 @@ Partial Public Class clsSchedule
 
     Public Function GetApplicationTag() As String
         Dim xNodes As System.Xml.XmlNodeList
-        Dim x As String
-        Dim j As Integer
+        Dim sApp As String
+        Dim iDot As Integer
         Try
             xNodes = xmlDoc.GetElementsByTagName("Application")
             If xNodes Is Nothing Then Return ""
-            x = xNodes(0).InnerText.ToLower
-            j = x.IndexOf(".")
-            If j = -1 Then
-                Return x
+            sApp = xNodes(0).InnerText.ToLower
+            iDot = sApp.IndexOf(".")
+            If iDot = -1 Then
+                Return sApp
             Else
-                Return x.Substring(0, j)
+                Return sApp.Substring(0, iDot)
             End If
         Catch ex As Exception
             Return ""
@@ -350,19 +349,19 @@ Partial Public Class clsSchedule
     End Function
 
     Public Sub RefreshPrinterList()
-        Dim s As String
-        Dim r As System.Xml.XmlNode
-        Dim t As System.Xml.XmlNode
-        t = xmlDoc.SelectSingleNode("Schedule")
-        r = xmlDoc.SelectSingleNode("Schedule/ServerPrinters")
-        If r Is Nothing = False Then
-            t.RemoveChild(r)
+        Dim sPrinter As String
+        Dim xPrinters As System.Xml.XmlNode
+        Dim xSchedule As System.Xml.XmlNode
+        xSchedule = xmlDoc.SelectSingleNode("Schedule")
+        xPrinters = xmlDoc.SelectSingleNode("Schedule/ServerPrinters")
+        If xPrinters IsNot Nothing Then
+            xSchedule.RemoveChild(xPrinters)
         End If
-        r = AddXMLElement(xmlDoc, t, "ServerPrinters", "")
+        xPrinters = AddXMLElement(xmlDoc, xSchedule, "ServerPrinters", "")
         Try
-            For Each s In System.Drawing.Printing.PrinterSettings.InstalledPrinters()
-                AddXMLElement(xmlDoc, r, "MyPrinter", s)
-            Next s
+            For Each sPrinter In System.Drawing.Printing.PrinterSettings.InstalledPrinters()
+                AddXMLElement(xmlDoc, xPrinters, "MyPrinter", sPrinter)
+            Next sPrinter
             AddLog("SERVER", Now, Now, "Printer list rebuilt. " & _
             System.Drawing.Printing.PrinterSettings.InstalledPrinters.Count.ToString _
             & " printers available in the schedule")
@@ -432,14 +431,14 @@ Partial Public Class clsSchedule
         xLog = Nothing
     End Sub
 
-    Public Sub AddLogEntry(ByVal sLog As NewLog)
+    Public Sub AddLogEntry(ByVal oLogEntry As NewLog)
         Dim xLog As clsLog
         xLog = New clsLog
         xLog.ReportList = NameList()
         xLog.AppName = AppName
         xLog.AppVersion = AppVersion
         xLog.LoadFile(xmlDir & "\cViewLOG.xml", "cViewLogDoc")
-        xLog.Add(sLog.LogReportID, sLog.LogStart, sLog.LogFinish, sLog.LogText, sLog.LogPages, WriteEventFiles)
+        xLog.Add(oLogEntry.LogReportID, oLogEntry.LogStart, oLogEntry.LogFinish, oLogEntry.LogText, oLogEntry.LogPages, WriteEventFiles)
         xLog = Nothing
     End Sub
 
