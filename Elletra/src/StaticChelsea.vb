@@ -1,5 +1,5 @@
 ' Helper module Chelsea.StaticChelsea: written for this project from what its callers in
-' 001_cViewCLASS and 003_cView need. Members that Elletra.StaticElletra also carries hand on
+' cViewCLASS and cView need. Members that Elletra.StaticElletra also carries hand on
 ' to it.
 Imports System.Xml
 Imports E = Elletra.StaticElletra

@@ -1,5 +1,5 @@
 ' Helper module Elletra.StaticElletra: written for this project from what its callers in
-' cViewCLASS, cViewSERVER12 and 003_cView need. Chelsea.StaticChelsea hands its
+' cViewCLASS, cViewSERVER12 and cView need. Chelsea.StaticChelsea hands its
 ' members of the same name on to these.
 Imports System.IO
 Imports System.Text
