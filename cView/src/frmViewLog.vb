@@ -1,5 +1,4 @@
 Partial Public Class frmViewLog
-	Inherits System.Windows.Forms.Form
 
 	Public Sub New()
 		MyBase.New()

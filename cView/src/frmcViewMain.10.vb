@@ -2,7 +2,6 @@ Imports System.IO
 Imports Chelsea.StaticChelsea
 
 Partial Public Class frmcViewMain
-    Inherits System.Windows.Forms.Form
 
     Private Sub LoadDriveList(ByVal sFind As String)
         Dim i As Integer
@@ -136,15 +135,15 @@ Partial Public Class frmcViewMain
         Dim i As Integer
         Dim sItem As String
         Dim iSelected As Integer = 0
-        Dim _GroupList() As String
+        Dim _CollectionList() As String
 
         cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         cmbRemote.Items.Add("")
-        _GroupList = xmlServer.CollectionList
-        For i = 0 To UBound(_GroupList)
+        _CollectionList = xmlServer.CollectionList
+        For i = 0 To UBound(_CollectionList)
             sItem = ""
-            If _GroupList(i) IsNot Nothing Then sItem = _GroupList(i)
+            If _CollectionList(i) IsNot Nothing Then sItem = _CollectionList(i)
             If sItem <> "" Then
                 cmbRemote.Items.Add(sItem)
             End If
@@ -159,7 +158,7 @@ Partial Public Class frmcViewMain
         Dim iItems As Integer
         Dim i As Integer
         Dim iSelected As Integer = 0
-        Dim sParamList As String
+        Dim sParamName As String
         iItems = xmlServer.ParamCount(SID)
         cmbRemote.Text = ""
         cmbRemote.Items.Clear()
@@ -174,9 +173,9 @@ Partial Public Class frmcViewMain
         For i = 0 To iItems - 1
             xmlServer.FindParm(SID, i)
             ' Entries take the form "{?name}", so sCurrentParm must use the same form to match.
-            sParamList = "{?" & xmlServer.ParameterName & "}"
-            cmbRemote.Items.Add(sParamList)
-            If sParamList = sCurrentParm Then
+            sParamName = "{?" & xmlServer.ParameterName & "}"
+            cmbRemote.Items.Add(sParamName)
+            If sParamName = sCurrentParm Then
                 iSelected = cmbRemote.Items.Count - 1
             End If
         Next
@@ -206,15 +205,15 @@ Partial Public Class frmcViewMain
     Private Sub LoadNotifyList(ByVal sFind As String)
         Dim i As Integer
         Dim iSelected As Integer = 0
-        Dim _GroupList() As String
+        Dim _NotifyList() As String
         cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         cmbRemote.Items.Add("")
-        _GroupList = xmlServer.NotifyList
-        For i = 0 To UBound(_GroupList)
-            If _GroupList(i) <> "" Then cmbRemote.Items.Add(_GroupList(i))
+        _NotifyList = xmlServer.NotifyList
+        For i = 0 To UBound(_NotifyList)
+            If _NotifyList(i) <> "" Then cmbRemote.Items.Add(_NotifyList(i))
             ' Matching ignores case.
-            If _GroupList(i).ToLower = sFind.ToLower Then iSelected = cmbRemote.Items.Count - 1
+            If _NotifyList(i).ToLower = sFind.ToLower Then iSelected = cmbRemote.Items.Count - 1
         Next
         If cmbRemote.Items.Count > 0 Then cmbRemote.SelectedIndex = iSelected
     End Sub
@@ -281,9 +280,8 @@ Partial Public Class frmcViewMain
     Private Sub DisplayItemCalendar()
         'Load active Customer Calendar File
         Dim sCalFile As String = xmlServer.CustomCalendarFile
-        Dim iChr As Integer
+        Dim iLine As Integer
         Dim dtDate() As Date
-        Dim dDate As Date
         If sCalFile = "" Then
             MsgBox("No Customer Calendar File Specified", MsgBoxStyle.Exclamation, "Display Custom Calendar")
             Exit Sub
@@ -299,38 +297,36 @@ Partial Public Class frmcViewMain
         ' A read or parse error is shown. The grid still shows the rows loaded before the failure.
         Try
             Dim objReader As New StreamReader(sCalFile)
-            Dim sPeople As String = objReader.ReadToEnd
+            Dim sCalendarText As String = objReader.ReadToEnd
             objReader.Close()
             ' Lines are split on CR+LF only, so a file with bare LF line endings is read as one
             ' long line.
-            Dim _Dates() As String = Split(sPeople, vbCrLf)
+            Dim _Dates() As String = Split(sCalendarText, vbCrLf)
             Dim sDate As String
             ReDim dtDate(UBound(_Dates))
-            For iChr = 0 To UBound(_Dates)
+            For iLine = 0 To UBound(_Dates)
                 ' DateSerial(1500, 1, 1) marks a line as unresolved. The year > 1900 test below
                 ' turns it, or any other early date, into "Invalid Format".
-                dtDate(iChr) = DateSerial(1500, 1, 1)
-                sDate = _Dates(iChr)
+                dtDate(iLine) = DateSerial(1500, 1, 1)
+                sDate = _Dates(iLine)
                 ' Text holding "day " is never parsed directly, even if IsDate accepts it. It goes
                 ' to CheckDateField and is resolved against Now.
                 If IsDate(sDate) And (sDate.IndexOf("day ") = -1) Then
-                    dDate = CDate(sDate)
-                    dtDate(iChr) = dDate
+                    dtDate(iLine) = CDate(sDate)
                 Else
-                    dDate = xmlServer.CheckDateField(sDate, Now)
-                    dtDate(iChr) = dDate
+                    dtDate(iLine) = xmlServer.CheckDateField(sDate, Now)
                 End If
             Next
             ' Array.Sort sorts by date and moves each line text along with its date, so the grid
             ' is in date order.
             Array.Sort(dtDate, _Dates)
-            For iChr = 0 To UBound(_Dates)
-                If Year(dtDate(iChr)) > 1900 Then
-                    LoadGridRow(_Dates(iChr), DateTimeFormat(dtDate(iChr)), "", "")
+            For iLine = 0 To UBound(_Dates)
+                If Year(dtDate(iLine)) > 1900 Then
+                    LoadGridRow(_Dates(iLine), DateTimeFormat(dtDate(iLine)), "", "")
                 Else
                     ' Blank lines, such as a trailing CR+LF, are dropped rather than reported as
                     ' invalid.
-                    If _Dates(iChr) <> "" Then LoadGridRow(_Dates(iChr), "Invalid Format", "", "")
+                    If _Dates(iLine) <> "" Then LoadGridRow(_Dates(iLine), "Invalid Format", "", "")
                 End If
             Next
         Catch Ex As Exception
@@ -417,8 +413,7 @@ Partial Public Class frmcViewMain
             ' The table loads after Show, so the window appears before its data arrives.
             fLog.LoadLogTable()
         Catch ex As Exception
-            Dim sMsg As String = ex.Message
-            MsgBox(sMsg, MsgBoxStyle.Exclamation, "View Log")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "View Log")
         End Try
     End Sub
 

@@ -2,7 +2,6 @@ Imports Elletra
 Imports cViewCLASS
 
 Partial Public Class frmcViewMain
-    Inherits System.Windows.Forms.Form
 
 #Region " Command Menu Code "
     Private Sub mnuInsertApplication_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuInsertApplication.Click
@@ -16,11 +15,9 @@ Partial Public Class frmcViewMain
         dlgOpen.Filter = "Executable (*.EXE)|*.EXE"
         If dlgOpen.ShowDialog() = Windows.Forms.DialogResult.OK Then
             sName = dlgOpen.FileName
-            Dim sFilecopy As String
             ' The entry name is the file name without extension, for example "C:\Tools\Export.exe"
             ' registers as "Export" with the full path kept.
-            sFilecopy = System.IO.Path.GetFileNameWithoutExtension(sName)
-            xmlServer.InsertServerApplication(sFilecopy, sName)
+            xmlServer.InsertServerApplication(System.IO.Path.GetFileNameWithoutExtension(sName), sName)
             DisplayServerFeatures()
         End If
     End Sub
@@ -446,21 +443,21 @@ Partial Public Class frmcViewMain
         Dim row As Integer
         Dim sKey As String
         Dim sLabel As String
-        Dim sValue As String
-        Dim sParms As String
+        Dim sTag As String
+        Dim sFormat As String
 
         row = dgSchedule.CurrentCell.RowNumber
         sKey = dgSchedule(row, 0).ToString
         sLabel = dgSchedule(row, 1).ToString
-        sValue = dgSchedule(row, 2).ToString
-        sParms = dgSchedule(row, 3).ToString
+        sTag = dgSchedule(row, 2).ToString
+        sFormat = dgSchedule(row, 3).ToString
 
         ' Only parameter rows, whose key starts with "{?", can be repeated.
         If Not sKey.StartsWith("{?") Then Exit Sub
 
         ' The new row keeps the key and columns 2 and 3 but leaves column 1, the value, blank for
         ' the user.
-        LoadGridRow(sKey, "", sValue, sParms)
+        LoadGridRow(sKey, "", sTag, sFormat)
         DisplayGrid(dgSchedule.CaptionText)
 
         ' The cursor moves to column 1 of the appended row. Rows.Count - 1 is its index, for
@@ -516,7 +513,7 @@ Partial Public Class frmcViewMain
     Private Sub mnuRemoveParm_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuRemoveParm.Click
         Dim row As Integer
         Dim rows As Integer
-        Dim col As Integer
+        Dim iRow As Integer
         Dim sKey As String
 
         ' Row 0 is also excluded, not just the no-row case.
@@ -528,8 +525,8 @@ Partial Public Class frmcViewMain
 
         rows = 0
         ' The loop walks every grid row, counting rows that share this parameter key.
-        For col = 0 To dtGrid.Rows.Count - 1
-            If dgSchedule(col, 0).ToString = sKey Then rows += 1
+        For iRow = 0 To dtGrid.Rows.Count - 1
+            If dgSchedule(iRow, 0).ToString = sKey Then rows += 1
         Next
 
         ' Each parameter keeps at least one row. With three "{?Region}" rows, two can be removed

@@ -17,7 +17,6 @@ Imports Chelsea
 Imports cViewCLASS
 
 Partial Public Class frmcViewMain
-	Inherits System.Windows.Forms.Form
 
 #Region " this region is a customer Support section "
 
@@ -35,30 +34,30 @@ Partial Public Class frmcViewMain
     End Sub
 
     Private Sub mnuNewMultiComment_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuNewMultiComment.Click
-        Dim noNode As TreeNode
+        Dim nNode As TreeNode
         Dim sTag As String
         Dim iNewLine As Integer
 
         'Which node is the currently selected one?
-        noNode = tvSchedule.SelectedNode
+        nNode = tvSchedule.SelectedNode
 
-        sTag = noNode.Tag.ToString
+        sTag = nNode.Tag.ToString
         ' Comment lines are added only from within a multi-run list. The walk goes forward through
         ' the siblings to the "NewMultiLine" placeholder and stops when there are no more
         ' siblings.
         If sTag.StartsWith("MultiLine") Or sTag.StartsWith("NewMultiLine") Then
             'Loop through until reach the New line
             Do While sTag.StartsWith("NewMultiLine") = False
-                noNode = noNode.NextNode
-                If noNode Is Nothing Then Exit Sub
+                nNode = nNode.NextNode
+                If nNode Is Nothing Then Exit Sub
 
-                sTag = noNode.Tag.ToString
+                sTag = nNode.Tag.ToString
                 If sTag.StartsWith("NewMultiLine") Then
                     ' The placeholder takes its line before it is selected, so that the selection
                     ' shows this line instead of adding another.
-                    iNewLine = NewMultiLineComment(noNode)
+                    iNewLine = NewMultiLineComment(nNode)
 
-                    tvSchedule.SelectedNode = noNode
+                    tvSchedule.SelectedNode = nNode
 
                     DisplayMultiLine(iNewLine)
 
@@ -70,29 +69,29 @@ Partial Public Class frmcViewMain
     End Sub
 
     Private Sub mnuNewMultiLine_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuNewMultiLine.Click
-        Dim noNode As TreeNode
+        Dim nNode As TreeNode
         Dim sTag As String
         Dim iNewLine As Integer
 
         'Which node is the currently selected one?
-        noNode = tvSchedule.SelectedNode
+        nNode = tvSchedule.SelectedNode
 
-        sTag = noNode.Tag.ToString
+        sTag = nNode.Tag.ToString
         ' The walk goes forward through the siblings to the first "NewMultiLine" placeholder, and
         ' the new line is inserted there. If no placeholder follows, nothing is added.
         If sTag.StartsWith("Multi") Or sTag.StartsWith("NewMulti") Then
             'Loop through until reach the New line
             Do While sTag.StartsWith("NewMultiLine") = False
-                noNode = noNode.NextNode
-                If noNode Is Nothing Then Exit Sub
+                nNode = nNode.NextNode
+                If nNode Is Nothing Then Exit Sub
 
-                sTag = noNode.Tag.ToString
+                sTag = nNode.Tag.ToString
                 If sTag.StartsWith("NewMultiLine") Then
                     ' The placeholder takes its line before it is selected, so that the selection
                     ' shows this line instead of adding another.
-                    iNewLine = NewMultiLine(noNode)
+                    iNewLine = NewMultiLine(nNode)
 
-                    tvSchedule.SelectedNode = noNode
+                    tvSchedule.SelectedNode = nNode
 
                     DisplayMultiLine(iNewLine)
 
@@ -327,7 +326,6 @@ Partial Public Class frmcViewMain
     Private Sub mnuSendChelsea_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSendChelsea.Click
         'Send the schedule file to support for faults analysis
         Dim clsMail As New clsCViewMAIL
-        Dim ex As Exception
 
         ' Only an explicit Yes sends the files.
         If MsgBox("Confirm you want to send the schedule files to Contoso Systems?", _
@@ -349,7 +347,7 @@ Partial Public Class frmcViewMain
 
             MsgBox("Files sent to Contoso Systems", MsgBoxStyle.OkOnly, "Send Files")
 
-        Catch ex
+        Catch ex As Exception
             ' The message and the stack trace are joined with "<br>" because they go into the web
             ' trace.
             xmlServer.SaveWebTrace(ex.Message & "<br>" & ex.StackTrace)
@@ -422,7 +420,7 @@ Partial Public Class frmcViewMain
     End Sub
 
     Private Sub mnuRenameGroup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuRenameGroup.Click
-        Dim noNode As TreeNode
+        Dim nNode As TreeNode
         Dim sTag As String
         Dim sTitle As String
         Dim iPos As Integer
@@ -430,9 +428,9 @@ Partial Public Class frmcViewMain
         Dim sGroupID As String
         Dim sInput As String
 
-        noNode = tvSchedule.SelectedNode
-        sTag = noNode.Tag.ToString
-        sTitle = noNode.Text
+        nNode = tvSchedule.SelectedNode
+        sTag = nNode.Tag.ToString
+        sTitle = nNode.Text
 
         If sTag Is Nothing Then sTag = ""
 
@@ -471,14 +469,14 @@ Partial Public Class frmcViewMain
     End Sub
 
     Private Sub mnuRemoveGroup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuRemoveGroup.Click
-        Dim noNode As TreeNode
+        Dim nNode As TreeNode
         Dim sTag As String
         Dim iPos As Integer
         Dim sType As String
         Dim sGroupID As String
 
-        noNode = tvSchedule.SelectedNode
-        sTag = noNode.Tag.ToString
+        nNode = tvSchedule.SelectedNode
+        sTag = nNode.Tag.ToString
 
         If sTag Is Nothing Then sTag = ""
 
@@ -573,7 +571,7 @@ Partial Public Class frmcViewMain
                 dtRemote.Visible = False
                 udRemote.Visible = False
                 cmbRemote.Visible = False
-                dgSchedule.Item(dgSchedule.CurrentCell.RowNumber, 1) = dlgsave.FileName
+                dgSchedule.Item(dgSchedule.CurrentCell.RowNumber, 1) = dlgSave.FileName
 
         End Select
 
@@ -695,7 +693,6 @@ Partial Public Class frmcViewMain
         ' offers.
         sTag = dgSchedule.Item(iRowNum, 3).ToString
         Call ShowGridMenus(sTag)
-        Exit Sub
 
     End Sub
 
@@ -779,12 +776,9 @@ Partial Public Class frmcViewMain
     End Sub
 
     Private Sub mnuEditConfig_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuEditConfig.Click
-        Dim sAppDir As String
-
         Call ClearGridTable()
 
-        sAppDir = AppDir
-        If File.Exists(sAppDir & "\cViewSERVER12.cfg") Then
+        If File.Exists(AppDir & "\cViewSERVER12.cfg") Then
             Call LoadGridRow("Configuration File", "Installed", "", "")
         Else
             Call LoadGridRow("Configuration File", "Not used", "", "")
@@ -902,7 +896,6 @@ Partial Public Class frmcViewMain
         mnuSortLastRun.Checked = False
         mnuSortFreq.Checked = False
         mnuSortGroup.Checked = False
-        mnuSortName.Checked = False
 
         Select Case sSort
             Case "ReportName"
@@ -924,12 +917,9 @@ Partial Public Class frmcViewMain
     End Sub
 
     Private Sub mnuHideMembers_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuHideMembers.Click
-        Dim bFlag As Boolean
-
-        bFlag = mnuHideMembers.Checked
         ' The tick is toggled first, and the registry value is written from the new state as the
         ' text "True" or "False".
-        mnuHideMembers.Checked = Not bFlag
+        mnuHideMembers.Checked = Not mnuHideMembers.Checked
 
         If mnuHideMembers.Checked Then
             SetUserReg("Software\Chelsea Technologies\cViewREMOTE12\MainForm", "HideMembers", "True")

@@ -13,11 +13,6 @@ Imports cView.RMain
 Imports Elletra.StaticElletra
 
 Partial Public Class frmcViewMain
-    Inherits System.Windows.Forms.Form
-
-#Region " Windows Form Designer generated code "
-#End Region
-
 
     Private Sub SaveDatatoServer()
         Dim PrefX, PrefS As String
@@ -232,7 +227,7 @@ Partial Public Class frmcViewMain
     ''' </summary>
     Private Function GetParmList(ByVal sParm As String) As String
         Dim ir As Integer
-        Dim oldstring, sParmRange As String
+        Dim sRowParm, sParmRange As String
         Dim sList As String = ""
         Dim sArray() As String
         Dim sParmName As String
@@ -241,15 +236,15 @@ Partial Public Class frmcViewMain
         sParmRange = GetParmRange(sParm)
         If sParmRange = "" Then
             For ir = 0 To dtGrid.Rows.Count - 1
-                oldstring = GetParmName(dgSchedule.Item(ir, 0).ToString)
-                If oldstring = sParmName Then
+                sRowParm = GetParmName(dgSchedule.Item(ir, 0).ToString)
+                If sRowParm = sParmName Then
                     sList &= "|" & dgSchedule.Item(ir, 1).ToString
                 End If
             Next
         Else
             For ir = 0 To dtGrid.Rows.Count - 1
-                oldstring = dgSchedule.Item(ir, 0).ToString
-                If oldstring = sParm Then
+                sRowParm = dgSchedule.Item(ir, 0).ToString
+                If sRowParm = sParm Then
                     Return dgSchedule.Item(ir, 1).ToString
                 End If
             Next

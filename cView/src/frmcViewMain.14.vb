@@ -4,7 +4,6 @@ Imports System.ServiceProcess
 Imports Elletra.StaticElletra
 
 Partial Public Class frmcViewMain
-	Inherits System.Windows.Forms.Form
 
     Private Sub LoadServer(ByVal FName As String)
         Dim sType As String
@@ -68,7 +67,7 @@ Partial Public Class frmcViewMain
     End Sub
 
     Public Sub InstallService(ByVal bInstall As Boolean)
-        Dim command, params As String
+        Dim command, sCaption As String
         Dim svc As ServiceController
         Dim svs() As ServiceController
         Dim bInstalled As Boolean
@@ -78,10 +77,10 @@ Partial Public Class frmcViewMain
 
         If bInstall Then
             command = "InstallUtil.exe cViewSERVER12.exe"
-            params = "Install Service"
+            sCaption = "Install Service"
         Else
             command = "InstallUtil.exe cViewSERVER12.exe /u"
-            params = "Uninstall Service"
+            sCaption = "Uninstall Service"
         End If
 
         ' Service names are compared case-insensitively. The check stops the installer running for
@@ -95,19 +94,19 @@ Partial Public Class frmcViewMain
             End If
         Next
         If bInstall And bInstalled Then
-            MsgBox("cViewSERVER12 already installed as a service", MsgBoxStyle.OkOnly, params)
+            MsgBox("cViewSERVER12 already installed as a service", MsgBoxStyle.OkOnly, sCaption)
             Exit Sub
         ElseIf Not bInstall And Not bInstalled Then
-            MsgBox("cViewSERVER12 not currently installed as a service", MsgBoxStyle.OkOnly, params)
+            MsgBox("cViewSERVER12 not currently installed as a service", MsgBoxStyle.OkOnly, sCaption)
             Exit Sub
         End If
 
         If Not File.Exists(AppDir & "\cViewSERVER12.exe") Then
-            MsgBox("Cannot find cViewSERVER12", MsgBoxStyle.Exclamation, params)
+            MsgBox("Cannot find cViewSERVER12", MsgBoxStyle.Exclamation, sCaption)
             Exit Sub
         End If
         If Not File.Exists(AppDir & "\InstallUtil.exe") Then
-            MsgBox("Cannot find service installer", MsgBoxStyle.Exclamation, params)
+            MsgBox("Cannot find service installer", MsgBoxStyle.Exclamation, sCaption)
             Exit Sub
         End If
 
@@ -141,9 +140,9 @@ Partial Public Class frmcViewMain
         Next
         If Not bInstall Then
             If bInstalled Then
-                MsgBox("Failed to remove service", MsgBoxStyle.Exclamation, params)
+                MsgBox("Failed to remove service", MsgBoxStyle.Exclamation, sCaption)
             Else
-                MsgBox("cViewSERVER12 service no longer installed", MsgBoxStyle.OkOnly, params)
+                MsgBox("cViewSERVER12 service no longer installed", MsgBoxStyle.OkOnly, sCaption)
             End If
         End If
 

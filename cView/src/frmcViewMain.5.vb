@@ -7,7 +7,6 @@ Imports Elletra.clsDynaPDF
 Imports Elletra.StaticElletra
 
 Partial Public Class frmcViewMain
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Closing the main form ends the whole application, including any other forms still open.
@@ -111,7 +110,7 @@ Partial Public Class frmcViewMain
 #Region " Utility Functions "
 
     Private Sub WriteInstallFiles()
-        PutFileString(RMain.AppDir & "\InstallService.bat", "cd /d """ & RMain.AppDir & """" & vbCrLf & "InstallUtil.exe cViewSERVER12.exe" & vbCrLf & "sc description cViewSERVER12 " & Chr(34) & "Schedule Crystal Reports and Database Utilities" & Chr(34))
+        PutFileString(RMain.AppDir & "\InstallService.bat", "cd /d """ & RMain.AppDir & """" & vbCrLf & "InstallUtil.exe cViewSERVER12.exe" & vbCrLf & "sc description cViewSERVER12 " & ControlChars.Quote & "Schedule Crystal Reports and Database Utilities" & ControlChars.Quote)
         PutFileString(RMain.AppDir & "\RemoveService.bat", "cd /d """ & RMain.AppDir & """" & vbCrLf & "InstallUtil.exe cViewSERVER12.exe /u" & vbCrLf)
     End Sub
 
@@ -457,7 +456,7 @@ Partial Public Class frmcViewMain
     Private Sub LoadRptTree()
 
         Dim sSort As String
-        Dim Farray() As String
+        Dim sGroupIDs() As String
         Dim nGroup As TreeNode
         Dim sList() As String
         Dim iTreePos As Integer
@@ -494,11 +493,11 @@ Partial Public Class frmcViewMain
 
         If sSort = "ReportGroup" Then
             'add groups
-            Farray = xmlServer.GroupList
+            sGroupIDs = xmlServer.GroupList
             ' A parent group must come earlier in GroupList than its children, since its node is
             ' looked up by tag while adding.
-            For iTreePos = 0 To UBound(Farray)
-                sGroupID = Farray(iTreePos)
+            For iTreePos = 0 To UBound(sGroupIDs)
+                sGroupID = sGroupIDs(iTreePos)
                 If Not sGroupID Is Nothing Then
                     sParentGroupID = xmlServer.FindGroupParent(sGroupID)
                     sGroupName = xmlServer.FindGroupName(sGroupID)

@@ -13,16 +13,13 @@ Imports Elletra
 Imports Microsoft.Win32
 
 Partial Public Class frmcViewMain
-    Inherits System.Windows.Forms.Form
 
     Private Sub LoadTriggerTree()
-        Dim xe As Exception
-
         Try
             ' A Connect.xml that fails to load is traced and logged, and the trigger tree is still
             ' built.
             xmlServer.LoadConnect()
-        Catch xe
+        Catch xe As Exception
             xmlServer.SaveWebTrace(xe.Message & "<br>" & xe.StackTrace)
             xmlServer.AddLog("REMOTE", Now(), Now(), "Invalid format for Connect.xml- file will be rebuilt", 0)
         End Try
@@ -181,9 +178,7 @@ Partial Public Class frmcViewMain
                 End If
 
             Case "NewMultiLine"
-                Dim iLineID As Integer
-                iLineID = NewMultiLine(sNode)
-                DisplayMultiLine(iLineID)
+                DisplayMultiLine(NewMultiLine(sNode))
             Case "Members" : DisplayMembers(sSelected)
             Case "CollectionFields" : DisplayCollectionFields(sSelected)
             Case "Group" : DisplayGroup(sSelected)
@@ -339,19 +334,19 @@ DisplayIt:
 
     Private Sub DisplayAllConnects()
         Dim iConnects As Integer
-        Dim zx As Integer
+        Dim iConnect As Integer
         Dim sName As String
 
         iConnects = xmlServer.ConnectCount()
 
         ClearGridTable()
-        For zx = 0 To iConnects - 1
-            ' This positions xmlConnect on connection zx before its fields are read.
-            xmlServer.ConnectSetNode(zx)
+        For iConnect = 0 To iConnects - 1
+            ' This positions xmlConnect on connection iConnect before its fields are read.
+            xmlServer.ConnectSetNode(iConnect)
             sName = xmlServer.xmlConnect.ConnectServer
             ' The database name is added in brackets only when one is set, as in "SQL01 (Sales)".
             If xmlServer.xmlConnect.ConnectDB <> "" Then sName = sName & " (" & xmlServer.xmlConnect.ConnectDB & ")"
-            LoadGridRow("Connection " & zx, sName, "", "")
+            LoadGridRow("Connection " & iConnect, sName, "", "")
         Next
 
         DisplayGrid("Database Connections")
@@ -427,7 +422,7 @@ DisplayIt:
     End Sub
 
     Private Sub DisplayServer()
-        Dim xd As DateTime
+        Dim dtServer As DateTime
         xmlServer.GetVersionSettings()
         xmlServer.GetDomainSettings()
 
@@ -446,16 +441,16 @@ DisplayIt:
         LoadGridRow("Data Folder", xmlServer.xmlDir, "", "")
         LoadGridRow("Unprocessed cViewREMOTE requests", xmlServer.ServerMsgCount().ToString, "", "")
 
-        xd = xmlServer.SystemStart
+        dtServer = xmlServer.SystemStart
         ' A start date before 2000 is treated as unset, meaning the server is not running.
-        If xd.Year < 2000 Then
+        If dtServer.Year < 2000 Then
             LoadGridRow("Server Started", "Not currently active", "", "")
         Else
-            LoadGridRow("Server Started", StaticElletra.DateTimeFormat(xd), "", "")
+            LoadGridRow("Server Started", StaticElletra.DateTimeFormat(dtServer), "", "")
         End If
-        xd = xmlServer.SystemStop
+        dtServer = xmlServer.SystemStop
         ' The stop time is shown only when one has been recorded after 2000.
-        If xd.Year > 2000 Then LoadGridRow("Server Stopped", StaticElletra.DateTimeFormat(xd), "", "")
+        If dtServer.Year > 2000 Then LoadGridRow("Server Stopped", StaticElletra.DateTimeFormat(dtServer), "", "")
 
         LoadGridRow("Number of items in schedule", xmlServer.ReportCount().ToString, "", "")
         LoadGridRow("Number of active items", xmlServer.ReportCountActive().ToString, "", "")

@@ -1,11 +1,9 @@
 Imports System.IO
 Imports System.Security
-Imports System.Runtime.Serialization
 Imports Microsoft.Win32
 Imports Elletra.StaticElletra
 
 Partial Public Class frmcViewMain
-    Inherits System.Windows.Forms.Form
 
     Private Sub DisplayDynamicDateAdj()
         Dim sLYError As String = ""
@@ -299,13 +297,13 @@ Partial Public Class frmcViewMain
 
         ' When the List folder does not exist, an empty titled grid is shown instead of raising an
         ' error.
-        If System.IO.Directory.Exists(CType(RMain.xmlServer, cViewCLASS.clsCViewDoc).xmlDir & "\List") = False Then
+        If System.IO.Directory.Exists(RMain.xmlServer.xmlDir & "\List") = False Then
             Call ClearGridTable()
             Call DisplayGrid("List Files")
             Exit Sub
         End If
 
-        Dim diXML As New System.IO.DirectoryInfo((CType(RMain.xmlServer, cViewCLASS.clsCViewDoc).xmlDir & "\List"))
+        Dim diXML As New System.IO.DirectoryInfo(RMain.xmlServer.xmlDir & "\List")
         ' Only files directly in the List folder are returned, not files in subfolders. Each row
         ' shows the file's full path.
         oFiles = diXML.GetFiles("*.*")

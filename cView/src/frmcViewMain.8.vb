@@ -9,13 +9,6 @@ Imports Elletra.StaticElletra
 Imports System.ServiceProcess
 
 Partial Public Class frmcViewMain
-    Inherits System.Windows.Forms.Form
-
-#Region "Windows Form Designer generated code "
-
-#End Region
-
-#Region "My Globals"
 
 	''' <summary>
 	''' Rebuilds the grid for one schedule section: When, Where, Parm, Notify or Multirun. Any other
@@ -368,9 +361,8 @@ Partial Public Class frmcViewMain
         If IO.File.Exists(RMain.xmlServer.MultiRunFile) = False Then
             Try
                 PutFileString(RMain.xmlServer.MultiRunFile, "")
-            Catch exception1 As System.Exception
-                Dim myException As System.Exception = exception1
-                RMain.xmlServer.SaveWebTrace("Error in LoadMultirun<br>" & myException.Message & "<br>" & myException.StackTrace)
+            Catch ex As Exception
+                RMain.xmlServer.SaveWebTrace("Error in LoadMultirun<br>" & ex.Message & "<br>" & ex.StackTrace)
                 Exit Sub
             End Try
         End If
@@ -408,7 +400,5 @@ Partial Public Class frmcViewMain
 
         If Node.IsExpanded = False Then Node.Expand()
     End Sub
-
-#End Region
 
 End Class

@@ -2,11 +2,6 @@ Imports Elletra.StaticElletra
 Imports cViewCLASS
 
 Partial Public Class frmcViewMain
-    Inherits System.Windows.Forms.Form
-
-#Region " Windows Form Designer generated code "
-
-#End Region
 
 #Region " cView Explorer functions "
 
@@ -186,8 +181,8 @@ Partial Public Class frmcViewMain
                 LoadGridRow("Total Processes", AllProcs.Length.ToString)
                 DisplayGrid("Local Process Information ")
             Else
-                Dim ALLProcs() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName(sProcName)
-                For Each thisProc In ALLProcs
+                Dim AllProcs() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName(sProcName)
+                For Each thisProc In AllProcs
                     LoadGridRow("Process ID", thisProc.Id.ToString)
                     LoadGridRow("Name", thisProc.ProcessName)
                     LoadGridRow("Priority", thisProc.BasePriority.ToString)

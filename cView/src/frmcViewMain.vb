@@ -1,11 +1,18 @@
 Imports System.ComponentModel
 Imports System.ServiceProcess
 Imports System.Timers
+Imports cViewTreeCLASSNAMESPACE
+Imports cView.modcView
+Imports cView.clsDataStructures
+Imports System.Security.Cryptography
+Imports System.Drawing.Drawing2D
+Imports Microsoft.VisualBasic.Compatibility
+Imports System.Data.OleDb
+Imports cView.cGlobals
 
 Imports Chelsea
 
 Partial Public Class frmcViewMain
-	Inherits System.Windows.Forms.Form
 
 	''' <summary>
 	''' Dim at class level makes these fields Private to the form. Both grid fields are Nothing
