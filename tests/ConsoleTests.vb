@@ -122,7 +122,8 @@ Public Class ConsoleTests
         Assert.Equal("X: \\files\reports", C.MappedDrive)
     End Sub
 
-    ' A dynamic date with an offset keeps it when its cell is clicked.
+    ' A clicked cell keeps its value: a dynamic date with an offset, and list cells of the same value
+    ' clicked one after the other or twice.
     <Fact>
     Public Sub DynamicDateCellKeepsItsOffset()
         File.WriteAllText(D & "/rpt/due.rpt", "<Report Name=""due""><Parameter Name=""When"" Type=""DateParameter""/><Body>{?When}</Body></Report>")
@@ -132,9 +133,18 @@ Public Class ConsoleTests
         SetUserReg(SysKey, "Server", D & "\cView.xml")
         F.Show()
         Open()
+        Dim dg As DataGrid = CType(Ctl("dgSchedule"), DataGrid)
         Run("CheckNode", Node("Parm:1"))
-        CType(Ctl("dgSchedule"), DataGrid).CurrentCell = New DataGridCell(0, 1)
+        For Each iCol As Integer In {1, 0, 1}
+            dg.CurrentCell = New DataGridCell(0, iCol)
+        Next
         Assert.Equal("Today+3", Grid.Rows(0)("Value"))
+
+        Run("CheckNode", Node("LogSettings"))
+        For Each iRow As Integer In {0, 2, 1, 2}
+            dg.CurrentCell = New DataGridCell(iRow, 1)
+        Next
+        Assert.Equal(New Object() {"Yes", "Yes", "Yes"}, New Object() {Grid.Rows(0)("Value"), Grid.Rows(1)("Value"), Grid.Rows(2)("Value")})
     End Sub
 
     <Fact>

@@ -23,7 +23,6 @@ Partial Public Class frmcViewMain
         Dim i As Integer
         Dim iSelected As Integer = 0
 
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         ' A literal date is put first so it can be selected. "$NULL$" is offered only when it is
         ' the current value.
@@ -86,7 +85,6 @@ Partial Public Class frmcViewMain
         ' The value is uppercased so "%c3" matches "%C3". No match selects "%C#".
         sCollection = dgSchedule.Item(dgSchedule.CurrentCell.RowNumber, dgSchedule.CurrentCell.ColumnNumber).ToString.ToUpper
         'Load %Cn collection options
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         cmbRemote.Items.Add("%C#")
         For i = 0 To 9
@@ -111,7 +109,6 @@ Partial Public Class frmcViewMain
         Dim i As Integer
         Dim iSelected As Integer = 0
         Dim _GroupList() As String
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         cmbRemote.Items.Add("")
         _GroupList = xmlServer.GroupList
@@ -137,7 +134,6 @@ Partial Public Class frmcViewMain
         Dim iSelected As Integer = 0
         Dim _CollectionList() As String
 
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         cmbRemote.Items.Add("")
         _CollectionList = xmlServer.CollectionList
@@ -160,7 +156,6 @@ Partial Public Class frmcViewMain
         Dim iSelected As Integer = 0
         Dim sParamName As String
         iItems = xmlServer.ParamCount(SID)
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         ' With no parameters, the list is left empty and nothing is selected.
         If iItems <= 0 Then Exit Sub
@@ -191,7 +186,6 @@ Partial Public Class frmcViewMain
         ' leading blank, the list index equals the split index.
         If xmlServer.ItemApplication <> "Crystal Report" Then sPrintFormatList = sPrintFormatList & "|CSV File"
         Dim _FormatList() As String = Split(sPrintFormatList, "|")
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         iSelected = 0
         For i = 0 To UBound(_FormatList)
@@ -206,7 +200,6 @@ Partial Public Class frmcViewMain
         Dim i As Integer
         Dim iSelected As Integer = 0
         Dim _NotifyList() As String
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         cmbRemote.Items.Add("")
         _NotifyList = xmlServer.NotifyList
@@ -235,7 +228,6 @@ Partial Public Class frmcViewMain
         Dim i As Integer
         Dim iSelected As Integer = -1
         Dim _FileList() As String
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         cmbRemote.Items.Add("")
         _FileList = Directory.GetFiles(xmlServer.xmlDir & "\List")

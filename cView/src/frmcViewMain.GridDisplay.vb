@@ -335,7 +335,6 @@ Partial Public Class frmcViewMain
 
         Select Case sFmt
             Case "List"
-                cmbRemote.Text = ""
                 cmbRemote.Items.Clear()
                 m = 0
                 For Each sItem In sLists
@@ -422,7 +421,6 @@ Partial Public Class frmcViewMain
                 cmbRemote.Visible = True
 
             Case "Counter"
-                cmbRemote.Text = ""
                 cmbRemote.Items.Clear()
                 ' The count after the colon is required; without it no editor is shown.
                 ' "Counter:5" lists 1 to 5, and the value "3" selects index 2.
@@ -441,7 +439,6 @@ Partial Public Class frmcViewMain
                 End If
 
             Case "ZeroCounter"
-                cmbRemote.Text = ""
                 cmbRemote.Items.Clear()
                 ' Index 0 is a blank choice, so a value maps to index value+1. "ZeroCounter:3"
                 ' lists "",0,1,2,3, and "2" selects index 3.
@@ -461,7 +458,6 @@ Partial Public Class frmcViewMain
                 End If
 
             Case "CPI"
-                cmbRemote.Text = ""
                 cmbRemote.Items.Clear()
                 cmbRemote.Items.Add("")
                 n = 0
@@ -541,7 +537,6 @@ Partial Public Class frmcViewMain
                 cmbRemote.Visible = True
 
             Case "TimeZone"
-                cmbRemote.Text = ""
                 cmbRemote.Items.Clear()
                 cmbRemote.Items.Add("")
                 Dim sList() As String
@@ -623,7 +618,6 @@ Partial Public Class frmcViewMain
         Dim m As Integer, n As Integer, p As Integer, s As String
 
         m = RMain.xmlServer.CountPrinters
-        cmbRemote.Text = ""
         cmbRemote.Items.Clear()
         If m <= 0 Then Exit Sub
         n = 0
